@@ -106,7 +106,7 @@ Partial Public Class bllCartas_Porte
         End If
         If String.IsNullOrEmpty(umaCarta_Porte.Serie) Then bllCartas_Porte.getNextNumber(umaCarta_Porte)
 
-        Using dt As DataTable = CTTExpresso.CTTExpressoHelper.Inserir(umaCarta_Porte, Sub() Operacao())
+        Using dt As DataTable = Integration.Fornecedores.CTTExpresso.CTTExpressoHelper.Inserir(umaCarta_Porte, Sub() Operacao())
 
             If dt IsNot Nothing Then
                 ' Cria as etiquetas

@@ -10,7 +10,7 @@ Partial Public Class bllCartas_Porte
     ''' fields, then insert one empty label per package row. If the carrier returns Nothing, the
     ''' external fields are not stored and no labels are written.
     ''' </summary>
-    Private Shared Sub InserirAlnetro(umaCarta_Porte As Classes.clsCartas_Porte, Operacao As Action, Etiqueta As Classes.TipoEtiqueta)
+    Private Shared Sub InserirTransnautica(umaCarta_Porte As Classes.clsCartas_Porte, Operacao As Action, Etiqueta As Classes.TipoEtiqueta)
         ' Numbering must come first, because the carrier call and the later update both use
         ' Serie and carta_porte from the note.
         If String.IsNullOrEmpty(umaCarta_Porte.Serie) Then getNextNumber(umaCarta_Porte)
@@ -147,7 +147,7 @@ Partial Public Class bllCartas_Porte
         If umaCartaPorte Is Nothing Then umaCartaPorte = New Classes.clsCartas_Porte
         umaCartaPorte.Estado = "Aberta"
         ' Number, series and every external-carrier field are blanked so the copy saves as a
-        ' new note. An empty Serie is also what makes InserirAlnetro fetch a fresh number.
+        ' new note. An empty Serie is also what makes InserirTransnautica fetch a fresh number.
         umaCartaPorte.carta_porte = Nothing
         umaCartaPorte.Serie = ""
         umaCartaPorte.Empresa_Externa = ""

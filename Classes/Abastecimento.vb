@@ -1,0 +1,2 @@
+Public Class Abastecimento
+End Class

@@ -1,0 +1,2 @@
+Public Class AlertaFaturacao
+End Class

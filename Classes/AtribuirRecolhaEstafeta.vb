@@ -1,0 +1,2 @@
+Public Class AtribuirRecolhaEstafeta
+End Class

@@ -1,0 +1,2 @@
+Public Class AuditoriaVolume
+End Class

@@ -1,0 +1,2 @@
+Public Class CartaPorteAlertaFaturacao
+End Class

@@ -1,0 +1,2 @@
+Public Class CartaPorteEmpresa
+End Class

@@ -1,0 +1,2 @@
+Public Class CartaPorteEstado
+End Class

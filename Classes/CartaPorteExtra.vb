@@ -1,0 +1,2 @@
+Public Class CartaPorteExtra
+End Class

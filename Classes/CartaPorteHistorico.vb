@@ -1,0 +1,2 @@
+Public Class CartaPorteHistorico
+End Class

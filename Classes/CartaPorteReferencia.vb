@@ -1,0 +1,2 @@
+Public Class CartaPorteReferencia
+End Class

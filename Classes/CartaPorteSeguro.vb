@@ -1,0 +1,2 @@
+Public Class CartaPorteSeguro
+End Class

@@ -1,0 +1,2 @@
+Public Class ClienteCartasPorte
+End Class

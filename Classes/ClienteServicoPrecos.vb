@@ -1,0 +1,2 @@
+Public Class ClienteServicoPrecos
+End Class

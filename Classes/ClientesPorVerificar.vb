@@ -1,0 +1,2 @@
+Public Class ClientesPorVerificar
+End Class

@@ -1,0 +1,2 @@
+Public Class Comercial
+End Class

@@ -1,0 +1,2 @@
+Public Class ContaTalnoNix
+End Class

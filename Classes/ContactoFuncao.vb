@@ -1,0 +1,2 @@
+Public Class ContactoFuncao
+End Class

@@ -1,0 +1,2 @@
+Public Class CotacaoValor
+End Class

@@ -1,0 +1,2 @@
+Public Class DataBaseFicha
+End Class

@@ -1,0 +1,2 @@
+Public Class DiaReunioes
+End Class

@@ -1,0 +1,2 @@
+Public Class Entidade
+End Class

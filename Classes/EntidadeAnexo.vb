@@ -1,0 +1,2 @@
+Public Class EntidadeAnexo
+End Class

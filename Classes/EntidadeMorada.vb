@@ -1,0 +1,2 @@
+Public Class EntidadeMorada
+End Class

@@ -1,0 +1,2 @@
+Public Class EntidadeServicoPrecos
+End Class

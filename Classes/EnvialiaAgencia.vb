@@ -1,0 +1,2 @@
+Public Class EnvialiaAgencia
+End Class

@@ -1,0 +1,2 @@
+Public Class EnvialiaCodigoPostalAgencia
+End Class

@@ -1,0 +1,2 @@
+Public Class ErroPicagem
+End Class

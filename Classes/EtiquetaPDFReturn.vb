@@ -1,0 +1,2 @@
+Public Class EtiquetaPDFReturn
+End Class

@@ -1,0 +1,2 @@
+Public Class Feriado
+End Class

@@ -1,0 +1,2 @@
+Public Class Filial
+End Class

@@ -1,0 +1,2 @@
+Public Class FormatoEtiqueta
+End Class

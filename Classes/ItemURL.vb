@@ -1,0 +1,2 @@
+Public Class ItemURL
+End Class

@@ -1,0 +1,2 @@
+Public Class Localidade
+End Class

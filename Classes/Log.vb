@@ -1,0 +1,2 @@
+Public Class Log
+End Class

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class BarCodePedidoCliente
+    End Class
+
+End Namespace

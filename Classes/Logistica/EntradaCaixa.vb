@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class EntradaCaixa
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class EntradaCaixaErro
+    End Class
+
+End Namespace

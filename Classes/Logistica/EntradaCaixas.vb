@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class EntradaCaixas
+    End Class
+
+End Namespace

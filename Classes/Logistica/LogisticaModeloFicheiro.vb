@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class LogisticaModeloFicheiro
+    End Class
+
+End Namespace

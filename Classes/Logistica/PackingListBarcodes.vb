@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class PackingListBarcodes
+    End Class
+
+End Namespace

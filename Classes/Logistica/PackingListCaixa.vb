@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class PackingListCaixa
+    End Class
+
+End Namespace

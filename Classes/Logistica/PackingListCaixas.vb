@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class PackingListCaixas
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class PedidoExpedicaoAutomatico
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class PedidoExpedicaoAutomaticoReturn
+    End Class
+
+End Namespace

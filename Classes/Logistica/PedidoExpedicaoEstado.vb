@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class PedidoExpedicaoEstado
+    End Class
+
+End Namespace

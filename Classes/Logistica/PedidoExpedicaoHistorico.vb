@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class PedidoExpedicaoHistorico
+    End Class
+
+End Namespace

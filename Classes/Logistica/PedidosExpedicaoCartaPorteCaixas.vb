@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class PedidosExpedicaoCartaPorteCaixas
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class TiposModelosLogistica
+    End Class
+
+End Namespace

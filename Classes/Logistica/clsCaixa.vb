@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class clsCaixa
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class clsClienteLocalizadores
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class clsLocalizadorNCaixas
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class clsPedido_Expedicao
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class clsPosicao_Logistica
+    End Class
+
+End Namespace

@@ -1,0 +1,6 @@
+Namespace Logistica
+
+    Public Class enumPedidoExpedicaoEstado
+    End Class
+
+End Namespace

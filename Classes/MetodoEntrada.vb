@@ -1,0 +1,2 @@
+Public Class MetodoEntrada
+End Class

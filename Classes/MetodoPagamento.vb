@@ -1,0 +1,2 @@
+Public Class MetodoPagamento
+End Class

@@ -1,0 +1,2 @@
+Public Class NotificacaoEstado
+End Class

@@ -1,0 +1,2 @@
+Public Class PaisEstado
+End Class

@@ -1,0 +1,2 @@
+Public Class PedidoAprovacaoAlerta
+End Class

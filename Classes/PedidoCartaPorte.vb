@@ -1,0 +1,2 @@
+Public Class PedidoCartaPorte
+End Class

@@ -1,0 +1,2 @@
+Public Class PedidoCotacao
+End Class

@@ -1,0 +1,2 @@
+Public Class PedidoExportacao
+End Class

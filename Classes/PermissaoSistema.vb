@@ -1,0 +1,2 @@
+Public Class PermissaoSistema
+End Class

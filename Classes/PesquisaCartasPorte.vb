@@ -1,0 +1,2 @@
+Public Class PesquisaCartasPorte
+End Class

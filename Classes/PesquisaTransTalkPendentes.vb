@@ -1,0 +1,2 @@
+Public Class PesquisaTransTalkPendentes
+End Class

@@ -1,0 +1,2 @@
+Public Class Picagem
+End Class

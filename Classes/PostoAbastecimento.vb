@@ -1,0 +1,2 @@
+Public Class PostoAbastecimento
+End Class

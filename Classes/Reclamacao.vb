@@ -1,0 +1,2 @@
+Public Class Reclamacao
+End Class

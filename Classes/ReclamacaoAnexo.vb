@@ -1,0 +1,2 @@
+Public Class ReclamacaoAnexo
+End Class

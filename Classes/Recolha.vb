@@ -1,0 +1,2 @@
+Public Class Recolha
+End Class

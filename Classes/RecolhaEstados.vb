@@ -1,0 +1,2 @@
+Public Class RecolhaEstados
+End Class

@@ -1,0 +1,2 @@
+Public Class RecolhaTipos
+End Class

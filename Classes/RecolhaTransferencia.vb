@@ -1,0 +1,2 @@
+Public Class RecolhaTransferencia
+End Class

@@ -1,0 +1,2 @@
+Public Class RecolhaVolume
+End Class

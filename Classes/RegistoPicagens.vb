@@ -1,0 +1,2 @@
+Public Class RegistoPicagens
+End Class

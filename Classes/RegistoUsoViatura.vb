@@ -1,0 +1,2 @@
+Public Class RegistoUsoViatura
+End Class

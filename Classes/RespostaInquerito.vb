@@ -1,0 +1,2 @@
+Public Class RespostaInquerito
+End Class

@@ -1,0 +1,2 @@
+Public Class Reuniao
+End Class

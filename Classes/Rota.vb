@@ -1,0 +1,2 @@
+Public Class Rota
+End Class

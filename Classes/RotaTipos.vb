@@ -1,0 +1,2 @@
+Public Class RotaTipos
+End Class

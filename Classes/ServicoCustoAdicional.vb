@@ -1,0 +1,2 @@
+Public Class ServicoCustoAdicional
+End Class

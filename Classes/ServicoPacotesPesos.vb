@@ -1,0 +1,2 @@
+Public Class ServicoPacotesPesos
+End Class

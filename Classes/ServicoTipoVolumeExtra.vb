@@ -1,0 +1,2 @@
+Public Class ServicoTipoVolumeExtra
+End Class

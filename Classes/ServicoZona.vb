@@ -1,0 +1,2 @@
+Public Class ServicoZona
+End Class

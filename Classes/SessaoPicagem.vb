@@ -1,0 +1,2 @@
+Public Class SessaoPicagem
+End Class

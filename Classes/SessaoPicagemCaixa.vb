@@ -1,0 +1,2 @@
+Public Class SessaoPicagemCaixa
+End Class

@@ -1,0 +1,2 @@
+Public Class SessaoPicagemErro
+End Class

@@ -1,0 +1,2 @@
+Public Class TalkSchedule
+End Class

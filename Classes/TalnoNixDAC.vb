@@ -1,0 +1,2 @@
+Public Class TalnoNixDAC
+End Class

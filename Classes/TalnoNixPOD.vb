@@ -1,0 +1,2 @@
+Public Class TalnoNixPOD
+End Class

@@ -1,0 +1,2 @@
+Public Class Task
+End Class

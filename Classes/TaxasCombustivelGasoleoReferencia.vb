@@ -1,0 +1,2 @@
+Public Class TaxasCombustivelGasoleoReferencia
+End Class

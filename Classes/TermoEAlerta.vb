@@ -1,0 +1,2 @@
+Public Class TermoEAlerta
+End Class

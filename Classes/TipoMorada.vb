@@ -1,0 +1,2 @@
+Public Class TipoMorada
+End Class

@@ -1,0 +1,2 @@
+Public Class TipoZona
+End Class

@@ -1,0 +1,4 @@
+Public Enum TiposEntidade
+    Prospecto = 1
+    Cliente = 2
+End Enum

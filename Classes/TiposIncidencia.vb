@@ -1,0 +1,2 @@
+Public Class TiposIncidencia
+End Class

@@ -1,0 +1,2 @@
+Public Class TrackingCartaPorte
+End Class

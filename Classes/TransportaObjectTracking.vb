@@ -1,0 +1,2 @@
+Public Class TransportaObjectTracking
+End Class

@@ -1,0 +1,2 @@
+Public Class TransportaRouting
+End Class

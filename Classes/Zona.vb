@@ -1,0 +1,2 @@
+Public Class Zona
+End Class

@@ -1,0 +1,2 @@
+Public Class clsCP_Estados
+End Class

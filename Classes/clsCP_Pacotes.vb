@@ -1,0 +1,2 @@
+Public Class clsCP_Pacotes
+End Class

@@ -1,0 +1,2 @@
+Public Class clsCarta_Porte_DACs
+End Class

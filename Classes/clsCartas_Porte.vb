@@ -1,0 +1,2 @@
+Public Class clsCartas_Porte
+End Class

@@ -1,0 +1,2 @@
+Public Class clsCliente_Carta_Porte_CODs
+End Class

@@ -1,0 +1,2 @@
+Public Class clsCliente_Cartas_Porte
+End Class

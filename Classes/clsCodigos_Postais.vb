@@ -1,0 +1,2 @@
+Public Class clsCodigos_Postais
+End Class

@@ -1,0 +1,2 @@
+Public Class clsConfiguracao
+End Class

@@ -1,0 +1,2 @@
+Public Class clsContaTerceiros
+End Class

@@ -1,0 +1,2 @@
+Public Class clsCustosAdicionais
+End Class

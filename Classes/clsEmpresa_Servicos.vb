@@ -1,0 +1,2 @@
+Public Class clsEmpresa_Servicos
+End Class

@@ -1,0 +1,2 @@
+Public Class clsEmpresas
+End Class

@@ -1,0 +1,2 @@
+Public Class clsEnderecos
+End Class

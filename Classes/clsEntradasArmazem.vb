@@ -1,0 +1,2 @@
+Public Class clsEntradasArmazem
+End Class

@@ -1,0 +1,2 @@
+Public Class clsEntregasEstafeta
+End Class

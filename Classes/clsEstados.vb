@@ -1,0 +1,2 @@
+Public Class clsEstados
+End Class

@@ -1,0 +1,2 @@
+Public Class clsEstafetasEntregasCOD
+End Class

@@ -1,0 +1,2 @@
+Public Class clsHistoricoSeguro
+End Class

@@ -1,0 +1,2 @@
+Public Class clsJQLista
+End Class

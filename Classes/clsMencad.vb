@@ -1,0 +1,2 @@
+Public Class clsMencad
+End Class

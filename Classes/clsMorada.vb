@@ -1,0 +1,2 @@
+Public Class clsMorada
+End Class

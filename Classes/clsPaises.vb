@@ -1,0 +1,2 @@
+Public Class clsPaises
+End Class

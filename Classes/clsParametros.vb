@@ -1,0 +1,2 @@
+Public Class clsParametros
+End Class

@@ -1,0 +1,2 @@
+Public Class clsPesos
+End Class

@@ -1,0 +1,2 @@
+Public Class clsRegisto_Clientes
+End Class

@@ -1,0 +1,2 @@
+Public Class clsRegras_Iva
+End Class

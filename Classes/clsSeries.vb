@@ -1,0 +1,2 @@
+Public Class clsSeries
+End Class

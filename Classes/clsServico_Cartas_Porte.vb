@@ -1,0 +1,2 @@
+Public Class clsServico_Cartas_Porte
+End Class

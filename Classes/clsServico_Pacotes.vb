@@ -1,0 +1,2 @@
+Public Class clsServico_Pacotes
+End Class

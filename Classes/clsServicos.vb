@@ -1,0 +1,2 @@
+Public Class clsServicos
+End Class

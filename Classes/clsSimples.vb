@@ -1,0 +1,2 @@
+Public Class clsSimples
+End Class

@@ -1,0 +1,2 @@
+Public Class clsTipo_Servico
+End Class

@@ -1,0 +1,2 @@
+Public Class clsTiposDestinatario
+End Class

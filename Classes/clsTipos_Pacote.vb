@@ -1,0 +1,2 @@
+Public Class clsTipos_Pacote
+End Class

@@ -1,0 +1,2 @@
+Public Class clsUtilizadores
+End Class

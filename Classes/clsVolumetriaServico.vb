@@ -1,0 +1,2 @@
+Public Class clsVolumetriaServico
+End Class

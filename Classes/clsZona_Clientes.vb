@@ -1,0 +1,2 @@
+Public Class clsZona_Clientes
+End Class

@@ -1,0 +1,2 @@
+Public Class clsZona_Preco_KG
+End Class

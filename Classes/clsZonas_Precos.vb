@@ -1,0 +1,2 @@
+Public Class clsZonas_Precos
+End Class
