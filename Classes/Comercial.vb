@@ -1,2 +1,4 @@
 Public Class Comercial
+    Public Property ID As Guid
+    Public Property Nome As String
 End Class

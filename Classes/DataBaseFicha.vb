@@ -1,2 +1,4 @@
 Public Class DataBaseFicha
+    Public Property Filial As Integer
+    Public Property BaseDados As String
 End Class

@@ -1,2 +1,4 @@
 Public Class DiaReunioes
+    Public Property Dia As Date
+    Public Property NReunioes As Integer
 End Class

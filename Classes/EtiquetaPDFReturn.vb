@@ -1,2 +1,3 @@
 Public Class EtiquetaPDFReturn
+    Public Property PDF As Byte()
 End Class

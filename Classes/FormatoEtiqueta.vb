@@ -1,2 +1,4 @@
-Public Class FormatoEtiqueta
-End Class
+Public Enum FormatoEtiqueta
+    A4 = 0
+    A6 = 1
+End Enum

@@ -1,2 +1,3 @@
 Public Class Localidade
+    Public Property Localidade As String
 End Class

@@ -1,2 +1,4 @@
 Public Class ModoFaturacao
+    Public Property ModoFaturacao As String
+    Public Property Descricao As String
 End Class

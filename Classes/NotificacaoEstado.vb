@@ -1,2 +1,9 @@
 Public Class NotificacaoEstado
+    Public Property ID As Long
+    Public Property Carta_Porte As Integer
+    Public Property Serie As String
+    Public Property CartaPorte As String
+    Public Property Estado As String
+    Public Property Data As Date
+    Public Property Observacoes As String
 End Class

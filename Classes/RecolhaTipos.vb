@@ -1,2 +1,4 @@
-Public Class RecolhaTipos
-End Class
+Public Enum RecolhaTipos
+    Cliente = 1
+    Armazem = 2
+End Enum

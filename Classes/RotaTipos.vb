@@ -1,2 +1,4 @@
-Public Class RotaTipos
-End Class
+Public Enum RotaTipos
+    Recolha = 1
+    Entrega = 2
+End Enum

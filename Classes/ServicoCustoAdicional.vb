@@ -1,2 +1,6 @@
 Public Class ServicoCustoAdicional
+    Public Property CustoAdicional As String
+    Public Property Descricao As String
+    Public Property Valor As Decimal
+    Public Property ValorKg As Decimal
 End Class

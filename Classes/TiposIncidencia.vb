@@ -1,2 +1,4 @@
-Public Class TiposIncidencia
-End Class
+Public Enum TiposIncidencia
+    Entrega = 1
+    Recolha = 2
+End Enum

@@ -1,2 +1,12 @@
 Public Class clsCliente_Carta_Porte_DACs
+    Public Property Serie As String
+    Public Property Carta_Porte As Integer
+    Public Property CartaPorte As String
+    Public Property Cliente As String
+    Public Property Nome As String
+    Public Property Data As Date
+    Public Property Envio As Guid?
+    Public Property DataEnvio As Date?
+    Public Property Assinado As Boolean
+    Public Property URL As String
 End Class

@@ -1,2 +1,4 @@
 Public Class clsConfiguracao
+    Public Property Propriedade As String
+    Public Property Valor As String
 End Class

@@ -7,4 +7,8 @@ Public Class Comerciais
         Return Instancia
     End Function
 
+    Public Function Lista() As List(Of Comercial)
+        Return ListaDe(Of Comercial)("SELECT * FROM Comerciais ORDER BY Nome")
+    End Function
+
 End Class

@@ -7,4 +7,8 @@ Public Class ContactoFuncoes
         Return Instancia
     End Function
 
+    Public Function Lista() As List(Of ContactoFuncao)
+        Return ListaDe(Of ContactoFuncao)("SELECT * FROM ContactoFuncoes ORDER BY Funcao")
+    End Function
+
 End Class

@@ -7,4 +7,8 @@ Public Class Envialia
         Return Instancia
     End Function
 
+    Public Function Lista() As List(Of ContaEnvialia)
+        Return ListaDe(Of ContaEnvialia)("SELECT * FROM ContasEnvialia ORDER BY Conta")
+    End Function
+
 End Class

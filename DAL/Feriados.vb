@@ -7,4 +7,8 @@ Public Class Feriados
         Return Instancia
     End Function
 
+    Public Function Lista() As List(Of Feriado)
+        Return ListaDe(Of Feriado)("SELECT * FROM Feriados ORDER BY Data")
+    End Function
+
 End Class

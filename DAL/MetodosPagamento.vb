@@ -7,4 +7,8 @@ Public Class MetodosPagamento
         Return Instancia
     End Function
 
+    Public Function Lista() As List(Of MetodoPagamento)
+        Return ListaDe(Of MetodoPagamento)("SELECT * FROM MetodosPagamento ORDER BY Codigo")
+    End Function
+
 End Class

@@ -7,4 +7,8 @@ Public Class Opcoes
         Return Instancia
     End Function
 
+    Public Function Lista() As List(Of Opcao)
+        Return ListaDe(Of Opcao)("SELECT * FROM Opcoes ORDER BY Opcao")
+    End Function
+
 End Class

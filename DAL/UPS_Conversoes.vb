@@ -7,4 +7,8 @@ Public Class UPS_Conversoes
         Return Instancia
     End Function
 
+    Public Function Lista() As List(Of UPS_Conta)
+        Return ListaDe(Of UPS_Conta)("SELECT * FROM UPS_Contas ORDER BY Conta")
+    End Function
+
 End Class

@@ -166,8 +166,8 @@ Public Class PedidosCartaPorte
                 Pacote.Descricao = umPedido.DescricaoVolumes
                 ' Each dimension is divided by 100, so 50 becomes 0.5.
                 Pacote.Altura = umPedido.Altura / 100
-                Pacote.Comprimento = umPedido.Altura / 100
-                Pacote.Largura = umPedido.Altura / 100
+                Pacote.Comprimento = umPedido.Comprimento / 100
+                Pacote.Largura = umPedido.Largura / 100
                 ' The weight is split evenly across boxes: 10 over 4 boxes gives 2.5 each.
                 Pacote.Peso = umPedido.PesoTotal / umPedido.NCaixas
                 Pacote.Tipo_Pacote = umPedido.TipoPacote

@@ -192,7 +192,7 @@ Public Class Recolhas
 
 
     Public Shared Function GerarGuiaEstafetaRecolhas(Estafeta As String, Dia As DateTime, Nome As String) As EtiquetaPDFReturn
-        Dim recolhasEstafeta As List(Of Recolha) = Lista(Estafeta, Dia, True)
+        Dim recolhasEstafeta As List(Of Recolha) = Lista(Estafeta, Dia, Nothing, MarcarLido:=True)
         Return Gerar.GerarGuiaEstafetaRecolhas(Nome, Dia, recolhasEstafeta)
     End Function
 

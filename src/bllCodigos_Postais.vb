@@ -10,6 +10,7 @@ Public Class bllCodigos_Postais
     Private Shared adp_aux As DAL.dalCodigos_Postais
 
     Private Shared CodigosPostaisInternos As List(Of CodigoPostalInterno) = Nothing
+    Private Shared CodigosPostaisInternosSemRotaES As List(Of CodigoPostalInterno) = Nothing
     Private Shared CodigosPostaisInternosRotaES As List(Of CodigoPostalInterno) = Nothing
     Private Shared CodigosPostaisInternosGeralSede As List(Of CodigoPostalInterno) = Nothing
     Private Shared CodigosPostaisInternosTodos As List(Of CodigoPostalInterno) = Nothing
@@ -57,6 +58,7 @@ Public Class bllCodigos_Postais
     Public Shared Sub GravarInternos(CodigosPostais As List(Of CodigoPostalInterno))
         DAL.dalCodigos_Postais.GetInstance.GravarInternos(CodigosPostais)
         CodigosPostaisInternos = Nothing
+        CodigosPostaisInternosSemRotaES = Nothing
     End Sub
 
     ''' <summary>
@@ -85,16 +87,16 @@ Public Class bllCodigos_Postais
 
 
     Public Shared Function ListaInternosSemRotaESCach() As List(Of CodigoPostalInterno)
-        If CodigosPostaisInternos Is Nothing OrElse (Now) > CodigosPostaisInternosUltimaAtualizacao.AddHours(1) Then
-            CodigosPostaisInternos = DAL.dalCodigos_Postais.GetInstance.ListaInternosSemRotaES()
+        If CodigosPostaisInternosSemRotaES Is Nothing OrElse (Now) > CodigosPostaisInternosUltimaAtualizacao.AddHours(1) Then
+            CodigosPostaisInternosSemRotaES = DAL.dalCodigos_Postais.GetInstance.ListaInternosSemRotaES()
             CodigosPostaisInternosUltimaAtualizacao = Now
         End If
-        Return CodigosPostaisInternos
+        Return CodigosPostaisInternosSemRotaES
     End Function
 
     Public Shared Function ListaInternosSemRotaES() As List(Of CodigoPostalInterno)
-        CodigosPostaisInternos = DAL.dalCodigos_Postais.GetInstance.ListaInternosSemRotaES()
-        Return CodigosPostaisInternos
+        CodigosPostaisInternosSemRotaES = DAL.dalCodigos_Postais.GetInstance.ListaInternosSemRotaES()
+        Return CodigosPostaisInternosSemRotaES
     End Function
 
 

@@ -1,6 +1,8 @@
 Namespace Logistica
 
-    Public Class TiposModelosLogistica
-    End Class
+    Public Enum TiposModelosLogistica
+        EntradaCaixas = 1
+        PedidosExpedicao = 2
+    End Enum
 
 End Namespace

@@ -1,6 +1,9 @@
 Namespace Logistica
 
-    Public Class enumPedidoExpedicaoEstado
-    End Class
+    Public Enum enumPedidoExpedicaoEstado
+        Novo = 1
+        EmPreparacao = 2
+        Expedido = 3
+    End Enum
 
 End Namespace

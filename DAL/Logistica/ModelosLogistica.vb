@@ -9,6 +9,10 @@ Namespace Logistica
             Return Instancia
         End Function
 
+        Public Function getModelosEntradaCaixas(Tipo As Classes.Logistica.TiposModelosLogistica) As List(Of Classes.Logistica.LogisticaModeloFicheiro)
+            Return ListaDe(Of Classes.Logistica.LogisticaModeloFicheiro)("SELECT * FROM LogisticaModelos WHERE Tipo = @Tipo ORDER BY Nome", "Tipo", Tipo)
+        End Function
+
     End Class
 
 End Namespace
