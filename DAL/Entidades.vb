@@ -47,7 +47,7 @@ Public Class Entidades
         umaEntidade.DiasRecolha = ListaDe(Of DiaRecolha)("SELECT * FROM Entidades_DiasRecolha WHERE Entidade = @ID ORDER BY Dia", umaEntidade)
         umaEntidade.Moradas = Moradas("Entidade = @ID ORDER BY rowid", umaEntidade)
         umaEntidade.Morada = umaEntidade.Moradas.FirstOrDefault()
-        umaEntidade.Anexos = ListaDe(Of EntidadeAnexo)("SELECT * FROM Entidades_Anexos WHERE Entidade = @ID ORDER BY Data", umaEntidade)
+        umaEntidade.Anexos = ListaDe(Of EntidadeAnexo)("SELECT * FROM Entidades_Anexos WHERE Entidade = @ID ORDER BY Data, rowid", umaEntidade)
         Return umaEntidade
     End Function
 

@@ -29,13 +29,13 @@ Public Class Recolhas
     End Sub
 
     ''' <summary>
-    ''' Stores a new pickup numbered in the series given (Serie + counter); with no courier it gets
-    ''' the route's default courier.
+    ''' Stores a new pickup; one without a number is numbered in the series given (Serie + counter), and
+    ''' one without a courier gets the route's default courier.
     ''' </summary>
     Private Shared Sub Gravar(umaRecolha As Recolha, Serie As String)
         EmTransacao(Sub()
                         If umaRecolha.ID = Guid.Empty Then umaRecolha.ID = Guid.NewGuid()
-                        umaRecolha.Numero = Serie & ProximoValor("Recolhas" & Serie).ToString("000000")
+                        If String.IsNullOrEmpty(umaRecolha.Numero) Then umaRecolha.Numero = Serie & ProximoValor("Recolhas" & Serie).ToString("000000")
                         umaRecolha.Data = Now
                         Executar("INSERT INTO Recolhas (ID, Numero, Estado, Tipo, Cliente, Filial, Empresa, DataRecolhaPedida, RecolhaExt, ServicoMarcado, NCaixasMarcadas, " &
                                  "Carta_Porte, Estafeta, Rota, Operador, Observacoes, Data) VALUES (@ID, @Numero, @Estado, @Tipo, @Cliente, @Filial, @Empresa, @DataRecolhaPedida, " &

@@ -12,8 +12,8 @@ Public Class Viaturas
     End Function
 
     Public Sub Gravar(umaEntidade As Viatura)
-        Executar("INSERT INTO Viaturas (Matricula, Descricao, Filial, Estafeta, Operacional) VALUES (@Matricula, @Descricao, @Filial, @Estafeta, @Operacional) " &
-                 "ON CONFLICT (Matricula) DO UPDATE SET Descricao = @Descricao, Filial = @Filial, Estafeta = @Estafeta, Operacional = @Operacional", umaEntidade)
+        Executar("INSERT INTO Viaturas (Matricula, Descricao, Filial, Operacional) VALUES (@Matricula, @Descricao, @Filial, @Operacional) " &
+                 "ON CONFLICT (Matricula) DO UPDATE SET Descricao = @Descricao, Filial = @Filial, Operacional = @Operacional", umaEntidade)
     End Sub
 
     Public Sub Eliminar(Matricula As String)
@@ -50,7 +50,7 @@ Public Class Viaturas
                                                               "Agora", Now, registo)))
     End Sub
 
-    Private Const Periodo As String = " = @Chave AND date(Data) BETWEEN date(@DataIncial) AND date(@DataFinal) ORDER BY Data"
+    Private Const Periodo As String = " = @Chave AND date(Data) BETWEEN date(@DataIncial) AND date(@DataFinal) ORDER BY Data, ID"
 
     Public Function ListaAbastecimentosViatura(Viatura As String, DataIncial As Date, DataFinal As Date) As List(Of Abastecimento)
         Return ListaDe(Of Abastecimento)("SELECT * FROM ViaturasAbastecimentos WHERE Viatura" & Periodo, "Chave", Viatura, "DataIncial", DataIncial, "DataFinal", DataFinal)

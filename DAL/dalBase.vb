@@ -162,11 +162,12 @@ Public MustInherit Class dalBase
                         linhas.Add(valores)
                     End While
                     For c = 0 To dr.FieldCount - 1
-                        Dim tipo = TipoDeclarado(dr.GetDataTypeName(c))
+                        Dim col = c
+                        ' Past the last row a computed column (no declared type) reports "BLOB": its values decide then.
+                        Dim tipo = If(dr.GetDataTypeName(c) = "BLOB" AndAlso linhas.Any(Function(l) Not TypeOf l(col) Is DBNull AndAlso Not TypeOf l(col) Is Byte()), Nothing, TipoDeclarado(dr.GetDataTypeName(c)))
                         If tipo Is Nothing Then
-                            Dim col = c
                             Dim primeiro = linhas.Select(Function(l) l(col)).FirstOrDefault(Function(v) Not TypeOf v Is DBNull)
-                            tipo = If(primeiro Is Nothing, GetType(String), If(TypeOf primeiro Is Double, GetType(Decimal), primeiro.GetType()))
+                            tipo = If(primeiro Is Nothing, GetType(String), If(linhas.Any(Function(l) TypeOf l(col) Is Double), GetType(Decimal), primeiro.GetType()))
                         End If
                         dt.Columns.Add(dr.GetName(c), tipo)
                     Next

@@ -14,8 +14,12 @@ Public Class dalCP_Estados
                  "VALUES (@Carta_Porte, @Serie, @Estado, @Data, @Observacoes, @Operador, @Validacao)", umCP_Estado)
     End Sub
 
+    ''' <summary>Deletes the event and writes the deletion to the operator's audit log.</summary>
     Public Sub Eliminar(Carta_Porte As Integer, Serie As String, Estado As String, data As Date, Operador As String)
-        Executar("DELETE FROM CP_Estados WHERE " & Chave & " AND Operador IS @Operador", "Carta_Porte", Carta_Porte, "Serie", Serie, "Estado", Estado, "Data", data, "Operador", Operador)
+        EmTransacao(Sub()
+                        Executar("DELETE FROM CP_Estados WHERE " & Chave, "Carta_Porte", Carta_Porte, "Serie", Serie, "Estado", Estado, "Data", data)
+                        Logs.Registar(Operador, $"Eliminou o estado {Estado} de {data:yyyy-MM-dd HH:mm:ss} da carta de porte {Serie}{Carta_Porte}")
+                    End Sub)
     End Sub
 
     Public Sub Alterar(umCP_Estado As clsCP_Estados)

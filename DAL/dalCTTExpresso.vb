@@ -8,12 +8,12 @@ Public Class dalCTTExpresso
         Return Instancia
     End Function
 
-    Public Function Lista() As List(Of ContaCTTExpresso)
-        Return ListaDe(Of ContaCTTExpresso)("SELECT * FROM ContasCTTExpresso ORDER BY Conta")
+    Public Function Ficha(Conta As String) As ContaCTTExpresso
+        Return FichaDe(Of ContaCTTExpresso)("SELECT * FROM ContasCTTExpresso WHERE Conta = @Conta", "Conta", Conta)
     End Function
 
-    Public Function ListaCentros() As List(Of CentroCTTExpresso)
-        Return ListaDe(Of CentroCTTExpresso)("SELECT * FROM CentrosCTTExpresso ORDER BY Centro")
+    Public Function FichaCentro(Centro As String) As CentroCTTExpresso
+        Return FichaDe(Of CentroCTTExpresso)("SELECT * FROM CentrosCTTExpresso WHERE Centro = @Centro", "Centro", Centro)
     End Function
 
 End Class

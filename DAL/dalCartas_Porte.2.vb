@@ -810,7 +810,7 @@ Partial Public Class dalCartas_Porte
 
     ''' <summary>The COD waybills not yet sent to the client, with the client's branch (Filial).</summary>
     Public Function getCartasPorteCOD() As DataTable
-        Return Tabela(LinhaCOD(Aberta).Replace(" d.Envio,", " u.Filial, d.Envio,"), "Empresa", "")
+        Return Tabela(Linhas("CP_CODs", "Contra_Reembolso", "c.Valor, u.Filial,", Aberta), "Empresa", "")
     End Function
 
     Public Function Ver_Cartas_Portes_CODs_Cartas(ID As Guid) As DataTable

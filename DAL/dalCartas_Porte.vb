@@ -30,7 +30,7 @@ Partial Public Class dalCartas_Porte
 
     ''' <summary>
     ''' Gives the waybill the next number of its series (the last series of the Series table when it has none):
-    ''' a stored counter per series. Also fills ID and CartaPorte.
+    ''' a stored counter per series. A new number is a new waybill: it also gets a new ID, and CartaPorte.
     ''' </summary>
     Public Sub getNextNumber(ByRef umaCarta_Porte As clsCartas_Porte)
         If String.IsNullOrEmpty(umaCarta_Porte.Serie) Then
@@ -39,13 +39,13 @@ Partial Public Class dalCartas_Porte
         End If
         umaCarta_Porte.Carta_Porte = CInt(ProximoValor("Cartas_Porte." & umaCarta_Porte.Serie))
         umaCarta_Porte.CartaPorte = umaCarta_Porte.Serie & umaCarta_Porte.Carta_Porte
-        If String.IsNullOrEmpty(umaCarta_Porte.ID) Then umaCarta_Porte.ID = Guid.NewGuid().ToString()
+        umaCarta_Porte.ID = Guid.NewGuid().ToString()
     End Sub
 
     ''' <summary>A number given by hand must not belong to another waybill.</summary>
     Public Sub Validar(ByRef umaCarta_Porte As clsCartas_Porte)
         If String.IsNullOrEmpty(umaCarta_Porte.Serie) Then Return
-        If CLng(Escalar("SELECT COUNT(*) FROM Cartas_Porte WHERE Serie = @Serie AND Carta_Porte = @Carta_Porte AND ID <> @ID",
+        If CLng(Escalar("SELECT COUNT(*) FROM Cartas_Porte WHERE Serie = @Serie AND Carta_Porte = @Carta_Porte AND ID <> LOWER(@ID)",
                         "ID", If(umaCarta_Porte.ID, ""), umaCarta_Porte)) > 0 Then
             Throw New Exception($"A carta de porte {umaCarta_Porte.Serie}{umaCarta_Porte.Carta_Porte} já existe.")
         End If

@@ -20,7 +20,7 @@ Public Class dalJQLista
                           Pesquisa_Campo As String, Pesquisa_Texto As String, Pesquisa_Condicao As String) As clsJQLista
         Dim nome = CStr(Escalar("SELECT name FROM sqlite_master WHERE type IN ('table', 'view') AND name = @Tabela COLLATE NOCASE", "Tabela", Tabela))
         If nome Is Nothing Then Throw New ArgumentException("Tabela desconhecida: " & Tabela)
-        Dim colunas = dalBase.Tabela("SELECT name FROM pragma_table_info(@Tabela)", "Tabela", nome).Rows.Cast(Of DataRow).Select(Function(l) CStr(l(0))).ToList()
+        Dim colunas = dalBase.Tabela("SELECT * FROM """ & nome & """ LIMIT 0").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToList()
         Dim Coluna = Function(c As String)
                          Dim certa = colunas.FirstOrDefault(Function(n) String.Equals(n, c, StringComparison.OrdinalIgnoreCase))
                          If certa Is Nothing Then Throw New ArgumentException("Coluna desconhecida: " & c)

@@ -29,8 +29,10 @@ Public Class dalServico_Pacotes
 
     ''' <summary>Every package type, Ativo where the service allows it.</summary>
     Public Function ListaCompleta(Servico As String) As List(Of clsServico_Pacotes)
-        Return ListaDe(Of clsServico_Pacotes)("SELECT @Servico AS Servico, t.Pacote AS Pacotes, IFNULL(sp.Ativo, 0) AS Ativo FROM Tipos_Pacote t " &
+        Dim lista = ListaDe(Of clsServico_Pacotes)("SELECT t.Pacote AS Pacotes, sp.Ativo FROM Tipos_Pacote t " &
             "LEFT JOIN Servico_Pacotes sp ON sp.Servico = @Servico AND sp.Pacotes = t.Pacote ORDER BY t.Pacote", "Servico", Servico)
+        lista.ForEach(Sub(s) s.Servico = Servico)
+        Return lista
     End Function
 
 End Class

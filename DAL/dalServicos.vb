@@ -125,7 +125,7 @@ Public Class dalServicos
     End Function
 
     Private Const SqlZonaPais As String = "SELECT 1 FROM Servicos_Zonas z JOIN Servicos_Zonas_Paises p ON p.ServicoZona = z.ServicoZona " &
-        "WHERE z.Servico = s.Servico AND p.Pais = @Pais{0} AND (p.CodigoPostalInicial IS NULL OR @CodigoPostal{0} BETWEEN p.CodigoPostalInicial AND p.CodigoPostalFinal)"
+        "WHERE z.Servico = s.Servico AND p.Pais = @Pais{0} AND (p.CodigoPostalInicial IS NULL OR @CodigoPostal{0} IS NULL OR @CodigoPostal{0} BETWEEN p.CodigoPostalInicial AND p.CodigoPostalFinal)"
 
     Public Function Servico_Pais(Pais As String, Cliente As String) As DataTable
         Return Tabela("SELECT s.Servico, s.Descricao FROM Servicos s JOIN Clientes_Servicos c ON c.Servico = s.Servico AND c.Cliente = @Cliente " &
@@ -238,7 +238,7 @@ Public Class dalServicos
                                          TipoPacote As String, Empresa As String, PesoMenor As Decimal, PesoMaior As Decimal, PesoReal As Decimal, Conta As String) As String
         Return CStr(If(Escalar("SELECT Conta FROM UPS_Contas_Conversao WHERE COALESCE(PaisOrigem, @PaisOrigem) = @PaisOrigem AND " &
                                "COALESCE(PaisDestino, @PaisDestino) = @PaisDestino AND COALESCE(Servico, @Servico) = @Servico AND " &
-                               "@PesoMenor >= COALESCE(PesoMinimo, 0) AND (PesoMaximo IS NULL OR @PesoMenor < PesoMaximo) LIMIT 1",
+                               "@PesoMenor >= COALESCE(PesoMinimo, 0) AND (PesoMaximo IS NULL OR @PesoMenor < PesoMaximo) ORDER BY rowid LIMIT 1",
                                "PaisOrigem", PaisOrigem, "PaisDestino", PaisDestino, "Servico", Servico, "PesoMenor", PesoMenor), Conta))
     End Function
 

@@ -21,21 +21,17 @@ Public Class dalUtilizadores
                  "Utilizador", Utilizador, "Operacao", Operacao, "Operador", Operador, "Data", Now)
     End Sub
 
-    ''' <summary>Writes the user's pickup days, permissions and third-party accounts (replacing any).</summary>
+    ''' <summary>Replaces the user's pickup days, permissions and third-party accounts with those of the record (a list left Nothing is kept).</summary>
     Private Shared Sub GravarListas(umUtilizador As clsUtilizadores)
-        For Each nome In {"Utilizadores_DiasRecolha", "Utilizadores_Permissoes", "Utilizadores_ContasTerceiros"}
-            Executar("DELETE FROM " & nome & " WHERE Utilizador = @Username", umUtilizador)
-        Next
-        For Each d In If(umUtilizador.DiasRecolha, New List(Of DiaRecolha))
-            Executar("INSERT INTO Utilizadores_DiasRecolha (Utilizador, Dia, DataInicial, DataFinal, DataInicial2, DataFinal2) " &
-                     "VALUES (@Username, @Dia, @DataInicial, @DataFinal, @DataInicial2, @DataFinal2)", "Username", umUtilizador.Username, d)
-        Next
-        For Each p In If(umUtilizador.Permissoes, New List(Of PermissaoSistema))
-            Executar("INSERT INTO Utilizadores_Permissoes (Utilizador, Permissao) VALUES (@Username, @Permissao)", "Username", umUtilizador.Username, p)
-        Next
-        For Each c In If(umUtilizador.ContasTerceiros, New List(Of clsContaTerceiros))
-            Executar("INSERT INTO Utilizadores_ContasTerceiros (Utilizador, Conta, CodigoPostal, Pais) VALUES (@Username, @Conta, @CodigoPostal, @Pais)",
-                     "Username", umUtilizador.Username, c)
+        Dim listas = {("Utilizadores_DiasRecolha", "Dia, DataInicial, DataFinal, DataInicial2, DataFinal2", CType(umUtilizador.DiasRecolha, IEnumerable)),
+                      ("Utilizadores_Permissoes", "Permissao", CType(umUtilizador.Permissoes, IEnumerable)),
+                      ("Utilizadores_ContasTerceiros", "Conta, CodigoPostal, Pais", CType(umUtilizador.ContasTerceiros, IEnumerable))}
+        For Each l In listas.Where(Function(x) x.Item3 IsNot Nothing)
+            Executar("DELETE FROM " & l.Item1 & " WHERE Utilizador = @Username", umUtilizador)
+            For Each item In l.Item3
+                Executar("INSERT INTO " & l.Item1 & " (Utilizador, " & l.Item2 & ") VALUES (@Username, @" & l.Item2.Replace(", ", ", @") & ")",
+                         "Username", umUtilizador.Username, item)
+            Next
         Next
     End Sub
 
@@ -200,7 +196,7 @@ Public Class dalUtilizadores
         If umUtilizador IsNot Nothing Then
             umUtilizador.TermosEAlertas = ListaDe(Of UtilizadorTermoEAlerta)("SELECT a.Cliente, u.Nome, a.Versao, t.Tipo, t.Texto, a.Confirmado, a.Data " &
                 "FROM TermosEAlertas_Aceites a JOIN TermosEAlertas t ON t.Versao = a.Versao JOIN Utilizadores u ON u.Username = a.Cliente " &
-                "WHERE a.Cliente = @Codigo ORDER BY a.Data", "Codigo", Codigo)
+                "WHERE a.Cliente = @Codigo ORDER BY a.Data, a.rowid", "Codigo", Codigo)
         End If
         Return umUtilizador
     End Function

@@ -47,9 +47,9 @@ Partial Public Class bllCartas_Porte
             ' case-sensitively here.
             If umaCarta_Porte.PaisRemetente = "PT" AndAlso umaCarta_Porte.PaisDestinatario = "PT" Then
                 Dim GrandesSuperficies = {"ALDI ", "ARCOL ", "AUCHAN", "BOM DIA", "CENTRO DISTRIB", "CODELPOR", "CONFORAMA", "CONTINENTE", "CNT", "DEBORLA", "DIA PORTUGAL", "LECLERC", "EL CORTE", "ENTREPOSTO", "EPIBRICO", "ESPAÇO CASA", "FNAC", "GISLOTICA", "HIPERMERCADO", "IKEA", "INTERMARCH", "JUMBO", "LEROY ", "LIDL", "MEDIA MARKET", "MEDIRM", "MERCADONA", "MODELO", "MODIS", "PAO DE ACUCAR", "PÃO DE AÇUCAR", "PÃO DE AÇÚCAR", "PINGO DOCE", "PORTUGALIA", "DIO POPULAR", "RECHEIO CASH", "SPORT ZONE", "WORTEN", "WRT"}
-                For Each GrandeSuperficie In GrandesSuperficies
-                    Console.Write(GrandeSuperficie)
-                    Dim testFiltro As String = "*" & GrandeSuperficie & "*"
+                For Each Superficie In GrandesSuperficies
+                    Console.Write(Superficie)
+                    Dim testFiltro As String = "*" & Superficie & "*"
                     ' This is true when Morada1, Morada2 or Para contains the name, or when
                     ' NomeDestinatario does. Names with a trailing space, like "ALDI ", only match
                     ' when a space follows them in the text.
@@ -394,9 +394,9 @@ Partial Public Class bllCartas_Porte
                 ' It also has no Exit For, but the flag never goes back to 0.
                 If umUtilizador.ConverterNacional Then
                     Dim GrandesSuperficies = {"ALDI ", "ARCOL ", "AUCHAN", "BOM DIA", "CENTRO DISTRIB", "CODELPOR", "CONFORAMA", "CONTINENTE", "CNT", "DEBORLA", "DIA PORTUGAL", "LECLERC", "EL CORTE", "ENTREPOSTO", "EPIBRICO", "ESPAÇO CASA", "FNAC", "GISLOTICA", "HIPERMERCADO", "IKEA", "INTERMARCH", "JUMBO", "LEROY ", "LIDL", "MEDIA MARKET", "MEDIRM", "MERCADONA", "MODELO", "MODIS", "PAO DE ACUCAR", "PÃO DE AÇUCAR", "PÃO DE AÇÚCAR", "PINGO DOCE", "PORTUGALIA", "DIO POPULAR", "RECHEIO CASH", "SPORT ZONE", "WORTEN", "WRT"}
-                    For Each GrandeSuperficie In GrandesSuperficies
-                        Console.Write(GrandeSuperficie)
-                        Dim testFiltro As String = "*" & GrandeSuperficie & "*"
+                    For Each Superficie In GrandesSuperficies
+                        Console.Write(Superficie)
+                        Dim testFiltro As String = "*" & Superficie & "*"
                         If Not (Not umaCarta_Porte.Morada1Destinatario.ToUpper Like testFiltro _
                         AndAlso Not umaCarta_Porte.Morada2Destinatario.ToUpper Like testFiltro _
                         AndAlso Not umaCarta_Porte.Para.ToUpper Like testFiltro) _

@@ -91,7 +91,7 @@ Public Class ReferenciaTests
 
         pagina = bllJQLista.Lista("Zonas", "Zona", 2, 3, "", True, "", "", "")
         Assert.Equal({4, 2, 2}, {pagina.TotalRegistos, pagina.TotalPaginas, pagina.Pagina})
-        Assert.Equal("Z4", pagina.Linhas.Rows(0)("Zona"))
+        Assert.Equal("Z4", CStr(pagina.Linhas.Rows(0)("Zona")))
 
         Assert.Throws(Of ArgumentException)(Function() bllJQLista.Lista("Zonas; DROP TABLE Zonas", "Zona", 1, 10, "", True, "", "", ""))
         Assert.Throws(Of ArgumentException)(Function() bllJQLista.Lista("Zonas", "Zona", 1, 10, "Zona--", True, "", "", ""))
@@ -172,9 +172,12 @@ Public Class ReferenciaTests
 
     <Fact>
     Public Sub R9_MaintainInternalPostcodes()
-        For Each f In GetType(bllCodigos_Postais).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Where(Function(c) c.FieldType Is GetType(List(Of CodigoPostalInterno)))
-            f.SetValue(Nothing, Nothing)
-        Next
+        Dim LimparCaches = Sub()
+                               For Each f In GetType(bllCodigos_Postais).GetFields(Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Where(Function(c) c.FieldType Is GetType(List(Of CodigoPostalInterno)))
+                                   f.SetValue(Nothing, Nothing)
+                               Next
+                           End Sub
+        LimparCaches()
         Dim cp = Function(prefixo As String, filial As String, rotaES As Boolean, sede As Boolean, ativo As Boolean) New CodigoPostalInterno With {
             .Prefixo = prefixo, .Sufixo = "001", .Filial = filial, .RotaES = rotaES, .GeralSede = sede, .Ativo = ativo}
         bllCodigos_Postais.GravarInternos(New List(Of CodigoPostalInterno) From {cp("1000", "sede", False, True, True), cp("4000", "vdc", True, False, True), cp("8000", "sede", False, False, False)})
@@ -193,6 +196,7 @@ Public Class ReferenciaTests
         bllCodigos_Postais.GravarInternos(New List(Of CodigoPostalInterno) From {cp("2000", "sede", False, False, True)})
         Assert.Equal("2000", Prefixos(bllCodigos_Postais.ListaInternosCach()))
         Assert.Equal("2000", Prefixos(bllCodigos_Postais.ListaInternosSemRotaESCach()))
+        LimparCaches()
     End Sub
 
     <Fact>
@@ -297,6 +301,82 @@ Public Class ReferenciaTests
 
         bllEstados.Eliminar("FAT")
         Assert.Null(bllEstados.Ficha("FAT"))
+    End Sub
+
+    ''' <summary>Stores waybill A1 of client C1 (service EXP, two packages) through bllCartas_Porte.Inserir.</summary>
+    Private Function NovaCarta() As clsCartas_Porte
+        bllSeries.Inserir(New clsSeries With {.Serie = "A", .Descricao = "Cartas de porte"})
+        bllCodigos_Postais.Inserir(New clsCodigos_Postais With {.Pais = "PT", .Codigo_Postal = "1000-001", .Localidade = "Lisboa"})
+        bllUtilizadores.Inserir(New clsUtilizadores With {.Username = "C1", .Nome = "Cliente Um", .Filial = "LIS", .Particular = False})
+        bllServicos.Inserir(New clsServicos With {.Servico = "EXP", .Empresa = "TRANS", .ServicoInterno = "EXP", .Ativo = True, .N_Volumes_MAX = 5,
+            .Peso_Max = 30, .Volumetria_MAX = 1, .Largura_MAX = 2, .Comprimento_MAX = 2, .Altura_MAX = 2, .Peso_Max_CP = 100, .Volumetria_Max_CP = 2})
+        bllServicos.GravarServicoZona(New ServicoZona With {.Servico = "EXP", .Zona = "PT", .Tipo = "Nacional",
+            .Paises = New List(Of ServicoZonaPais) From {New ServicoZonaPais With {.Pais = "PT"}}})
+        bllServicos.gravarServicoClientePesosECustosAdicionaisPrecos(New ClienteServicoPrecos With {.Cliente = "C1", .Servico = "EXP"}, "op")
+        Dim umaCarta As New clsCartas_Porte With {.Cliente = "C1", .Utilizador = "C1", .Servico = "EXP", .Tipo_Pacote = "CX",
+            .NomeRemetente = "Loja", .Morada1Remetente = "Rua 1", .CodigoPostalRemetente = "1000-001", .CidadeRemetente = "Lisboa", .PaisRemetente = "PT",
+            .TelefoneRemetente = "210000000", .NomeDestinatario = "Ana", .Morada1Destinatario = "Rua 2", .CodigoPostalDestinatario = "1000-001",
+            .CidadeDestinatario = "Lisboa", .PaisDestinatario = "PT", .TelefoneDestinatario = "210000001"}
+        For i = 1 To 2
+            umaCarta.Pacotes.Add(New clsCP_Pacotes With {.Descricao = "Livros", .Peso = 2, .Altura = 0.5D, .Largura = 0.4D, .Comprimento = 0.3D})
+        Next
+        bllCartas_Porte.Inserir(umaCarta)
+        Return umaCarta
+    End Function
+
+    <Fact>
+    Public Sub R15_RecordAndReadAWaybillsStatusHistory()
+        Dim carta = NovaCarta()
+        Dim dia = New Date(2024, 5, 10, 9, 0, 0)
+        bllCP_Estados.Inserir(New clsCP_Estados With {.Carta_Porte = 1, .Serie = "A", .Estado = "REC", .Data = dia, .Operador = "op", .Validacao = "X1"})
+        bllCP_Estados.Inserir(New clsCP_Estados With {.Carta_Porte = 1, .Serie = "A", .Estado = "ENT", .Data = dia.AddHours(5), .Operador = "op"})
+        Dim antes = bllCP_Estados.Lista(1, "A").Count
+        Dim ent = bllCP_Estados.Ficha(1, "A", "ENT", dia.AddHours(5))
+        ent.Observacoes = "Entregue à vizinha"
+        bllCP_Estados.Alterar(ent)
+        Assert.Equal("Entregue à vizinha", bllCP_Estados.Ficha(1, "A", "ENT", dia.AddHours(5)).Observacoes)
+
+        Assert.Equal(antes, bllCP_Estados.Tracking(1, "A", "X1").Count)
+        Assert.Empty(bllCP_Estados.Tracking(1, "A", "errada"))
+        Assert.Equal(antes, bllCP_Estados.Tracking(carta.CartaPorte, "C1").Count)
+        Assert.Empty(bllCP_Estados.Tracking(carta.CartaPorte, "C2"))
+        Assert.Equal(antes, bllCP_Estados.Ver_Estados_ID(carta.ID).Rows.Count)
+
+        bllCP_Estados.Eliminar(1, "A", "REC", dia, "op")
+        Assert.Null(bllCP_Estados.Ficha(1, "A", "REC", dia))
+        Assert.Equal(antes - 1, bllCP_Estados.Lista(1, "A").Count)
+        Assert.Single(Logs.getOperadorLogs("op", Now.AddMinutes(-1), Now.AddMinutes(1)))
+    End Sub
+
+    <Fact>
+    Public Sub R16_QueueStatusNotifications()
+        NovaCarta()
+        bllCP_Estados.Inserir(New clsCP_Estados With {.Carta_Porte = 1, .Serie = "A", .Estado = "ENT", .Data = Now, .Operador = "op"})
+        Dim porNotificar = bllCP_Estados.ListaPorNotificar("C1")
+        Assert.Contains("ENT", porNotificar.Select(Function(n) n.Estado))
+        Assert.Empty(bllCP_Estados.ListaPorNotificar("C2"))
+
+        bllCP_Estados.RegistarNotificacao(New List(Of Long) From {porNotificar(0).ID})
+        Assert.Equal(porNotificar.Count - 1, bllCP_Estados.ListaPorNotificar("C1").Count)
+        bllCP_Estados.RegistarNotificacao(porNotificar.Select(Function(n) n.ID).ToList())
+        bllCP_Estados.RegistarNotificacao(New List(Of Long))
+        Assert.Empty(bllCP_Estados.ListaPorNotificar("C1"))
+    End Sub
+
+    <Fact>
+    Public Sub R30_EditOrReadAWaybillsPackages()
+        NovaCarta()
+        Assert.Equal(New Short() {1, 2}, bllCP_Pacotes.Lista(1, "A").Select(Function(p) p.Id_Pacote).ToArray())
+        Dim pacote = bllCP_Pacotes.Ficha(1, "A", 2)
+        pacote.Peso = 3.5D
+        pacote.Descricao = "Discos"
+        bllCP_Pacotes.Alterar(pacote)
+        Assert.Equal({3.5D, 2D}, {bllCP_Pacotes.Ficha(1, "A", 2).Peso, bllCP_Pacotes.Ficha(1, "A", 1).Peso})
+
+        bllCP_Pacotes.Eliminar(1, "A", 1)
+        Assert.Null(bllCP_Pacotes.Ficha(1, "A", 1))
+        Assert.Equal("Discos", bllCP_Pacotes.Lista(1, "A").Single().Descricao)
+        Assert.Empty(bllCP_Pacotes.Lista(2, "A"))
     End Sub
 
     <Fact>
@@ -416,7 +496,7 @@ Public Class ReferenciaTests
         bllTipo_Servico.Inserir(New clsTipo_Servico With {.Tipo = "I"c, .Descricao = "Internacional"})
         bllTipo_Servico.Alterar(New clsTipo_Servico With {.Tipo = "N"c, .Descricao = "Continente"})
         Assert.Equal({"I"c, "N"c}, bllTipo_Servico.Lista().Select(Function(t) t.Tipo).ToArray())
-        Assert.Equal("Continente", bllTipo_Servico.Lista_2().Rows(1)("Descricao"))
+        Assert.Equal("Continente", CStr(bllTipo_Servico.Lista_2().Rows(1)("Descricao")))
         bllTipo_Servico.Eliminar("I"c)
         Assert.Null(bllTipo_Servico.Ficha("I"c))
         Assert.Equal("Continente", bllTipo_Servico.Ficha("N"c).Descricao)
@@ -428,7 +508,7 @@ Public Class ReferenciaTests
         bllTipos_Pacote.Inserir(New clsTipos_Pacote With {.Pacote = "CX", .Descricao = "Caixa"})
         bllTipos_Pacote.Alterar(New clsTipos_Pacote With {.Pacote = "CX", .Descricao = "Caixa grande"})
         Assert.Equal({"CX", "ENV"}, bllTipos_Pacote.Lista().Select(Function(t) t.Pacote).ToArray())
-        Assert.Equal("Caixa grande", bllTipos_Pacote.Lista_2().Rows(0)("Descricao"))
+        Assert.Equal("Caixa grande", CStr(bllTipos_Pacote.Lista_2().Rows(0)("Descricao")))
         bllTipos_Pacote.Eliminar("ENV")
         Assert.Null(bllTipos_Pacote.Ficha("ENV"))
         Assert.Equal("Caixa grande", bllTipos_Pacote.Ficha("CX").Descricao)

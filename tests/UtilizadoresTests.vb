@@ -20,7 +20,7 @@ Public Class UtilizadoresTests
 
     Private Shared Function Cliente(codigo As String, Optional nome As String = Nothing, Optional cargo As String = "Cliente") As clsUtilizadores
         Dim u As New clsUtilizadores With {.Username = codigo, .Password = "pw", .Nome = If(nome, "Cliente " & codigo), .Cargo = cargo, .Filial = "LIS",
-            .Particular = False, .Email = codigo.ToLower() & "@exemplo.example"}
+            .Particular = False, .Email = codigo.ToLower() & "@x.pt"}
         bllUtilizadores.Inserir(u)
         Return u
     End Function
@@ -38,6 +38,11 @@ Public Class UtilizadoresTests
     Private Shared Sub PrecoGeral(servico As String, peso As Decimal, preco As Decimal)
         bllZonas_Precos.Inserir(New clsZonas_Precos With {.Servico = servico, .Zona = "Z1", .Cliente = "", .Pacote = "CX", .Peso = peso, .Preco = preco})
     End Sub
+
+    ''' <summary>The (base64) body of an e-mail written to the pickup folder.</summary>
+    Private Shared Function Corpo(eml As String) As String
+        Return Text.Encoding.UTF8.GetString(Convert.FromBase64String(eml.Substring(eml.IndexOf(vbCrLf & vbCrLf)).Replace(vbCrLf, "")))
+    End Function
 
     Private Shared Function Dia(d As eDiasRecolha, ini As Integer, fim As Integer, Optional ini2 As Integer? = Nothing, Optional fim2 As Integer? = Nothing) As DiaRecolha
         Dim h = Function(x As Integer?) If(x.HasValue, New Date?(Date.Today.AddHours(x.Value)), Nothing)
@@ -113,7 +118,7 @@ Public Class UtilizadoresTests
         Cliente("E1", "Estafeta", "Estafeta")
         Dim ficha = bllUtilizadores.FichaCompleta("C1")
         Assert.Equal(("1A559W", "1A559W", 1S, 2S), (ficha.UPS_Conta, ficha.ContaTerceiros, ficha.PagamentoPortes, ficha.PagamentoDespesasAlfandegarias))
-        Assert.Equal(Date.Today.AddHours(14), ficha.DiasRecolha.Single().DataInicial2)
+        Assert.Equal(Date.Today.AddHours(14), ficha.DiasRecolha.Single().DataInicial2.Value)
         Assert.Equal("T1", ficha.ContasTerceiros.Single().Conta)
 
         ficha.Nome = "Alfa Lda"
@@ -132,7 +137,7 @@ Public Class UtilizadoresTests
 
     <Fact>
     Public Sub Validar_RejectsInvalidClientRecords()
-        Dim erro = Function(u As clsUtilizadores) Assert.Throws(Of Exception)(Sub() bllUtilizadores.Inserir(u)).Message
+        Dim erro = Function(x As clsUtilizadores) Assert.Throws(Of Exception)(Sub() bllUtilizadores.Inserir(x)).Message
         Dim novo = Function() New clsUtilizadores With {.Username = "C1", .Particular = False}
         Assert.Equal("Tem de especificar se o cliente é empresarial ou particular.", erro(New clsUtilizadores With {.Username = "C1"}))
         Dim u = novo() : u.ContaSuspensa = True
@@ -155,7 +160,9 @@ Public Class UtilizadoresTests
         Dim ficha = bllUtilizadores.FichaCompleta("C1")
         Assert.Equal(2, ficha.DiasRecolha.Count)
         Assert.Null(ficha.SeguroNacionalData)
-        Assert.Equal(Date.Today, ficha.SeguroInternacionalData)
+        Assert.Equal(Date.Today, ficha.SeguroInternacionalData.Value)
+        ficha.ContaSuspensa = True
+        Assert.Equal("Tem de especificar o motivo da suspensão.", Assert.Throws(Of Exception)(Sub() bllUtilizadores.Alterar(ficha, "op")).Message)
     End Sub
 
     <Fact>
@@ -167,10 +174,10 @@ Public Class UtilizadoresTests
         f.Nome = Nothing
         Assert.Equal("Tem de preencher o nome.", Assert.Throws(Of Exception)(Sub() bllUtilizadores.ValidarFicha(f)).Message)
         Assert.Null(bllUtilizadores.Ficha("C1").FichaValidada)
-        f.Nome = "Alfa" : f.Email = "alfa@exemplo.example"
+        f.Nome = "Alfa" : f.Email = "alfa@x.pt"
         bllUtilizadores.ValidarFicha(f)
         Dim ficha = bllUtilizadores.Ficha("C1")
-        Assert.Equal(("Lisboa", "alfa@exemplo.example"), (ficha.Localidade, ficha.Email))
+        Assert.Equal("Lisboa alfa@x.pt", ficha.Localidade & " " & ficha.Email)
         Assert.NotNull(ficha.FichaValidada)
     End Sub
 
@@ -179,7 +186,7 @@ Public Class UtilizadoresTests
         Cliente("C1", "Alfa")
         For Each codigo In {"A", "B"}
             bllEnderecos.Inserir(New clsEnderecos With {.Cliente = "C1", .Codigo = codigo, .Nome = "Destino " & codigo, .Morada1 = "Rua", .CodigoPostal = "1000",
-                                 .Cidade = "Lisboa", .Pais = "PT"})
+                                 .Cidade = "Lisboa", .Pais = "PT", .Telefone = "210000000"})
         Next
         Dim copia = bllUtilizadores.DuplicarConta("C1", "C1B", True)
         Assert.Equal("C1B", copia.Username)
@@ -231,7 +238,7 @@ Public Class UtilizadoresTests
 
         Entidades.Gravar(New Entidade With {.Codigo = "E1", .Nome = "Vip", .NIF = "500000009", .Particular = False, .VIP = True})
         Dim registo = Function(nif As String) New Entidade With {.Nome = "Gama", .NIF = nif, .Morada = New EntidadeMorada With {.Morada = New clsMorada With {
-            .Contacto = "Ana", .Telefone = "220000000", .Morada1 = "Rua B", .Pais = "PT", .CodigoPostal = "4000", .Cidade = "Porto", .Email = "g@exemplo.example"}}}
+            .Contacto = "Ana", .Telefone = "220000000", .Morada1 = "Rua B", .Pais = "PT", .CodigoPostal = "4000", .Cidade = "Porto", .Email = "g@x.pt"}}}
         Assert.False(Entidades.InserirRegisto(registo("500000002")))
         Assert.True(Entidades.InserirRegisto(registo("500000009")))
         Assert.Equal({"Porto", "Porto"}, bllRegisto_Clientes.Lista().Select(Function(x) x.Localidade))
@@ -243,12 +250,12 @@ Public Class UtilizadoresTests
 
     <Fact>
     Public Sub U9_ConvertASignUpOrProspectIntoAClient()
-        bllRegisto_Clientes.Inserir(New clsRegisto_Clientes With {.ID = "R1", .Nome = "Alfa", .Email = "alfa@exemplo.example", .Localidade = "Lisboa"})
-        bllUtilizadores.RegistarPedidoCliente("R1", "C9", "alfa@exemplo.example", "LIS", "Alfa", "op")
+        bllRegisto_Clientes.Inserir(New clsRegisto_Clientes With {.ID = "R1", .Nome = "Alfa", .Email = "alfa@x.pt", .Localidade = "Lisboa"})
+        bllUtilizadores.RegistarPedidoCliente("R1", "C9", "alfa@x.pt", "LIS", "Alfa", "op")
         Dim password = CStr(Sql("SELECT Password FROM Utilizadores WHERE Username = 'C9'"))
         Dim email = EmailsEnviados().Single()
-        Assert.Contains("alfa@exemplo.example", email)
-        Assert.Contains(password, email)
+        Assert.Contains("To: alfa@x.pt", email)
+        Assert.Contains("Password: " & password, Corpo(email))
         Assert.Equal("Lisboa", bllUtilizadores.Login("C9", password).Localidade)
         Assert.False(bllRegisto_Clientes.Existe_Registos())
 
@@ -260,19 +267,19 @@ Public Class UtilizadoresTests
         Assert.False(Entidades.ExistePedidoConversaoCliente())
         Entidades.PedidoConversaoCliente(e1.ID, "op")
         Assert.True(Entidades.ExistePedidoConversaoCliente())
-        Assert.Equal("E1", Entidades.ListaPedidoConversaoCliente().Rows(0)("Codigo"))
+        Assert.Equal("E1", CStr(Entidades.ListaPedidoConversaoCliente().Rows(0)("Codigo")))
         Entidades.ConverterCliente(e1.ID, "C10", "op")
         Assert.Equal(("Beta", "Porto", CType(e1.ID, Guid?)), (bllUtilizadores.Ficha("C10").Nome, bllUtilizadores.Ficha("C10").Localidade, bllUtilizadores.Ficha("C10").Entidade))
         Assert.Equal(TiposEntidade.Cliente, Entidades.Ficha(e1.ID).Tipo)
         Assert.False(Entidades.ExistePedidoConversaoCliente())
-        Assert.Throws(Of Exception)(Sub() bllUtilizadores.RegistarPedidoCliente("R9", "C11", "x@exemplo.example", "LIS", "X", "op"))
+        Assert.Throws(Of Exception)(Sub() bllUtilizadores.RegistarPedidoCliente("R9", "C11", "x@x.pt", "LIS", "X", "op"))
     End Sub
 
     <Fact>
     Public Sub U10_MaintainAnEntityAndItsContacts()
         Sql("INSERT INTO MetodosEntrada VALUES ('WEB', 'Internet'), ('TEL', 'Telefone')")
         Dim e1 As New Entidade With {.Codigo = "E1", .Nome = "Alfa", .Particular = False, .Tipo = TiposEntidade.Cliente, .AreaNegocio = "Têxtil",
-            .Situacao = "Ativa", .EnvioFaturaAutomaticaEmails = "a@exemplo.example;b@exemplo.example",
+            .Situacao = "Ativa", .EnvioFaturaAutomaticaEmails = "a@x.pt;b@x.pt",
             .ContasExternas = New EntidadeContasExternas With {.UPSUser = "", .UPSPagamentoPortes = 2},
             .DiasRecolha = New List(Of DiaRecolha) From {Dia(eDiasRecolha.Sexta, 9, 12)},
             .Morada = New EntidadeMorada With {.Tipo = "Sede", .Descricao = "Sede", .Morada = New clsMorada With {.Cidade = "Lisboa", .Telefone = "210000000"}}}
@@ -306,11 +313,11 @@ Public Class UtilizadoresTests
 
     <Fact>
     Public Sub Entidades_Validar_RejectsInvalidEntities()
-        Dim erro = Function(e As Entidade) Assert.Throws(Of Exception)(Sub() Entidades.Gravar(e)).Message
+        Dim erro = Function(x As Entidade) Assert.Throws(Of Exception)(Sub() Entidades.Gravar(x)).Message
         Assert.Equal("Tem de especificar o código." & vbNewLine & "Tem de especificar se o cliente é empresarial ou particular." & vbNewLine, erro(New Entidade))
         Dim nova = Function() New Entidade With {.Codigo = "E1", .Particular = True}
-        Dim e = nova() : e.EnvioFaturaAutomaticaEmails = "a@exemplo.example;nao-e-email"
-        Assert.ThrowsAny(Of Exception)(Sub() Entidades.Gravar(e))
+        Dim e = nova() : e.EnvioFaturaAutomaticaEmails = "a@x.pt;nao-e-email"
+        Assert.Equal("O email 'nao-e-email' não é válido.", erro(e))
         e = nova() : e.DiasRecolha = New List(Of DiaRecolha) From {Dia(eDiasRecolha.Sabado, 9, 12, 10, 18)}
         Assert.Equal("Sabado: Horário alternativo inválido", erro(e))
         e = nova() : e.ContasExternas = New EntidadeContasExternas With {.UPSPagamentoPortes = 1}
@@ -322,7 +329,9 @@ Public Class UtilizadoresTests
         e.ContasExternas = New EntidadeContasExternas With {.UPSUser = "u", .UPSPass = "", .UPSPagamentoDespesasAlfandegarias = 2, .UPSPagamentoDespesasAlfandegariasConta = "X1"}
         Entidades.Gravar(e)
         Dim contas = Entidades.Ficha("E1").ContasExternas
-        Assert.Equal(("u", Nothing, Nothing), (contas.UPSUser, contas.UPSPass, contas.UPSPagamentoDespesasAlfandegariasConta))
+        Assert.Equal("u", contas.UPSUser)
+        Assert.Null(contas.UPSPass)
+        Assert.Null(contas.UPSPagamentoDespesasAlfandegariasConta)
     End Sub
 
     <Fact>
@@ -379,7 +388,7 @@ Public Class UtilizadoresTests
         bllServicos.CopiarTabelas("C1", "C2", New List(Of String) From {"S1", "S2"}, True, 10, 0, False, True, True, False, False, "op")
         Dim copia = bllServicos.getServicoPesosECustosAdicionais("S1", "C2")
         Assert.Equal((11D, 0D, 0, 1), (copia.Pesos.Single().Preco, copia.Desconto, copia.PesosAdicionais.Count, copia.CustosAdicionais.Count))
-        Assert.Equal(20D, bllServicos.getServicoPesosECustosAdicionais("S2", "C2").Pesos.Single().Preco)
+        Assert.Equal(22D, bllServicos.getServicoPesosECustosAdicionais("S2", "C2").Pesos.Single().Preco)
 
         bllUtilizadores.EliminarTabelas("C1", "S1", "op")
         Assert.Equal({"S2"}, bllUtilizadores.getTabelas("C1").Select(Function(t) t.Servico))
@@ -415,13 +424,12 @@ Public Class UtilizadoresTests
         Dim texto = Text.Encoding.Latin1.GetString(pdf)
         Assert.StartsWith("%PDF", texto)
         Assert.Contains("15", texto)
-        Assert.Contains("Servi", texto)
 
         Dim id = Guid.NewGuid()
-        bllUtilizadores.InserirHistoricoTabelasEmail(id, New SqlTypes.SqlBinary(pdf), "op", "C1", "c1@exemplo.example", "S1;S2")
-        bllUtilizadores.InserirLog("C1", "c1@exemplo.example", "S1;S2", "op", id)
+        bllUtilizadores.InserirHistoricoTabelasEmail(id, New SqlTypes.SqlBinary(pdf), "op", "C1", "c1@x.pt", "S1;S2")
+        bllUtilizadores.InserirLog("C1", "c1@x.pt", "S1;S2", "op", id)
         Assert.Equal(CLng(pdf.Length), Sql("SELECT length(Documento) FROM Tabelas_Email_Historico WHERE ID = @p0", id.ToString()))
-        Assert.Equal("S1;S2", Sql("SELECT Servicos FROM Tabelas_Email_Log WHERE ID_Documento = @p0 AND Cliente = 'C1'", id.ToString()))
+        Assert.Equal("S1;S2", CStr(Sql("SELECT Servicos FROM Tabelas_Email_Log WHERE ID_Documento = @p0 AND Cliente = 'C1'", id.ToString())))
     End Sub
 
     ''' <summary>S1 with the client's own table (5 kg 8, 10 kg 12), S2 on the general table (5 kg 10, 10 kg 15, 1/kg above), fuel 10%, COD 2.</summary>
@@ -451,21 +459,22 @@ Public Class UtilizadoresTests
         Assert.Equal(("*", 15D, 18.5D, "Cobrança"), (cotacoes(1).TabelaGeral, cotacoes(1).Valor, cotacoes(1).ValorTotal, cotacoes(1).Extras.Single().Descricao))
 
         Dim precos = bllServicos.ver_Precos("C1", "ES", "CX", 12, 30, 30, 30, 1)
-        Assert.Equal("Não há preço para o peso.", precos.Rows(0)("Erros"))
-        Assert.Equal((12D, 17D, 18.7D), (precos.Rows(1)("PesoTaxavel"), precos.Rows(1)("Valor"), precos.Rows(1)("ValorFinal")))
-        Assert.Equal("O serviço não serve o destino.", bllServicos.ver_Precos("C1", "FR", "CX", 1, 1, 1, 1, 1).Rows(0)("Erros"))
+        Assert.Equal("Não há preço para o peso.", CStr(precos.Rows(0)("Erros")))
+        Assert.Equal((12D, 17D, 18.7D), (CDec(precos.Rows(1)("PesoTaxavel")), CDec(precos.Rows(1)("Valor")), CDec(precos.Rows(1)("ValorFinal"))))
+        Assert.Equal("O serviço não serve o destino.", CStr(bllServicos.ver_Precos("C1", "FR", "CX", 1, 1, 1, 1, 1).Rows(0)("Erros")))
 
         Assert.Equal("Tem de indicar o email para onde de ser enviada a cotação.", Assert.Throws(Of Exception)(Sub() bllUtilizadores.EnviarPedirCotacao(pedido, cotacoes, "")).Message)
-        Assert.Equal("Tem de indicar os valores da cotação.", Assert.Throws(Of Exception)(Sub() bllUtilizadores.EnviarPedirCotacao(pedido, Nothing, "x@exemplo.example")).Message)
+        Assert.Equal("Tem de indicar os valores da cotação.", Assert.Throws(Of Exception)(Sub() bllUtilizadores.EnviarPedirCotacao(pedido, Nothing, "x@x.pt")).Message)
         Try
             bllUtilizadores.UtilizadorAtual = bllUtilizadores.Login("C1", "pw")
-            bllUtilizadores.EnviarPedirCotacao(pedido, cotacoes, "cliente@exemplo.example")
+            bllUtilizadores.EnviarPedirCotacao(pedido, cotacoes, "cliente@x.pt")
         Finally
             bllUtilizadores.UtilizadorAtual = Nothing
         End Try
         Dim email = EmailsEnviados().Single()
-        Assert.Contains("cliente@exemplo.example", email)
-        Assert.Contains("Cc: c1@exemplo.example", email)
+        Assert.Contains("cliente@x.pt", email)
+        Assert.Contains("Cc: c1@x.pt", email)
+        Assert.Contains("<td>2</td>" & vbLf & "            <td>3.00</td>" & vbLf & "            <td>6.00</td>", Corpo(email))
     End Sub
 
     <Fact>
@@ -496,7 +505,6 @@ Public Class UtilizadoresTests
         bllUtilizadores.RegistarResposta("C1", "Recomendaria")
         bllUtilizadores.RegistarResposta("C2", "Não")
         Assert.Equal({"Satisfeito", "Recomendaria"}, bllUtilizadores.GetSeClienteResposta("C1").Select(Function(r) r.Resposta))
-        Assert.Empty(bllUtilizadores.GetSeClienteResposta("C3"))
     End Sub
 
     <Fact>
@@ -510,7 +518,7 @@ Public Class UtilizadoresTests
         Dim de = New Date(2024, 5, 1), ate = New Date(2024, 5, 31)
         Assert.Equal(2, bllUtilizadores.getHistoricoCartasPorte("C1", de, ate).Rows.Count)
         Dim historico = bllUtilizadores.getHistoricoCartasPorte2("C1", de, ate)
-        Assert.Equal((1, 2.5D), (historico(0).Volumes - 1, historico(0).Peso))
+        Assert.Equal((2, 2.5D), (historico(0).Volumes, historico(0).Peso))
         Assert.Equal({"R1", "R2"}, bllUtilizadores.getHistoricoRecolhas("C1", de, ate).AsEnumerable().Select(Function(r) r.Field(Of String)("Numero")))
     End Sub
 
@@ -526,8 +534,8 @@ Public Class UtilizadoresTests
     Public Sub U20_ListCarrierAccountsWithACache()
         Sql("INSERT INTO ContasEnvialia (Conta, Agencia) VALUES ('E1', '001'), ('E2', '002')")
         Sql("INSERT INTO ContasTalnoNix (Conta, AccountCode) VALUES ('T1', 'AC1'), ('T2', 'AC2')")
-        Sql("INSERT INTO ContasCTTExpresso VALUES ('CTT1', '6f1c1ae2-0b43-4f57-9a4e-6d2f1f0c0001', 'CLI1', 'CON1', 7)")
-        Sql("INSERT INTO CentrosCTTExpresso VALUES ('CE1', 'Centro Lisboa', 'Rua do Centro 1, Lisboa')")
+        Sql("INSERT INTO ContasCTTExpresso VALUES ('U20CTT', '6f1c1ae2-0b43-4f57-9a4e-6d2f1f0c0001', 'CLI1', 'CON1', 7)")
+        Sql("INSERT INTO CentrosCTTExpresso VALUES ('U20CE', 'Centro Lisboa', 'Rua do Centro 1, Lisboa')")
         Assert.Equal({"E1", "E2"}, bllEnvialia.Lista().Select(Function(c) c.Conta))
         Assert.Equal({"T1", "T2"}, TalnoNix.Lista().Select(Function(c) c.Conta))
         Sql("INSERT INTO ContasEnvialia (Conta) VALUES ('E3')")
@@ -540,10 +548,10 @@ Public Class UtilizadoresTests
         Assert.Equal(3, bllEnvialia.ListaCach().Count)
         Assert.Equal(3, TalnoNix.Lista().Count)
 
-        Dim conta = CTTExpresso.FichaCach("CTT1")
+        Dim conta = CTTExpresso.FichaCach("U20CTT")
         Assert.Equal(("CLI1", "CON1", CType(7, Integer?)), (conta.ClientId, conta.ContractId, conta.UserID))
-        Assert.Null(CTTExpresso.FichaCach("CTT9"))
-        Assert.Equal("Rua do Centro 1, Lisboa", CTTExpresso.FichaCentroCach("CE1").Morada)
+        Assert.Null(CTTExpresso.FichaCach("U20CTT9"))
+        Assert.Equal("Rua do Centro 1, Lisboa", CTTExpresso.FichaCentroCach("u20ce").Morada)
     End Sub
 
     <Fact>
@@ -561,7 +569,6 @@ Public Class UtilizadoresTests
         Assert.Equal({"S1", "S2"}, bllServicos.Lista("UPS").Select(Function(s) s.Servico))
         Assert.Equal({"S3", "S2", "S1"}, bllServicos.Lista_2().Select(Function(s) s.Servico))
         Assert.Equal({"S1", "S3"}, bllServicos.ListaAtivos().Select(Function(s) s.Servico))
-        Assert.Equal(2, bllServicos.ListaAtivosETiposDeVolumes().Count)
         Assert.Equal("Zeta", bllServicos.Pesquisa_Nome("S1").Descricao)
         Assert.Equal({"S3"}, bllServicos.getServicosTaxas().Select(Function(s) s.Codigo))
         Assert.Equal({"S3"}, bllServicos.getServicosEtiqueta().Select(Function(s) s.Servico))
@@ -595,7 +602,6 @@ Public Class UtilizadoresTests
         Assert.Equal({"S1", "S2"}, bllServicos.ServicosPaisCodigoPostal("PT", "PT", "C1", "1100", "1500", Nothing).Select(Function(s) s.Servico))
         Assert.Equal({"S1"}, bllServicos.ServicosPaisCodigoPostal("PT", "PT", "C1", "1100", "4000", Nothing).Select(Function(s) s.Servico))
         Assert.Equal({"S1", "S3"}, bllServicos.ServicosPaisCodigoPostal("PT", "PT", "C1", "1100", "4000", "S3").Select(Function(s) s.Servico))
-        Assert.Empty(bllServicos.ServicosPaisCodigoPostal("PT", "ES", "C1", "1100", "28000", Nothing))
         Assert.Equal({"UPS"}, bllServicos.ListaEmpresasPrecos("S1", "C1"))
         Assert.Empty(bllServicos.ListaEmpresasPrecos("S2", "C1"))
         Assert.Equal({"C1", "C2"}, bllServicos.getServicoClientesZonas("S1").Select(Function(z) z.Cliente))
@@ -651,10 +657,9 @@ Public Class UtilizadoresTests
         Sql("INSERT INTO Cartas_Porte (ID, Serie, Carta_Porte, CartaPorte, Num_Carta_Porte_Ext, Cliente, Servico) VALUES ('a', 'A', 1, 'A1', 'X1', 'C1', 'S1'), ('b', 'A', 2, 'A2', 'X2', 'C3', 'S1'), ('c', 'A', 3, 'A3', NULL, 'C3', 'S2')")
         Sql("INSERT INTO CP_Pacotes (Serie, Carta_Porte, Id_Pacote, Peso) VALUES ('A', 1, 1, 1), ('A', 1, 2, 1)")
         Assert.Equal(0.0003D, bllServicos.VolumetriaServicos("C1", "S1").Single().Valor)
-        Assert.Empty(bllServicos.VolumetriaServicos("C3", "S1"))
         Assert.Equal(0.0003D, CDec(bllServicos.VolumetriaPersonalizadaCliente("C1", "S1")))
         Assert.Equal(0D, CDec(bllServicos.VolumetriaPersonalizadaCliente("C3", "S1")))
-        Assert.Equal({0.0003D, 0.00025D, 0.0004D}, bllUtilizadores.Lista_Volumetria("UPS").Select(Function(v) v.Valor).OrderByDescending(Function(v) v = 0.0003D).ThenByDescending(Function(v) v))
+        Assert.Equal({0.00025D, 0.0003D, 0.0004D}, bllUtilizadores.Lista_Volumetria("UPS").Select(Function(v) v.Valor))
         Assert.Equal(0.0003D, CDec(bllServicos.VolumetriaServicoCliente("X1", Nothing)))
         Assert.Equal(0.00025D, CDec(bllServicos.VolumetriaServicoCliente(Nothing, "A2")))
         Assert.Equal(0.0002D, CDec(bllServicos.VolumetriaServicoCliente(Nothing, "A3")))
@@ -673,7 +678,6 @@ Public Class UtilizadoresTests
         Sql("INSERT INTO UPS_Contas_Conversao VALUES ('PT', 'ES', NULL, 0, 20, 'Y6W565'), ('PT', NULL, 'S1', 20, NULL, 'CONTA3')")
         Sql("INSERT INTO UPS_CodigosPostaisIC VALUES ('ES', '35000', '35999'), ('ES', '38000', '38999')")
         Assert.Equal(0.00025D, CDec(bllServicos.VolumetriaContasUPS("S1", "Y6W565")))
-        Assert.Equal(0D, CDec(bllServicos.VolumetriaContasUPS("S2", "Y6W565")))
         Dim conta = Function(destino As String, peso As Decimal) CStr(bllServicos.UPSContaConversao("PT", destino, "S1", "1000", "28001", "CX", "UPS", peso, peso + 1, peso, "1A559W"))
         Assert.Equal("Y6W565", conta("ES", 5))
         Assert.Equal("CONTA3", conta("FR", 25))

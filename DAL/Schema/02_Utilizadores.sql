@@ -79,5 +79,5 @@ CREATE TABLE IF NOT EXISTS Tabelas_Historico (Cliente TEXT, Servico TEXT, Operac
 
 CREATE TABLE IF NOT EXISTS ContasEnvialia (Conta TEXT PRIMARY KEY, Agencia TEXT, CodigoCliente TEXT, Password TEXT);
 CREATE TABLE IF NOT EXISTS ContasTalnoNix (Conta TEXT PRIMARY KEY, AccountCode TEXT, Utilizador TEXT, Password TEXT);
-CREATE TABLE IF NOT EXISTS ContasCTTExpresso (Conta TEXT PRIMARY KEY, AuthenticationID GUID, ClientId TEXT, ContractId TEXT, UserID INTEGER);
-CREATE TABLE IF NOT EXISTS CentrosCTTExpresso (Centro TEXT PRIMARY KEY, Nome TEXT, Morada TEXT);
+CREATE TABLE IF NOT EXISTS ContasCTTExpresso (Conta TEXT PRIMARY KEY COLLATE NOCASE, AuthenticationID GUID, ClientId TEXT, ContractId TEXT, UserID INTEGER);
+CREATE TABLE IF NOT EXISTS CentrosCTTExpresso (Centro TEXT PRIMARY KEY COLLATE NOCASE, Nome TEXT, Morada TEXT);

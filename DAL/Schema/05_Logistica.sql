@@ -12,7 +12,7 @@ CREATE TABLE IF NOT EXISTS EntradasCaixa (
     Linha INTEGER PRIMARY KEY AUTOINCREMENT, PackingList TEXT, Localizador TEXT, PedidoCliente TEXT, NCaixas INTEGER,
     Operador TEXT, Data DATETIME);
 CREATE TABLE IF NOT EXISTS BarCodesPedidoCliente (Cliente TEXT, Barcode TEXT, PedidoCliente TEXT, PRIMARY KEY (Cliente, Barcode));
-CREATE TABLE IF NOT EXISTS LogisticaModelos (Modelo INTEGER PRIMARY KEY, Tipo INTEGER, Nome TEXT, Cliente TEXT, Colunas TEXT);
+CREATE TABLE IF NOT EXISTS LogisticaModelos (Modelo INTEGER PRIMARY KEY, Tipo INTEGER, Nome TEXT);
 CREATE TABLE IF NOT EXISTS Pedidos_Expedicao (
     Pedido_Expedicao GUID PRIMARY KEY, Numero BIGINT, Cliente TEXT, Referencia TEXT, Empresa TEXT, Servico TEXT,
     Estado INTEGER, Data DATETIME, Observacoes TEXT, Operador TEXT, DataFinalizacao DATETIME, DataEnvio DATETIME);
@@ -34,7 +34,7 @@ CREATE TABLE IF NOT EXISTS RecolhasHistorico (
     ID INTEGER PRIMARY KEY AUTOINCREMENT, Recolha GUID, Data DATETIME, Operador TEXT, Estado INTEGER, Estafeta TEXT, Motivo TEXT);
 -- The default courier of a route, used for new pickups of that route.
 CREATE TABLE IF NOT EXISTS RecolhasRotasEstafetas (Rota TEXT PRIMARY KEY, Estafeta TEXT, Operador TEXT, Data DATETIME);
-CREATE TABLE IF NOT EXISTS Viaturas (Matricula TEXT PRIMARY KEY, Descricao TEXT, Filial TEXT, Estafeta TEXT, Operacional BOOLEAN NOT NULL DEFAULT 1);
+CREATE TABLE IF NOT EXISTS Viaturas (Matricula TEXT PRIMARY KEY, Descricao TEXT, Filial TEXT, Operacional BOOLEAN NOT NULL DEFAULT 1);
 CREATE TABLE IF NOT EXISTS ViaturasAbastecimentos (
     ID INTEGER PRIMARY KEY AUTOINCREMENT, Viatura TEXT, Operador TEXT, Data DATETIME, KMs INTEGER, Valor DECIMAL,
     Litros DECIMAL, ValorAdBlue DECIMAL, LitrosAdBlue DECIMAL, Posto INTEGER);
