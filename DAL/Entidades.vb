@@ -80,7 +80,7 @@ Public Class Entidades
     End Function
 
     Private Shared Function Distintos(Coluna As String) As List(Of String)
-        Return Tabela("SELECT DISTINCT " & Coluna & " FROM Entidades WHERE COALESCE(" & Coluna & ", '') <> '' ORDER BY 1").AsEnumerable().Select(Function(r) r.Field(Of String)(0)).ToList()
+        Return dalUtilizadores.Textos("SELECT DISTINCT " & Coluna & " FROM Entidades WHERE COALESCE(" & Coluna & ", '') <> '' ORDER BY 1")
     End Function
 
     ''' <summary>The business areas given to entities.</summary>
@@ -128,7 +128,7 @@ Public Class Entidades
     End Sub
 
     Public Sub EliminarAnexo(umAnexo As EntidadeAnexo)
-        Executar("DELETE FROM Entidades_Anexos WHERE ID = @ID OR (@ID = @Vazio AND Caminho = @Caminho)", "Vazio", Guid.Empty, umAnexo)
+        Executar("DELETE FROM Entidades_Anexos WHERE ID = @ID", umAnexo)
     End Sub
 
     Public Function getTabelas(Codigo As String) As List(Of EntidadeServicoPrecos)

@@ -70,8 +70,8 @@ Public Class dalServicos
     End Function
 
     Public Function ListaEmpresasPrecos(Servico As String, Cliente As String) As List(Of String)
-        Return Tabela("SELECT DISTINCT s.Empresa FROM Servicos s JOIN Zonas_Precos p ON p.Servico = s.Servico WHERE s.Servico = @Servico " &
-                      "AND p.Cliente IN (@Cliente, '') ORDER BY s.Empresa", "Servico", Servico, "Cliente", Cliente).AsEnumerable().Select(Function(r) r.Field(Of String)(0)).ToList()
+        Return dalUtilizadores.Textos("SELECT DISTINCT s.Empresa FROM Servicos s JOIN Zonas_Precos p ON p.Servico = s.Servico WHERE s.Servico = @Servico " &
+                      "AND p.Cliente IN (@Cliente, '') ORDER BY s.Empresa", "Servico", Servico, "Cliente", Cliente)
     End Function
 
     Public Function Lista(Pagina As Short, Tamanho As Short, Campo_Ordenacao As String, Ordem As Boolean, Pesquisa_Campo As String,

@@ -16,6 +16,11 @@ Public Class dalUtilizadores
         "Desconto_Contra_Reembolso_Internacional", "Desconto_Seguro_Nacional", "Desconto_Seguro_Internacional", "SeguroNacionalData",
         "SeguroInternacionalData", "ContaSuspensa", "MotivoSuspensao", "LogisticaModeloEmailValidacaoPackingList", "EmailsValidacaoPackingList"}
 
+    ''' <summary>The first column of the rows, as text.</summary>
+    Friend Shared Function Textos(sql As String, ParamArray args As Object()) As List(Of String)
+        Return Tabela(sql, args).AsEnumerable().Select(Function(r) r.Field(Of String)(0)).ToList()
+    End Function
+
     Private Shared Sub Registar(Utilizador As String, Operacao As String, Operador As String)
         Executar("INSERT INTO Utilizadores_Log (Utilizador, Operacao, Operador, Data) VALUES (@Utilizador, @Operacao, @Operador, @Data)",
                  "Utilizador", Utilizador, "Operacao", Operacao, "Operador", Operador, "Data", Now)
@@ -127,8 +132,7 @@ Public Class dalUtilizadores
     End Function
 
     Public Function ListaClientesFilia(Filial As String) As List(Of String)
-        Return Tabela("SELECT Username FROM Utilizadores WHERE Cargo = 'Cliente' AND Filial = @Filial ORDER BY Username", "Filial", Filial) _
-            .AsEnumerable().Select(Function(r) r.Field(Of String)(0)).ToList()
+        Return Textos("SELECT Username FROM Utilizadores WHERE Cargo = 'Cliente' AND Filial = @Filial ORDER BY Username", "Filial", Filial)
     End Function
 
     Public Function getHistoricoCartasPorte(Cliente As String, DataInicial As DateTime, DataFinal As DateTime) As DataTable
@@ -202,9 +206,9 @@ Public Class dalUtilizadores
     End Function
 
     Public Function getCarregarAvisoExtendAreaUtilizador(Codigo_Postal As String, PaisOrigem As String, Localidade As String) As List(Of String)
-        Return Tabela("SELECT Aviso FROM AvisosAreaEstendida WHERE Pais = @Pais AND ((@CodigoPostal BETWEEN CodigoPostalInicial AND CodigoPostalFinal) " &
+        Return Textos("SELECT Aviso FROM AvisosAreaEstendida WHERE Pais = @Pais AND ((@CodigoPostal BETWEEN CodigoPostalInicial AND CodigoPostalFinal) " &
                       "OR (Localidade IS NOT NULL AND Localidade = @Localidade COLLATE NOCASE))",
-                      "Pais", PaisOrigem, "CodigoPostal", Codigo_Postal, "Localidade", Localidade).AsEnumerable().Select(Function(r) r.Field(Of String)(0)).ToList()
+                      "Pais", PaisOrigem, "CodigoPostal", Codigo_Postal, "Localidade", Localidade)
     End Function
 
     Public Sub ValidarFicha(Ficha As clsUtilizadores)
@@ -222,7 +226,7 @@ Public Class dalUtilizadores
     Private Const ColunasAgenda As String = "Codigo, Nome, Morada1, CodigoPostal, Cidade, Pais, Telefone, USA_Estado"
 
     Public Function getFaturacaoConsolidadeUsers() As List(Of String)
-        Return Tabela("SELECT Username FROM Utilizadores WHERE FaturacaoConsolidada = 1 ORDER BY Username").AsEnumerable().Select(Function(r) r.Field(Of String)(0)).ToList()
+        Return Textos("SELECT Username FROM Utilizadores WHERE FaturacaoConsolidada = 1 ORDER BY Username")
     End Function
 
     Public Function ListaSimplesCargo(Cargo As String, Filial As String) As List(Of clsSimples)
