@@ -1,5 +1,3 @@
-Imports System.Net.Mail
-
 ''' <summary>
 ''' E-mail address checks used by the BLL.
 ''' </summary>
@@ -24,8 +22,8 @@ Public Class ValidatorHelper
 
     Private Shared Function EmailValido(email As String) As Boolean
         If String.IsNullOrWhiteSpace(email) OrElse email.Trim() <> email Then Return False
-        Dim endereco As MailAddress = Nothing
-        Return MailAddress.TryCreate(email, endereco) AndAlso endereco.Address = email AndAlso endereco.Host.Contains("."c)
+        Dim endereco As Net.Mail.MailAddress = Nothing
+        Return Net.Mail.MailAddress.TryCreate(email, endereco) AndAlso endereco.Address = email AndAlso endereco.Host.Contains("."c)
     End Function
 
 End Class

@@ -80,7 +80,7 @@ Public Class Entidades
     End Function
 
     Private Shared Function Distintos(Coluna As String) As List(Of String)
-        Return dalUtilizadores.Textos("SELECT DISTINCT " & Coluna & " FROM Entidades WHERE COALESCE(" & Coluna & ", '') <> '' ORDER BY 1")
+        Return Textos("SELECT DISTINCT " & Coluna & " FROM Entidades WHERE COALESCE(" & Coluna & ", '') <> '' ORDER BY 1")
     End Function
 
     ''' <summary>The business areas given to entities.</summary>

@@ -13,7 +13,7 @@ Public Class PedidosExportacao
 
     Private Shared Function Pedidos(Condicao As String, ParamArray args As Object()) As List(Of PedidoExportacao)
         Dim lst = ListaDe(Of PedidoExportacao)("SELECT * FROM PedidosExportacao WHERE " & Condicao & " ORDER BY Pedido", args)
-        lst.ForEach(Sub(p) p.CartasPorte = dalOperacoes.Textos("SELECT CartaPorte FROM PedidosExportacaoCartas WHERE Pedido = @Pedido ORDER BY CartaPorte", p))
+        lst.ForEach(Sub(p) p.CartasPorte = Textos("SELECT CartaPorte FROM PedidosExportacaoCartas WHERE Pedido = @Pedido ORDER BY CartaPorte", p))
         Return lst
     End Function
 

@@ -26,11 +26,11 @@ Public Class Reunioes
     End Function
 
     Public Function TiposReuniao() As List(Of String)
-        Return dalOperacoes.Textos("SELECT Tipo FROM ReunioesTipos ORDER BY Tipo")
+        Return Textos("SELECT Tipo FROM ReunioesTipos ORDER BY Tipo")
     End Function
 
     Public Function MetodosReuniao() As List(Of String)
-        Return dalOperacoes.Textos("SELECT Metodo FROM ReunioesMetodos ORDER BY Metodo")
+        Return Textos("SELECT Metodo FROM ReunioesMetodos ORDER BY Metodo")
     End Function
 
     ''' <summary>The days with meetings of the salesperson and how many on each.</summary>

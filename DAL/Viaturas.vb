@@ -69,7 +69,7 @@ Public Class Viaturas
     End Function
 
     Public Function getTiposManutencao() As List(Of String)
-        Return dalOperacoes.Textos("SELECT Tipo FROM ViaturasTiposManutencao ORDER BY Tipo")
+        Return Textos("SELECT Tipo FROM ViaturasTiposManutencao ORDER BY Tipo")
     End Function
 
 End Class

@@ -1,9 +1,3 @@
-Imports System.Collections
-Imports System.Globalization
-Imports System.Reflection
-Imports System.Text.RegularExpressions
-Imports Microsoft.Data.Sqlite
-
 ''' <summary>
 ''' Base of every data-layer class: the SQLite connection (environment variable TRANSPORTES_DB, else
 ''' "Data Source=Transportes.db"), the schema run on a database's first connection, SQL with named
@@ -197,6 +191,11 @@ Public MustInherit Class dalBase
             Case "BLOB" : Return GetType(Byte())
         End Select
         Return Nothing
+    End Function
+
+    ''' <summary>The first column of the rows, as text.</summary>
+    Protected Shared Function Textos(sql As String, ParamArray args As Object()) As List(Of String)
+        Return Tabela(sql, args).AsEnumerable().Select(Function(r) r(0).ToString()).ToList()
     End Function
 
     ''' <summary>Rows mapped onto new objects of T, each column onto the property of the same name.</summary>

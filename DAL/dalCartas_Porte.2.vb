@@ -304,10 +304,6 @@ Partial Public Class dalCartas_Porte
                       "Pais", PaisDestino, "CP", CodigoPostalDestino)
     End Function
 
-    Private Shared Function Textos(sql As String, ParamArray args As Object()) As List(Of String)
-        Return Tabela(sql, args).AsEnumerable().Select(Function(r) r(0).ToString()).ToList()
-    End Function
-
 #End Region
 
 #Region "Labels and guides"

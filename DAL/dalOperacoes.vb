@@ -1,6 +1,6 @@
 ''' <summary>
 ''' What the logistics and operations data classes share: the addresses of dispatch orders and
-''' pickups (table MoradasLogistica) and lists of single texts.
+''' pickups (table MoradasLogistica).
 ''' </summary>
 Friend NotInheritable Class dalOperacoes
     Inherits dalBase
@@ -14,10 +14,6 @@ Friend NotInheritable Class dalOperacoes
 
     Friend Shared Function Morada(Dono As Guid, Papel As String) As clsMorada
         Return FichaDe(Of clsMorada)("SELECT * FROM MoradasLogistica WHERE Dono = @Dono AND Papel = @Papel", "Dono", Dono, "Papel", Papel)
-    End Function
-
-    Friend Shared Function Textos(sql As String, ParamArray args As Object()) As List(Of String)
-        Return Tabela(sql, args).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r(0))).ToList()
     End Function
 
 End Class

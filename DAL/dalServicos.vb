@@ -70,7 +70,7 @@ Public Class dalServicos
     End Function
 
     Public Function ListaEmpresasPrecos(Servico As String, Cliente As String) As List(Of String)
-        Return dalUtilizadores.Textos("SELECT DISTINCT s.Empresa FROM Servicos s JOIN Zonas_Precos p ON p.Servico = s.Servico WHERE s.Servico = @Servico " &
+        Return Textos("SELECT DISTINCT s.Empresa FROM Servicos s JOIN Zonas_Precos p ON p.Servico = s.Servico WHERE s.Servico = @Servico " &
                       "AND p.Cliente IN (@Cliente, '') ORDER BY s.Empresa", "Servico", Servico, "Cliente", Cliente)
     End Function
 

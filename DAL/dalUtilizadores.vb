@@ -16,11 +16,6 @@ Public Class dalUtilizadores
         "Desconto_Contra_Reembolso_Internacional", "Desconto_Seguro_Nacional", "Desconto_Seguro_Internacional", "SeguroNacionalData",
         "SeguroInternacionalData", "ContaSuspensa", "MotivoSuspensao", "LogisticaModeloEmailValidacaoPackingList", "EmailsValidacaoPackingList"}
 
-    ''' <summary>The first column of the rows, as text.</summary>
-    Friend Shared Function Textos(sql As String, ParamArray args As Object()) As List(Of String)
-        Return Tabela(sql, args).AsEnumerable().Select(Function(r) r.Field(Of String)(0)).ToList()
-    End Function
-
     Private Shared Sub Registar(Utilizador As String, Operacao As String, Operador As String)
         Executar("INSERT INTO Utilizadores_Log (Utilizador, Operacao, Operador, Data) VALUES (@Utilizador, @Operacao, @Operador, @Data)",
                  "Utilizador", Utilizador, "Operacao", Operacao, "Operador", Operador, "Data", Now)

@@ -1,5 +1,3 @@
-Imports System.Net.Mail
-
 ''' <summary>
 ''' Sends an e-mail through System.Net.Mail.SmtpClient. Settings (environment variables):
 ''' TRANSPORTES_SMTP_HOST and TRANSPORTES_SMTP_PORT (server, default 127.0.0.1:25), TRANSPORTES_SMTP_FROM
@@ -10,8 +8,8 @@ Public Class Emails
 
     Public Shared Sub Enviar(umEmail As Classes.Email)
         Dim remetente = Environment.GetEnvironmentVariable("TRANSPORTES_SMTP_FROM")
-        Using msg As New MailMessage()
-            msg.From = New MailAddress(If(String.IsNullOrEmpty(remetente), "transportes@localhost", remetente))
+        Using msg As New Net.Mail.MailMessage()
+            msg.From = New Net.Mail.MailAddress(If(String.IsNullOrEmpty(remetente), "transportes@localhost", remetente))
             msg.Subject = umEmail.Assunto
             msg.Body = umEmail.Texto
             msg.IsBodyHtml = True
@@ -24,11 +22,11 @@ Public Class Emails
                 msg.CC.Add(endereco.Trim())
             Next
             Dim porta = Environment.GetEnvironmentVariable("TRANSPORTES_SMTP_PORT")
-            Using cliente As New SmtpClient(If(Environment.GetEnvironmentVariable("TRANSPORTES_SMTP_HOST"), "127.0.0.1"), If(String.IsNullOrEmpty(porta), 25, CInt(porta)))
+            Using cliente As New Net.Mail.SmtpClient(If(Environment.GetEnvironmentVariable("TRANSPORTES_SMTP_HOST"), "127.0.0.1"), If(String.IsNullOrEmpty(porta), 25, CInt(porta)))
                 Dim pasta = Environment.GetEnvironmentVariable("TRANSPORTES_SMTP_PASTA")
                 If Not String.IsNullOrEmpty(pasta) Then
                     IO.Directory.CreateDirectory(pasta)
-                    cliente.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
+                    cliente.DeliveryMethod = Net.Mail.SmtpDeliveryMethod.SpecifiedPickupDirectory
                     cliente.PickupDirectoryLocation = pasta
                 End If
                 cliente.Send(msg)

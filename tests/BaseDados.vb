@@ -21,6 +21,28 @@ Public MustInherit Class BaseDados
         Return IO.Directory.GetFiles(PastaEmails, "*.eml").Select(Function(f) IO.File.ReadAllText(f)).ToList()
     End Function
 
+    ''' <summary>
+    ''' Runs SQL on the test database: rows of lists that no BLL call writes, and checks of tables that no BLL call reads.
+    ''' Values go in as @p0, @p1, …
+    ''' </summary>
+    Protected Function Sql(comando As String, ParamArray valores As Object()) As Object
+        bllCargos.Lista()
+        Using con As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & Ficheiro), cmd = con.CreateCommand()
+            con.Open()
+            cmd.CommandText = comando
+            For i = 0 To valores.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, valores(i))
+            Next
+            Dim valor = cmd.ExecuteScalar()
+            Return If(TypeOf valor Is DBNull, Nothing, valor)
+        End Using
+    End Function
+
+    ''' <summary>The text of a PDF made by the report stand-in.</summary>
+    Protected Shared Function Texto(umPdf As EtiquetaPDFReturn) As String
+        Return Text.Encoding.Latin1.GetString(umPdf.PDF)
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Microsoft.Data.Sqlite.SqliteConnection.ClearAllPools()
         If IO.File.Exists(Ficheiro) Then IO.File.Delete(Ficheiro)

@@ -1,5 +1,3 @@
-Imports Microsoft.Data.Sqlite
-
 Public Class CartasPorte2Tests
     Inherits BaseDados
 
@@ -35,18 +33,6 @@ Public Class CartasPorte2Tests
         umaCarta.Pacotes.Add(New clsCP_Pacotes With {.Descricao = "Livros", .Peso = 2, .Altura = 0.5D, .Largura = 0.4D, .Comprimento = 0.3D, .BarCode = "P" & Referencia})
         bllCartas_Porte.Inserir(umaCarta)
         Return umaCarta
-    End Function
-
-    Private Function Sql(comando As String) As Object
-        Using con As New SqliteConnection(Environment.GetEnvironmentVariable("TRANSPORTES_DB")), cmd = con.CreateCommand()
-            con.Open()
-            cmd.CommandText = comando
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
-    Private Shared Function Texto(umPdf As EtiquetaPDFReturn) As String
-        Return Text.Encoding.Latin1.GetString(umPdf.PDF)
     End Function
 
     Private Shared Function Numeros(Cartas As IEnumerable(Of clsCartas_Porte)) As List(Of String)

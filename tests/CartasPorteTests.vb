@@ -1,5 +1,3 @@
-Imports Microsoft.Data.Sqlite
-
 Public Class CartasPorteTests
     Inherits BaseDados
 
@@ -56,15 +54,6 @@ Public Class CartasPorteTests
             bllCartas_Porte.Inserir(umaCarta)
         Next
         Return Cartas
-    End Function
-
-    Private Function Sql(comando As String) As Object
-        Using con As New SqliteConnection(Environment.GetEnvironmentVariable("TRANSPORTES_DB")), cmd = con.CreateCommand()
-            con.Open()
-            cmd.CommandText = comando
-            Dim valor = cmd.ExecuteScalar()
-            Return If(TypeOf valor Is DBNull, Nothing, valor)
-        End Using
     End Function
 
     Private Function Etiquetas(umaCarta As clsCartas_Porte) As String
@@ -388,7 +377,6 @@ Public Class CartasPorteTests
     Public Sub W11_PrintWaybillLabels()
         Preparar()
         Dim ups = Inseridas(NovaCarta("UPSX"), NovaCarta("EXP", 1))(0)
-        Dim Texto = Function(r As EtiquetaPDFReturn) Text.Encoding.Latin1.GetString(r.PDF)
 
         Dim etiquetas = bllCartas_Porte.Carta_Porte_Etiqueta(1, "A", FormatoEtiqueta.A6, 1)
         Assert.Equal(2, etiquetas.Count)

@@ -1,23 +1,5 @@
-Imports Microsoft.Data.Sqlite
-Imports BLL.Logistica
-Imports Classes.Logistica
-
 Public Class LogisticaTests
     Inherits BaseDados
-
-    ''' <summary>Runs SQL on the test database: rows of lists that no BLL call writes, and checks of tables no BLL call reads.</summary>
-    Private Function Sql(comando As String) As Object
-        bllPosicoes_Logisticas.Lista()
-        Using con As New SqliteConnection(Environment.GetEnvironmentVariable("TRANSPORTES_DB")), cmd = con.CreateCommand()
-            con.Open()
-            cmd.CommandText = comando
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
-    Private Shared Function Texto(umPdf As EtiquetaPDFReturn) As String
-        Return Text.Encoding.Latin1.GetString(umPdf.PDF)
-    End Function
 
     Private Shared Function Morada(Optional Cidade As String = "Lisboa") As clsMorada
         Return New clsMorada With {.Nome = "Loja", .Morada1 = "Rua 1", .CodigoPostal = "1000-001", .Cidade = Cidade, .Pais = "PT"}

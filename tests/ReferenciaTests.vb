@@ -1,17 +1,5 @@
-Imports Microsoft.Data.Sqlite
-
 Public Class ReferenciaTests
     Inherits BaseDados
-
-    ''' <summary>Writes rows that no BLL call writes (lookup lists kept by other systems).</summary>
-    Private Sub Sql(comando As String)
-        bllCargos.Lista()
-        Using con As New SqliteConnection(Environment.GetEnvironmentVariable("TRANSPORTES_DB")), cmd = con.CreateCommand()
-            con.Open()
-            cmd.CommandText = comando
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
 
     <Fact>
     Public Sub R1_MaintainZones()

@@ -1,22 +1,7 @@
-Imports Microsoft.Data.Sqlite
-
 Public Class UtilizadoresTests
     Inherits BaseDados
 
 #Region "Ajudas"
-
-    ''' <summary>Rows of catalogue tables that no BLL call writes (accounts, terms, factors, rules).</summary>
-    Private Function Sql(texto As String, ParamArray valores As Object()) As Object
-        bllEmpresas.Lista()
-        Using con As New SqliteConnection("Data Source=" & Ficheiro), cmd = con.CreateCommand()
-            con.Open()
-            cmd.CommandText = texto
-            For i = 0 To valores.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, valores(i))
-            Next
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
 
     Private Shared Function Cliente(codigo As String, Optional nome As String = Nothing, Optional cargo As String = "Cliente") As clsUtilizadores
         Dim u As New clsUtilizadores With {.Username = codigo, .Password = "pw", .Nome = If(nome, "Cliente " & codigo), .Cargo = cargo, .Filial = "LIS",

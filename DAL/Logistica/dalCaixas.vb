@@ -73,19 +73,19 @@ Namespace Logistica
         End Function
 
         Public Function getClienteLocalizadores(Cliente As String, Saidas As Boolean) As List(Of String)
-            Return dalOperacoes.Textos("SELECT DISTINCT Localizador FROM Caixas WHERE " & Filtros & " ORDER BY 1", "Cliente", Cliente, "Saidas", Saidas)
+            Return Textos("SELECT DISTINCT Localizador FROM Caixas WHERE " & Filtros & " ORDER BY 1", "Cliente", Cliente, "Saidas", Saidas)
         End Function
 
         Public Function getClientePedidos(Cliente As String, Saidas As Boolean) As List(Of String)
-            Return dalOperacoes.Textos("SELECT DISTINCT PedidoCliente FROM Caixas WHERE PedidoCliente IS NOT NULL AND " & Filtros & " ORDER BY 1", "Cliente", Cliente, "Saidas", Saidas)
+            Return Textos("SELECT DISTINCT PedidoCliente FROM Caixas WHERE PedidoCliente IS NOT NULL AND " & Filtros & " ORDER BY 1", "Cliente", Cliente, "Saidas", Saidas)
         End Function
 
         Public Function getClientePackingLists(Cliente As String, Saidas As Boolean) As List(Of String)
-            Return dalOperacoes.Textos("SELECT DISTINCT PackingList FROM Caixas WHERE " & Filtros & " ORDER BY 1", "Cliente", Cliente, "Saidas", Saidas)
+            Return Textos("SELECT DISTINCT PackingList FROM Caixas WHERE " & Filtros & " ORDER BY 1", "Cliente", Cliente, "Saidas", Saidas)
         End Function
 
         Public Function getClientePackingListEntradaCaixas(Cliente As String) As List(Of String)
-            Return dalOperacoes.Textos("SELECT PackingList FROM PackingLists WHERE Cliente = @Cliente AND Entrada = 1 ORDER BY Data, PackingList", "Cliente", Cliente)
+            Return Textos("SELECT PackingList FROM PackingLists WHERE Cliente = @Cliente AND Entrada = 1 ORDER BY Data, PackingList", "Cliente", Cliente)
         End Function
 
         ''' <summary>Box counts per client, locator, order and packing list; empty texts and Nothing filter nothing, Pesquisa matches part of the locator, order or packing list.</summary>
