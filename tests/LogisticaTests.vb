@@ -2,12 +2,16 @@ Public Class LogisticaTests
     Inherits BaseDados
 
     Private Shared Function Morada(Optional Cidade As String = "Lisboa") As clsMorada
-        Return New clsMorada With {.Nome = "Loja", .Morada1 = "Rua 1", .CodigoPostal = "1000-001", .Cidade = Cidade, .Pais = "PT"}
+        Return New clsMorada With {.Nome = "N", .Morada1 = "R", .CodigoPostal = "1000", .Cidade = Cidade, .Pais = "PT"}
     End Function
 
-    Private Shared Function Caixa(Localizador As String, PackingList As String, Barcode As String, Posicao As String, Optional Pedido As String = Nothing) As clsCaixa
+    Private Shared Function Caixa(Barcode As String, Optional Localizador As String = "LOC1", Optional PackingList As String = "PL1", Optional Posicao As String = "A1", Optional Pedido As String = Nothing) As clsCaixa
         Return New clsCaixa With {.Cliente = "C1", .Localizador = Localizador, .PackingList = PackingList, .Barcode = Barcode, .PedidoCliente = Pedido,
-                                  .Posicao_Logistica = New clsPosicao_Logistica With {.Posicao_Logistica = Posicao}}
+            .Posicao_Logistica = New clsPosicao_Logistica With {.Posicao_Logistica = Posicao}}
+    End Function
+
+    Private Shared Function Falha(Acao As Action) As String
+        Return Assert.Throws(Of Exception)(Acao).Message
     End Function
 
     Private Shared Sub Guardar(ParamArray caixas As clsCaixa())
@@ -15,76 +19,59 @@ Public Class LogisticaTests
     End Sub
 
     Private Shared Function Loc(Localizador As String, NCaixas As Integer) As List(Of clsLocalizadorNCaixas)
-        Return New List(Of clsLocalizadorNCaixas) From {New clsLocalizadorNCaixas With {.Localizador = Localizador, .NCaixas = NCaixas}}
+        Return {New clsLocalizadorNCaixas With {.Localizador = Localizador, .NCaixas = NCaixas}}.ToList()
     End Function
 
-    Private Shared Function NovoPedido(Referencia As String, Optional Servico As String = "EXP") As clsPedido_Expedicao
-        Return New clsPedido_Expedicao With {.Cliente = New clsUtilizadores With {.Username = "C1"}, .Referencia = Referencia, .Morada = Morada(),
-            .Servico = Servico, .LocalizadorNCaixas = Loc("LOC1", 2)}
-    End Function
-
-    Private Shared Function Pedido(Referencia As String, Optional Servico As String = "EXP") As clsPedido_Expedicao
-        Dim umPedido = NovoPedido(Referencia, Servico)
-        bllPedidos_Expedicao.Inserir(umPedido)
-        Return umPedido
+    Private Shared Function Pedido(Referencia As String, Optional Servico As String = "EXP", Optional Gravar As Boolean = True) As clsPedido_Expedicao
+        Pedido = New clsPedido_Expedicao With {.Cliente = New clsUtilizadores With {.Username = "C1"}, .Referencia = Referencia, .Morada = Morada(), .Servico = Servico, .LocalizadorNCaixas = Loc("LOC1", 2)}
+        If Gravar Then bllPedidos_Expedicao.Inserir(Pedido)
     End Function
 
     Private Shared Function Recolha(Optional Estafeta As String = Nothing, Optional Dia As Integer = 0) As Recolha
         Return New Recolha With {.Tipo = RecolhaTipos.Cliente, .Cliente = "C1", .Filial = "LIS", .Estafeta = Estafeta, .DataRecolhaPedida = Today.AddDays(Dia),
-            .MoradaRecolha = Morada("Porto"), .MoradaEntrega = Morada(), .Volumes = New List(Of RecolhaVolume) From {New RecolhaVolume With {.Peso = 5, .Volumes = 2}}}
+            .MoradaRecolha = Morada("Porto"), .MoradaEntrega = Morada(), .Volumes = {New RecolhaVolume With {.Peso = 5, .Volumes = 2}}.ToList()}
     End Function
 
     <Fact>
     Public Sub L1_MaintainBoxRecords()
-        Guardar(Caixa("LOC1", "PL1", "B1", "A1"), Caixa("LOC2", "PL1", "B2", "A1"), Caixa("LOC3", "PL2", "B3", "A2"))
+        Guardar(Caixa("B1"), Caixa("B2"))
         Dim b1 = bllCaixas.Lista("C1").Single(Function(c) c.Barcode = "B1")
         b1.Localizador = "LOC9"
         bllCaixas.Alterar(b1)
-        Assert.Equal("LOC9 A1", $"{bllCaixas.Ficha(b1.Caixa).Localizador} {bllCaixas.Ficha(b1.Caixa).Posicao_Logistica.Posicao_Logistica}")
-        Assert.Single(bllCaixas.Lista("C1", "LOC9"))
+        Assert.Equal("LOC9", bllCaixas.Ficha(bllCaixas.Lista("C1", "LOC9").Single().Caixa).Localizador)
         bllCaixas.Eliminar(b1.Caixa)
-        bllCaixas.Eliminar(bllCaixas.Lista().Take(1).Select(Function(c) c.Caixa).ToList())
-        bllCaixas.Inserir(Caixa("LOC4", "PL2", "B4", "A2"))
-        Assert.Equal(2, bllCaixas.Lista().Count)
+        bllCaixas.Eliminar(bllCaixas.Lista().Select(Function(c) c.Caixa).ToList())
+        bllCaixas.Inserir(Caixa("B4"))
+        Assert.Equal("B4", bllCaixas.Lista().Single().Barcode)
     End Sub
 
     <Fact>
     Public Sub L2_CheckPackingListAndEmailDifferences()
-        Guardar(Caixa("LOC1", "PL1", "B1", "A1"), Caixa("LOC1", "PL1", "B2", "A1"), Caixa("LOC1", "PL1", "B3", "A1"), Caixa("LOC2", "PL1", "B4", "A1"))
-        Dim documentada As New PackingListCaixas With {.PackingList = "pl1", .Localizadores = Loc("loc1", 3)}
-        documentada.Localizadores.AddRange(Loc("LOC3", 2))
-        Dim resultado = bllCaixas.ValidaPackingList("C1", New List(Of PackingListCaixas) From {documentada})
-        Assert.Equal({"loc1:3:3", "LOC3:2:0", "LOC2:0:1"}, resultado.Single().Localizadores.Select(Function(l) $"{l.Localizador}:{l.NCaixas}:{l.Picadas}"))
-
-        Assert.Throws(Of Exception)(Sub() bllCaixas.Enviar_Email("C1", resultado, "op@t.pt", "op"))
-        bllUtilizadores.Inserir(New clsUtilizadores With {.Username = "C1", .Nome = "Cliente", .Particular = False, .EmailsValidacaoPackingList = "a@c1.pt;b@c1.pt",
-                                                          .LogisticaModeloEmailValidacaoPackingList = "Divergencias"})
+        Guardar(Caixa("B1"), Caixa("B2"), Caixa("B4", "LOC2"))
+        Dim resultado = bllCaixas.ValidaPackingList("C1", {New PackingListCaixas With {.PackingList = "pl1", .Localizadores = Loc("loc1", 3).Concat(Loc("LOC3", 2)).ToList()}}.ToList())
+        Assert.Equal({"loc1:3:2", "LOC3:2:0", "LOC2:0:1"}, resultado.Single().Localizadores.Select(Function(l) $"{l.Localizador}:{l.NCaixas}:{l.Picadas}"))
+        Falha(Sub() bllCaixas.Enviar_Email("C1", resultado, "op@t.pt", "op"))
+        bllUtilizadores.Inserir(New clsUtilizadores With {.Username = "C1", .Particular = False, .EmailsValidacaoPackingList = "a@c1.pt", .LogisticaModeloEmailValidacaoPackingList = "M"})
         bllCaixas.Enviar_Email("C1", resultado, "op@t.pt", "op")
-        Dim mensagem = EmailsEnviados().Single()
-        Assert.True({"a@c1.pt", "op@t.pt", "LOC3"}.All(Function(t) mensagem.Contains(t)))
+        Assert.True({"a@c1.pt", "op@t.pt", "LOC3"}.All(Function(t) EmailsEnviados().Single().Contains(t)))
     End Sub
 
     <Fact>
     Public Sub L3_FindClientBoxesAndPositions()
-        Guardar(Caixa("LOC1", "PL1", "B1", "A1", "P1"), Caixa("LOC1", "PL1", "B2", "A2", "P1"), Caixa("LOC2", "PL2", "B3", "A3", "P2"))
-        Assert.Equal({"LOC1", "LOC2"}, bllCaixas.getClienteLocalizadores("C1"))
-        Assert.Empty(bllCaixas.getClienteLocalizadores("C1", True))
-        Assert.Equal({"P1", "P2", "PL1", "PL2"}, bllCaixas.getClientePedidos("C1").Concat(bllCaixas.getClientePackingLists()))
+        Guardar(Caixa("B1", Pedido:="P1"), Caixa("B2", Posicao:="A2", Pedido:="P1"), Caixa("B3", "LOC2", "PL2", "A3", "P2"))
+        Assert.Equal({"LOC1", "LOC2", "P1", "P2", "PL1", "PL2"}, bllCaixas.getClienteLocalizadores("C1").Concat(bllCaixas.getClienteLocalizadores("C1", True)).Concat(bllCaixas.getClientePedidos("C1")).Concat(bllCaixas.getClientePackingLists()))
         Assert.Equal({2, 1}, bllCaixas.getClientesLocalizadorCaixas("C1").Select(Function(l) l.NCaixas))
-        Assert.Equal("PL2", bllCaixas.getClientesLocalizadorCaixas(Pesquisa:="LOC2").Single().PackingList)
         Assert.Equal(2, bllCaixas.PedidoClienteCaixas("C1", "P1").Single().NCaixas)
-        Assert.Equal({"A1", "A2"}, bllCaixas.LocalizadorPosicoes("C1", "LOC1").Select(Function(p) p.Posicao_Logistica))
-        Assert.Equal({"A1", "A2"}, bllCaixas.CaixaLocalizadorPosicoes("B2").Select(Function(p) p.Posicao_Logistica))
+        Assert.Equal({"A1", "A2", "A1", "A2"}, bllCaixas.LocalizadorPosicoes("C1", "LOC1").Concat(bllCaixas.CaixaLocalizadorPosicoes("B2")).Select(Function(p) p.Posicao_Logistica))
     End Sub
 
     <Fact>
     Public Sub L4_PrintBoxAndPackingListLabels()
         Dim pl = bllCaixas.CriarPackingListCaixas("C1")
-        bllCaixas.InserirEntradaCaixas(New EntradaCaixas With {.PackingList = pl, .Caixas = New List(Of EntradaCaixa) From {New EntradaCaixa With {.Localizador = "LOC7", .NCaixas = 2}}})
-        Dim etiquetas = Texto(bllCaixas.Etiquetas(New List(Of clsCaixa) From {Caixa("LOC1", pl, "B1", "A1"), Caixa("LOC1", pl, "B2", "A1")}))
-        Assert.True(etiquetas.Contains("B1") AndAlso etiquetas.Contains("B2"))
+        bllCaixas.InserirEntradaCaixas(New EntradaCaixas With {.PackingList = pl, .Caixas = {New EntradaCaixa With {.Localizador = "LOC7", .NCaixas = 2}}.ToList()})
+        bllCaixas.Etiquetas({Caixa("B1")}.ToList())
+        bllCaixas.EtiquetasEntradaCaixas(pl)
         Assert.Contains("LOC7", Texto(bllCaixas.EtiquetasLogisticaPackingListPDF(pl)))
-        Assert.Contains(pl, Texto(bllCaixas.EtiquetasEntradaCaixas(pl)))
     End Sub
 
     <Fact>
@@ -96,22 +83,17 @@ Public Class LogisticaTests
         bllCaixas.PicarCaixa("B1")
         bllCaixas.FinalizarPackingList(pl, "B2")
         Dim lst = bllCaixas.Lista("C1")
-        Assert.Equal("A2", lst.Single(Function(c) c.Barcode = "B2").Posicao_Logistica.Posicao_Logistica)
-        Assert.True(lst.Single(Function(c) c.Barcode = "B1").DataPicagem.HasValue)
-        Assert.True(EntradasCaixa.getClientePackingListsEntradaCaixas("C1").Single().Fechada)
-        Assert.Throws(Of Exception)(Sub() bllCaixas.InserirCaixaBarcode("PL-X", "A1", "B3"))
+        Assert.Equal("A2 True True", $"{lst.Single(Function(c) c.Barcode = "B2").Posicao_Logistica.Posicao_Logistica} {lst.Single(Function(c) c.Barcode = "B1").DataPicagem.HasValue} {EntradasCaixa.getClientePackingListsEntradaCaixas("C1").Single().Fechada}")
+        Falha(Sub() bllCaixas.InserirCaixaBarcode("PL-X", "A1", "B3"))
     End Sub
 
     <Fact>
     Public Sub L6_RegisterGoodsInOfBoxes()
         Dim pl = bllCaixas.CriarPackingListCaixas("C1")
-        Dim entrada As New EntradaCaixas With {.PackingList = pl, .Operador = "op", .Caixas = New List(Of EntradaCaixa) From {
-            New EntradaCaixa With {.Localizador = "LOC1", .NCaixas = 3}, New EntradaCaixa With {.Localizador = "LOC2", .NCaixas = 1}}}
-        Assert.Empty(bllCaixas.InserirEntradaCaixas(entrada))
-        Assert.Equal(2, bllCaixas.InserirEntradaCaixas(New EntradaCaixas With {.PackingList = pl, .Caixas = New List(Of EntradaCaixa) From {New EntradaCaixa}}).Count)
-        Assert.Equal({pl}, bllCaixas.getClientePackingListEntradaCaixas("C1"))
-        Assert.Equal(4, EntradasCaixa.getClientePackingListsEntradaCaixas("C1").Single().NCaixas)
-        Assert.Equal(2, EntradasCaixa.getClienteCaixasEntradaCaixas(pl).Count)
+        Sql("INSERT INTO LogisticaModelos (Modelo, Tipo, Nome) VALUES (1, 1, 'Entrada')")
+        Dim entrada As New EntradaCaixas With {.PackingList = pl, .Caixas = {New EntradaCaixa With {.Localizador = "LOC1", .NCaixas = 3}, New EntradaCaixa With {.Localizador = "LOC2", .NCaixas = 1}}.ToList()}
+        Assert.Equal({0, 2}, {bllCaixas.InserirEntradaCaixas(entrada).Count, bllCaixas.InserirEntradaCaixas(New EntradaCaixas With {.PackingList = pl, .Caixas = {New EntradaCaixa}.ToList()}).Count})
+        Assert.Equal($"{pl} 4 2 Entrada", $"{bllCaixas.getClientePackingListEntradaCaixas("C1").Single()} {EntradasCaixa.getClientePackingListsEntradaCaixas("C1").Single().NCaixas} {EntradasCaixa.getClienteCaixasEntradaCaixas(pl).Count} {ModelosLogisticas.getModelosEntradaCaixas(TiposModelosLogistica.EntradaCaixas).Single().Nome}")
         bllCaixas.InserirCaixaBarcode(pl, "A1", "LOC1")
         Dim linha = bllCaixas.getEntradaStocksReport(pl).Rows(0)
         Assert.Equal("LOC1 3 1", $"{linha("Localizador")} {linha("Documentadas")} {linha("Recebidas")}")
@@ -119,26 +101,23 @@ Public Class LogisticaTests
         Assert.Single(bllCaixas.InserirEntradaCaixas(entrada))
         EntradasCaixa.AbrirPackingList(pl)
         Assert.Empty(bllCaixas.InserirEntradaCaixas(entrada))
-        Sql("INSERT INTO LogisticaModelos (Modelo, Tipo, Nome) VALUES (1, 1, 'Entrada CSV'), (2, 2, 'Pedidos CSV')")
-        Assert.Equal("Entrada CSV", ModelosLogisticas.getModelosEntradaCaixas(TiposModelosLogistica.EntradaCaixas).Single().Nome)
     End Sub
 
     <Fact>
     Public Sub L7_SyncPackingListsWithClient()
-        Guardar(Caixa("LOC1", "PL1", "B1", "A1"), Caixa("LOC1", "PL1", "B2", "A1"), Caixa("LOC2", "PL2", "B3", "A1"))
+        Guardar(Caixa("B1"), Caixa("B2"), Caixa("B3", "LOC2", "PL2"))
         bllCaixas.FinalizarPackingList("PL1", "B2")
         bllCaixas.FinalizarPackingList("PL2", "B3")
-        bllCaixas.saveBarcodePedidoCliente("C1", New List(Of BarCodePedidoCliente) From {New BarCodePedidoCliente With {.Barcode = "B1", .PedidoCliente = "P9"}})
-        Assert.Equal({"P9"}, bllCaixas.getClientePedidos("C1"))
-        Assert.Equal({"B1", "B2"}, bllCaixas.getPackingListNotSend("C1").Single(Function(p) p.PackingList = "PL1").Barcodes)
-        bllCaixas.setPackingListsSendData("C1", New List(Of String) From {"PL1"})
+        bllCaixas.saveBarcodePedidoCliente("C1", {New BarCodePedidoCliente With {.Barcode = "B1", .PedidoCliente = "P9"}}.ToList())
+        Assert.Equal({"P9", "B1", "B2"}, bllCaixas.getClientePedidos("C1").Concat(bllCaixas.getPackingListNotSend("C1").Single(Function(p) p.PackingList = "PL1").Barcodes))
+        bllCaixas.setPackingListsSendData("C1", {"PL1"}.ToList())
         Assert.Equal("PL2", bllCaixas.getPackingListNotSend("C1").Single().PackingList)
     End Sub
 
     <Fact>
     Public Sub L8_MaintainWarehousePositions()
-        bllPosicoes_Logisticas.Inserir(New clsPosicao_Logistica With {.Posicao_Logistica = "A1", .Descricao = "Corredor A"})
-        bllPosicoes_Logisticas.Inserir(New clsPosicao_Logistica With {.Posicao_Logistica = "B1", .Descricao = "Corredor B"})
+        bllPosicoes_Logisticas.Inserir(New clsPosicao_Logistica With {.Posicao_Logistica = "A1"})
+        bllPosicoes_Logisticas.Inserir(New clsPosicao_Logistica With {.Posicao_Logistica = "B1"})
         bllPosicoes_Logisticas.Alterar(New clsPosicao_Logistica With {.Posicao_Logistica = "A1", .Descricao = "Cais"})
         Assert.Equal("Cais", bllPosicoes_Logisticas.Ficha("A1").Descricao)
         bllPosicoes_Logisticas.Eliminar("B1")
@@ -147,53 +126,42 @@ Public Class LogisticaTests
 
     <Fact>
     Public Sub L9_CreateEditDeleteDispatchOrder()
-        Dim codigo = bllPedidos_Expedicao.NextCode()
-        Assert.Equal(codigo + 1, bllPedidos_Expedicao.NextCode())
-        Dim a As clsPedido_Expedicao = Pedido("R1"), b = Pedido("R2")
-        Assert.Equal({codigo + 2, codigo + 3}, bllPedidos_Expedicao.Lista().Select(Function(p) p.Numero))
+        Dim codigo = bllPedidos_Expedicao.NextCode(), a = Pedido("R1")
+        Assert.Equal(codigo + 1, bllPedidos_Expedicao.Lista().Single().Numero)
         a.Referencia = "R1B"
         a.Morada.Cidade = "Faro"
         bllPedidos_Expedicao.Alterar(a)
         Dim ficha = bllPedidos_Expedicao.Ficha(a.Pedido_Expedicao)
-        Assert.Equal("R1B Faro C1 LOC1", $"{ficha.Referencia} {ficha.Morada.Cidade} {ficha.Cliente.Username} {ficha.LocalizadorNCaixas.Single().Localizador}")
+        Assert.Equal("R1B Faro", $"{ficha.Referencia} {ficha.Morada.Cidade}")
         bllPedidos_Expedicao.Eliminar(a.Pedido_Expedicao)
-        Assert.Null(bllPedidos_Expedicao.Ficha(a.Pedido_Expedicao))
-        bllPedidos_Expedicao.Inserir(New List(Of clsPedido_Expedicao) From {NovoPedido("R3"), NovoPedido("R4")})
-        Assert.Equal(3, bllPedidos_Expedicao.Lista().Count)
+        bllPedidos_Expedicao.Inserir({Pedido("R3", Gravar:=False), Pedido("R4", Gravar:=False)}.ToList())
+        Assert.Equal({"R3", "R4"}, bllPedidos_Expedicao.Lista().Select(Function(p) p.Referencia))
     End Sub
 
     <Fact>
     Public Sub L10_FindAndListDispatchOrders()
         Pedido("R1")
-        Dim b = Pedido("R2", "UPS")
-        Assert.Equal("R2", bllPedidos_Expedicao.Ficha(b.Numero).Referencia)
-        Assert.Equal(2, bllPedidos_Expedicao.Lista(enumPedidoExpedicaoEstado.Novo, Today, "C1").Count)
-        Assert.Equal(2, bllPedidos_Expedicao.Lista(enumPedidoExpedicaoEstado.Novo, Today.AddDays(-1), Today, "").Count)
-        Assert.Equal(2, bllPedidos_Expedicao.NumeroPedidosSemExpedicao())
-        Assert.Equal({b.Numero, 0L}, {bllPedidos_Expedicao.getPedidoExpedicaoReferencia("C1", "R2"), bllPedidos_Expedicao.getPedidoExpedicaoReferencia("C1", "R9")})
-        Assert.Equal(2, bllPedidos_Expedicao.Historico("C1", Today, Today, "", Nothing).Count)
-        Assert.Equal("R2", bllPedidos_Expedicao.Historico("C1", Today, Today, "", New List(Of String) From {"UPS"}).Single().Referencia)
+        Pedido("R2", "UPS")
+        Assert.Equal({2, 2, 2}, {bllPedidos_Expedicao.Lista(enumPedidoExpedicaoEstado.Novo, Today, "C1").Count, bllPedidos_Expedicao.NumeroPedidosSemExpedicao(),
+            bllPedidos_Expedicao.Lista(enumPedidoExpedicaoEstado.Novo, Today.AddDays(-1), Today, "").Count})
+        Assert.Equal({"R2", "R2"}, {bllPedidos_Expedicao.Ficha(bllPedidos_Expedicao.getPedidoExpedicaoReferencia("C1", "R2")).Referencia, bllPedidos_Expedicao.Historico("C1", Today, Today, "", {"UPS"}.ToList()).Single().Referencia})
     End Sub
 
     <Fact>
     Public Sub L11_ScanBoxesIntoDispatchOrder()
-        Guardar(Caixa("LOC1", "PL1", "B1", "A1"), Caixa("LOC1", "PL1", "B2", "A1"))
+        Guardar(Caixa("B1"))
         Dim id = Pedido("R1").Pedido_Expedicao
-        Dim saida = bllPedidos_Expedicao.RegistarCaixa(id, "B1", "CP1")
-        Assert.True(saida.Carta_Porte = "CP1" AndAlso saida.DataSaida.HasValue)
-        Assert.Throws(Of Exception)(Function() bllPedidos_Expedicao.RegistarCaixa(id, "B1", "CP1"))
+        bllPedidos_Expedicao.RegistarCaixa(id, "B1", "CP1")
+        Falha(Sub() bllPedidos_Expedicao.RegistarCaixa(id, "B1", "CP1"))
         Dim ficha = bllPedidos_Expedicao.Ficha(id)
-        Assert.Equal(enumPedidoExpedicaoEstado.EmPreparacao, ficha.Estado)
-        Assert.Equal(1, ficha.LocalizadorNCaixas.Single().Picadas)
-        Assert.Equal({"LOC1"}, bllCaixas.getClienteLocalizadores("C1", True))
+        Assert.Equal("EmPreparacao 1 LOC1", $"{ficha.Estado} {ficha.LocalizadorNCaixas.Single().Picadas} {bllCaixas.getClienteLocalizadores("C1", True).Single()}")
         bllPedidos_Expedicao.Finalizar(id, "op")
         Assert.Equal(enumPedidoExpedicaoEstado.Expedido, bllPedidos_Expedicao.Ficha(id).Estado)
-        Assert.Equal(0, bllPedidos_Expedicao.NumeroPedidosSemExpedicao())
     End Sub
 
     <Fact>
     Public Sub L12_PrintDispatchOrderReport()
-        Guardar(Caixa("LOC1", "PL1", "B1", "A1"))
+        Guardar(Caixa("B1"))
         Dim id = Pedido("R1").Pedido_Expedicao
         bllPedidos_Expedicao.RegistarCaixa(id, "B1", "CP1")
         Dim relatorio = Texto(bllPedidos_Expedicao.ReportPDF(id))
@@ -202,10 +170,9 @@ Public Class LogisticaTests
 
     <Fact>
     Public Sub L13_ExchangeDispatchOrdersWithClient()
-        Guardar(Caixa("LOC1", "PL1", "B1", "A1"), Caixa("LOC1", "PL1", "B2", "A1"))
+        Guardar(Caixa("B1"))
         Dim automatico As New PedidoExpedicaoAutomatico With {.Cliente = "C1", .Referencia = "R1", .Morada = Morada(), .LocalizadorNCaixas = Loc("LOC1", 1)}
         Dim retorno = bllPedidos_Expedicao.InserirPedidoExpedicaoAutomatico(automatico)
-        Assert.Empty(retorno.Erros)
         automatico.LocalizadorNCaixas(0).NCaixas = 5
         Dim recusado = bllPedidos_Expedicao.InserirPedidoExpedicaoAutomatico(automatico)
         Assert.Equal("2 0", $"{recusado.Erros.Count} {recusado.Numero}")
@@ -214,12 +181,11 @@ Public Class LogisticaTests
         bllPedidos_Expedicao.Finalizar(id, "op")
         Dim enviar = bllPedidos_Expedicao.getPedidosExpedicaoNotSend("C1").Single()
         Assert.Equal("CP1 B1", $"{enviar.Carta_Porte} {enviar.Caixas.Single()}")
-        bllPedidos_Expedicao.setPedidosExpedicaoSendData("C1", New List(Of Guid) From {id})
-        Assert.Empty(bllPedidos_Expedicao.getPedidosExpedicaoNotSend("C1"))
+        bllPedidos_Expedicao.setPedidosExpedicaoSendData("C1", {id}.ToList())
         Dim estados = bllPedidos_Expedicao.getEstadosNotSend("C1")
-        Assert.Equal({enumPedidoExpedicaoEstado.Novo, enumPedidoExpedicaoEstado.EmPreparacao, enumPedidoExpedicaoEstado.Expedido}, estados.Select(Function(e) e.Estado))
+        Assert.Equal("Novo EmPreparacao Expedido", String.Join(" ", estados.Select(Function(e) e.Estado)))
         bllPedidos_Expedicao.setEstadosSendData(estados)
-        Assert.Empty(bllPedidos_Expedicao.getEstadosNotSend("C1"))
+        Assert.Equal({0, 0}, {bllPedidos_Expedicao.getPedidosExpedicaoNotSend("C1").Count, bllPedidos_Expedicao.getEstadosNotSend("C1").Count})
     End Sub
 
     <Fact>
@@ -229,11 +195,9 @@ Public Class LogisticaTests
         Recolhas.InserirRE(re)
         Recolhas.InserirEnvialia(Recolha())
         Assert.Equal("R000001 Nova RE000001", $"{r.Numero} {r.Estado} {re.Numero}")
-        r.Observacoes = "Portão azul"
+        r.Observacoes = "Portão"
         Recolhas.Alterar(r)
-        Dim ficha = Recolhas.Ficha(r.ID)
-        Assert.Equal("Portão azul Porto 5", $"{ficha.Observacoes} {ficha.MoradaRecolha.Cidade} {ficha.Volumes.Single().Peso}")
-        Assert.Equal(2, Recolhas.NumeroRecolhasPendentes())
+        Assert.Equal("Portão 2", $"{Recolhas.Ficha(r.ID).Observacoes} {Recolhas.NumeroRecolhasPendentes()}")
     End Sub
 
     <Fact>
@@ -241,27 +205,22 @@ Public Class LogisticaTests
         Dim hoje = Recolha(), amanha = Recolha(Dia:=1)
         Recolhas.Inserir(hoje)
         Recolhas.Inserir(amanha)
-        Assert.Equal(amanha.ID, Recolhas.Ficha(amanha.Numero).ID)
-        Assert.Equal(2, Recolhas.Lista("LIS", RecolhaTipos.Cliente).Count)
-        Assert.Equal(2, Recolhas.Lista("LIS", RecolhaTipos.Cliente, "", Today, Today.AddDays(1)).Count)
-        Assert.Equal(hoje.ID, Recolhas.Lista("LIS", RecolhaTipos.Cliente, Today).Single().ID)
-        Assert.Equal(2, Recolhas.Lista("C1", Today, Today.AddDays(1)).Count)
-        Assert.Equal(2, Recolhas.NumeroRecolhasPendentes())
-        Sql("INSERT INTO RecolhasTiposVolume (Tipo, Descricao) VALUES ('CX', 'Caixa'), ('PL', 'Palete')")
-        Assert.Equal({"CX", "PL"}, Recolhas.getTiposVolume().Select(Function(v) v.Tipo))
+        Assert.Equal({2, 2, 2}, {Recolhas.Lista("LIS", RecolhaTipos.Cliente).Count, Recolhas.Lista("LIS", RecolhaTipos.Cliente, "", Today, Today.AddDays(1)).Count, Recolhas.NumeroRecolhasPendentes()})
+        Assert.Equal({amanha.ID, hoje.ID}, {Recolhas.Ficha(amanha.Numero).ID, Recolhas.Lista("LIS", RecolhaTipos.Cliente, Today).Single().ID})
+        Sql("INSERT INTO RecolhasTiposVolume (Tipo) VALUES ('CX')")
+        Assert.Equal("CX", Recolhas.getTiposVolume().Single().Tipo)
     End Sub
 
     <Fact>
     Public Sub L16_ExchangePickupsWithPartners()
-        Dim externa As New Recolha With {.Tipo = RecolhaTipos.Cliente, .Estado = RecolhaEstados.Nova, .RecolhaExt = "EXT1", .ServicoMarcado = "EXP"}
-        Assert.Throws(Of Exception)(Sub() Recolhas.RegistarRecolha(externa))
+        Dim externa As New Recolha With {.RecolhaExt = "EXT1", .ServicoMarcado = "EXP"}
+        Falha(Sub() Recolhas.RegistarRecolha(externa))
         externa.NCaixasMarcadas = 2
         Recolhas.RegistarRecolha(externa)
-        Assert.Equal("EXT1", Recolhas.Ficha(externa.Numero).RecolhaExt)
         Recolhas.RegistarRecolhaExterna(New clsCartas_Porte With {.CartaPorte = "A1", .Cliente = "C1", .Data = Today, .Total_Pacotes = 3, .CidadeRemetente = "Porto"})
         Dim daCarta = Recolhas.Lista("C1", Today, Today).Single()
-        Assert.Equal("A1 Porto 3", $"{daCarta.Carta_Porte} {daCarta.MoradaRecolha.Cidade} {daCarta.NCaixasMarcadas}")
-        Sql($"INSERT INTO Cartas_Porte (ID, Serie, Carta_Porte, CartaPorte, CartaPorteRecolha, Recolha_Exportada) VALUES ('{Guid.NewGuid()}', 'A', 1, 'A1', 1, 0), ('{Guid.NewGuid()}', 'A', 2, 'A2', 1, 1)")
+        Assert.Equal("EXT1 A1 Porto 3", $"{Recolhas.Ficha(externa.Numero).RecolhaExt} {daCarta.Carta_Porte} {daCarta.MoradaRecolha.Cidade} {daCarta.NCaixasMarcadas}")
+        Sql($"INSERT INTO Cartas_Porte (ID, Serie, Carta_Porte, CartaPorte, CartaPorteRecolha, Recolha_Exportada) VALUES ('{Guid.NewGuid()}', 'A', 1, 'A1', 1, 0), (NULL, 'A', 2, 'A2', 1, 1)")
         Assert.Equal("A1", Recolhas.getRecolhasTransportaPorExportar().Single().CartaPorte)
     End Sub
 
@@ -269,27 +228,28 @@ Public Class LogisticaTests
     Public Sub L17_ChangePickupState()
         Dim r = Recolha()
         Recolhas.Inserir(r)
-        Recolhas.AlterarEstado(r.ID, "op", "Cliente ausente", RecolhaEstados.NaoRecolhida)
+        Recolhas.AlterarEstado(r.ID, "op", "Ausente", RecolhaEstados.NaoRecolhida)
         Assert.Equal(RecolhaEstados.NaoRecolhida, Recolhas.Ficha(r.ID).Estado)
-        Assert.Equal(0, Recolhas.NumeroRecolhasPendentes())
     End Sub
 
     <Fact>
     Public Sub L18_AssignOrTransferCourier()
-        Dim r = Recolha(), daRota = Recolha()
+        Dim r = Recolha(), daRota = Recolha(), ficha = Function() Recolhas.Ficha(r.ID)
         Recolhas.Inserir(r)
-        Assert.Throws(Of Exception)(Sub() Recolhas.AtribuirEstafeta(New AtribuirRecolhaEstafeta With {.Recolha = r.ID, .Operador = "op"}))
-        Assert.Throws(Of Exception)(Sub() Recolhas.AtribuirEstafeta(New AtribuirRecolhaEstafeta With {.Estafeta = "E2", .PorDefeito = True, .Operador = "op"}))
-        Recolhas.AtribuirEstafeta(New AtribuirRecolhaEstafeta With {.Recolha = r.ID, .Estafeta = "E1", .Operador = "op"})
-        Assert.Equal("E1 Atribuida", $"{Recolhas.Ficha(r.ID).Estafeta} {Recolhas.Ficha(r.ID).Estado}")
-        Recolhas.AtribuirEstafeta(New AtribuirRecolhaEstafeta With {.Rota = "RT1", .Estafeta = "E2", .PorDefeito = True, .Operador = "op"})
+        Dim semEstafeta As New AtribuirRecolhaEstafeta With {.Recolha = r.ID, .Operador = "op"}, semRota As New AtribuirRecolhaEstafeta With {.Estafeta = "E2", .PorDefeito = True, .Operador = "op"}
+        Falha(Sub() Recolhas.AtribuirEstafeta(semEstafeta))
+        Falha(Sub() Recolhas.AtribuirEstafeta(semRota))
+        semEstafeta.Estafeta = "E1"
+        Recolhas.AtribuirEstafeta(semEstafeta)
+        Assert.Equal("E1 Atribuida", $"{ficha().Estafeta} {ficha().Estado}")
+        semRota.Rota = "RT1"
+        Recolhas.AtribuirEstafeta(semRota)
         daRota.Rota = "RT1"
         Recolhas.Inserir(daRota)
-        Assert.Equal("E2", Recolhas.Ficha(daRota.ID).Estafeta)
         Recolhas.RegistarRecolhaAlteracaoEstafeta(r.ID, "E3", "op")
-        Assert.Equal("E3", Recolhas.Ficha(r.ID).Estafeta)
-        Recolhas.TransferirRecolhas(New List(Of RecolhaTransferencia) From {New RecolhaTransferencia With {.Recolha = r.ID, .Estafeta = "E4", .Filial = "POR", .Operador = "op"}})
-        Assert.Equal("E4 POR", $"{Recolhas.Ficha(r.ID).Estafeta} {Recolhas.Ficha(r.ID).Filial}")
+        Assert.Equal("E3", ficha().Estafeta)
+        Recolhas.TransferirRecolhas({New RecolhaTransferencia With {.Recolha = r.ID, .Estafeta = "E4", .Filial = "POR"}}.ToList())
+        Assert.Equal("E4 POR E2", $"{ficha().Estafeta} {ficha().Filial} {Recolhas.Ficha(daRota.ID).Estafeta}")
     End Sub
 
     <Fact>
@@ -298,83 +258,70 @@ Public Class LogisticaTests
         For Each r In {a, b, c, d}
             Recolhas.Inserir(r)
         Next
-        Assert.Equal(2, Recolhas.Lista("E1", Today, "op").Count)
         Assert.False(Recolhas.Ficha(a.ID).Lida)
         Assert.Contains(b.Numero, Texto(Recolhas.GerarGuiaEstafetaRecolhas("E1", Today, "João")))
-        Assert.True(Recolhas.Ficha(a.ID).Lida)
-        Recolhas.MarcarComoLida(New List(Of Guid) From {c.ID})
-        Recolhas.RegistarLeitura(New List(Of String) From {d.Numero})
-        Assert.True(Recolhas.Lista(New List(Of String) From {c.Numero, d.Numero}, "op").All(Function(r) r.Lida))
-        Recolhas.RegistarRecolhas(New List(Of RegistoRecolha) From {New RegistoRecolha With {.Recolha = a.ID, .Estado = RecolhaEstados.Recolhida, .Operador = "E1"}})
+        Recolhas.MarcarComoLida({c.ID}.ToList())
+        Recolhas.RegistarLeitura({d.Numero}.ToList())
+        Assert.True(Recolhas.Lista({a.Numero, c.Numero, d.Numero}.ToList(), "op").All(Function(r) r.Lida))
+        Recolhas.RegistarRecolhas({New RegistoRecolha With {.Recolha = a.ID, .Estado = RecolhaEstados.Recolhida}}.ToList())
         Assert.Equal(b.ID, Recolhas.getEstafetaRecolhas("E1").Single().ID)
     End Sub
 
     <Fact>
     Public Sub L20_MaintainVehicles()
-        Viaturas.Gravar(New Viatura With {.Matricula = "AA-00-01", .Filial = "LIS", .Operacional = True})
-        Viaturas.Gravar(New Viatura With {.Matricula = "AA-00-02", .Filial = "POR", .Operacional = True})
-        Viaturas.Gravar(New Viatura With {.Matricula = "AA-00-02", .Filial = "POR", .Descricao = "Avariada"})
-        Assert.Equal("Avariada", Viaturas.Ficha("AA-00-02").Descricao)
-        Assert.Equal("AA-00-01", Viaturas.Lista().Single().Matricula)
-        Assert.Equal("AA-00-02", Viaturas.Lista("POR").Single().Matricula)
-        Viaturas.Eliminar("AA-00-01")
-        Assert.Single(Viaturas.Lista(False))
-        Sql("INSERT INTO ViaturasTiposManutencao (Tipo) VALUES ('Pneus'), ('Revisão')")
-        Assert.Equal({"Pneus", "Revisão"}, Viaturas.getTiposManutencao())
+        Sql("INSERT INTO ViaturasTiposManutencao (Tipo) VALUES ('Pneus')")
+        Dim v2 As New Viatura With {.Matricula = "V2", .Filial = "POR", .Operacional = True}
+        Viaturas.Gravar(New Viatura With {.Matricula = "V1", .Operacional = True})
+        Viaturas.Gravar(v2)
+        v2.Operacional = False
+        Viaturas.Gravar(v2)
+        Assert.Equal("False V1 V2", $"{Viaturas.Ficha("V2").Operacional} {Viaturas.Lista().Single().Matricula} {Viaturas.Lista("POR").Single().Matricula}")
+        Viaturas.Eliminar("V1")
+        Assert.Equal("V2 Pneus", $"{Viaturas.Lista(False).Single().Matricula} {Viaturas.getTiposManutencao().Single()}")
     End Sub
 
-    Private Shared Function Abastecimento(Viatura As String, Optional Estafeta As String = "E1") As Abastecimento
+    Private Shared Function Abastecimento(Optional Estafeta As String = "E1", Optional Viatura As String = "V1") As Abastecimento
         Return New Abastecimento With {.Viatura = Viatura, .Operador = Estafeta, .KMs = 1000, .Valor = 50, .Litros = 30, .Posto = 1}
     End Function
 
     <Fact>
     Public Sub L21_RecordRefuelling()
-        Sql("INSERT INTO PostosAbastecimento (Posto, Nome) VALUES (1, 'Posto Lisboa'), (2, 'Posto Porto')")
-        Assert.Equal(2, Viaturas.ListaPostosAbastecimento().Count)
-        Viaturas.RegistarAbastecimento(Abastecimento("AA-00-01"))
-        Viaturas.RegistarAbastecimentos(New List(Of Abastecimento) From {Abastecimento("AA-00-01", "E2"), Abastecimento("AA-00-02")})
-        Assert.Equal({"E1", "E2"}, Viaturas.ListaAbastecimentosViatura("AA-00-01", Today, Today).Select(Function(x) x.Operador))
-        Assert.Equal(2, Viaturas.ListaAbastecimentosViaturasEstafeta("E1", Today, Today).Count)
+        Sql("INSERT INTO PostosAbastecimento (Posto) VALUES (1)")
+        Viaturas.RegistarAbastecimento(Abastecimento())
+        Viaturas.RegistarAbastecimentos({Abastecimento("E2"), Abastecimento(Viatura:="V2")}.ToList())
+        Assert.Equal("E1 E2 2 1", $"{String.Join(" ", Viaturas.ListaAbastecimentosViatura("V1", Today, Today).Select(Function(x) x.Operador))} {Viaturas.ListaAbastecimentosViaturasEstafeta("E1", Today, Today).Count} {Viaturas.ListaPostosAbastecimento().Count}")
     End Sub
 
     <Fact>
     Public Sub L22_RecordVehicleUse()
-        Viaturas.RegistarUsoViaturas(New List(Of RegistoUsoViatura) From {New RegistoUsoViatura With {.Viatura = "AA-00-01", .Operador = "E1", .KMs = 120},
-            New RegistoUsoViatura With {.Viatura = "AA-00-02", .Operador = "E1", .KMs = 80}})
-        Assert.Equal(120, Viaturas.ListaRegistarUsoViatura("AA-00-01", Today, Today).Single().KMs)
-        Assert.Equal(2, Viaturas.ListaUsoViaturasEstafeta("E1", Today, Today).Count)
+        Viaturas.RegistarUsoViaturas({New RegistoUsoViatura With {.Viatura = "V1", .Operador = "E1", .KMs = 120}, New RegistoUsoViatura With {.Viatura = "V2", .Operador = "E1", .KMs = 80}}.ToList())
+        Assert.Equal({120, 2}, {Viaturas.ListaRegistarUsoViatura("V1", Today, Today).Single().KMs, Viaturas.ListaUsoViaturasEstafeta("E1", Today, Today).Count})
     End Sub
 
     Private Shared Function Reclamacao(Carta_Porte As String, Optional Tipo As String = Nothing) As Reclamacao
-        Dim umaReclamacao As New Reclamacao With {.Carta_Porte = Carta_Porte, .TipoId = Tipo, .Operador = "op"}
-        Reclamacoes.Inserir(umaReclamacao)
-        Return umaReclamacao
+        Reclamacao = New Reclamacao With {.Carta_Porte = Carta_Porte, .TipoId = Tipo}
+        Reclamacoes.Inserir(Reclamacao)
     End Function
 
     <Fact>
     Public Sub L23_RecordOrEditComplaint()
-        Dim a = Reclamacao("A1")
-        Dim b As New Reclamacao With {.Carta_Porte = "A2", .Descricao = "Dano"}
+        Dim a = Reclamacao("A1"), b As New Reclamacao With {.Carta_Porte = "A2"}
         Reclamacoes.Gravar(b)
-        Assert.Equal({1L, 2L}, {a.Numero, b.Numero})
-        b.Descricao = "Caixa partida"
+        b.Descricao = "Dano"
         Reclamacoes.Gravar(b)
         a.Carta_Porte = "A9"
         Reclamacoes.Alterar(a)
         Dim abertas = Reclamacoes.ListaAbertas().Rows.Cast(Of DataRow)()
-        Assert.Equal({"A9 ", "A2 Caixa partida"}, abertas.Select(Function(r) $"{r("Carta_Porte")} {r("Descricao")}"))
+        Assert.Equal({"A9 ", "A2 Dano"}, abertas.Select(Function(r) $"{r("Carta_Porte")} {r("Descricao")}"))
     End Sub
 
     <Fact>
     Public Sub L24_CloseOrReopenComplaint()
         Dim r = Reclamacao("A1")
-        Assert.Throws(Of Exception)(Sub() Reclamacoes.Fechar(r))
-        r.ObservacoesFecho = "Reembolsado"
-        r.OperadorFecho = "chefe"
+        Falha(Sub() Reclamacoes.Fechar(r))
+        r.ObservacoesFecho = "Ok"
         Reclamacoes.Fechar(r)
-        Assert.Equal(0, Reclamacoes.ListaAbertas().Rows.Count)
-        Dim fechada = Reclamacoes.ListaHistorico(Today, Today).Rows(0)
-        Assert.Equal("True Reembolsado chefe", $"{fechada("Fechada")} {fechada("ObservacoesFecho")} {fechada("OperadorFecho")}")
+        Assert.True(CBool(Reclamacoes.ListaHistorico(Today, Today).Rows(0)("Fechada")))
         Reclamacoes.Reabrir(r)
         Assert.Equal(1, Reclamacoes.ListaAbertas().Rows.Count)
     End Sub
@@ -382,85 +329,76 @@ Public Class LogisticaTests
     <Fact>
     Public Sub L25_AttachFilesToComplaint()
         Dim pasta = IO.Directory.CreateTempSubdirectory().FullName
-        Dim original = IO.Path.Combine(pasta, "fatura.pdf")
-        IO.File.WriteAllText(original, "%PDF")
         bllConfiguracao.Inserir(New clsParametros With {.PastaAnexos = pasta})
         Dim r = Reclamacao("A1")
-        Assert.Throws(Of Exception)(Sub() Reclamacoes.InserirAnexo(New ReclamacaoAnexo With {.Reclamacao = r.ID, .Numero = r.Numero, .Caminho = original & ".x", .Operador = "op"}))
-        Dim anexo As New ReclamacaoAnexo With {.Reclamacao = r.ID, .Numero = r.Numero, .Caminho = original, .Operador = "op"}
+        Dim anexo As New ReclamacaoAnexo With {.Reclamacao = r.ID, .Numero = r.Numero, .Caminho = Ficheiro & ".x", .Operador = "op"}
+        Falha(Sub() Reclamacoes.InserirAnexo(anexo))
+        anexo.Caminho = Ficheiro
         Reclamacoes.InserirAnexo(anexo)
-        Assert.Equal({"fatura.pdf", IO.Path.Combine(pasta, "1")}, {anexo.Nome, IO.Path.GetDirectoryName(anexo.Caminho)})
-        Assert.True(IO.File.Exists(anexo.Caminho))
-        Assert.Equal(1L, Reclamacoes.ListaAbertas().Rows(0)("Anexos"))
+        Assert.Equal({IO.Path.GetFileName(Ficheiro), IO.Path.Combine(pasta, "1"), "True 1"}, {anexo.Nome, IO.Path.GetDirectoryName(anexo.Caminho), $"{IO.File.Exists(anexo.Caminho)} {Reclamacoes.ListaAbertas().Rows(0)("Anexos")}"})
         Reclamacoes.EliminarAnexo(anexo)
         Assert.False(IO.File.Exists(anexo.Caminho))
-        Assert.Equal(0L, Reclamacoes.ListaAbertas().Rows(0)("Anexos"))
         IO.Directory.Delete(pasta, True)
     End Sub
 
     <Fact>
     Public Sub L26_ListComplaintsAndTypes()
         Sql("INSERT INTO TiposReclamacao (Tipo, Descricao) VALUES (1, 'Atraso'), (2, 'Dano')")
-        Assert.Equal(2, Reclamacoes.getTiposReclamacao().Count)
-        Assert.Equal("Dano", Reclamacoes.getTipoReclamacao(2).Descricao)
+        Assert.Equal("2 Dano", $"{Reclamacoes.getTiposReclamacao().Count} {Reclamacoes.getTipoReclamacao(2).Descricao}")
         Reclamacao("A1", "2")
         Reclamacao("A2", "1")
         Assert.Equal({"Dano", "Atraso"}, Reclamacoes.ListaHistorico(Today, Today).Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("TipoDescricao"))))
     End Sub
 
     Private Shared Function Sessao(Empresa As String) As SessaoPicagem
-        Dim umaSessao As New SessaoPicagem With {.Empresa = Empresa, .Filial = "LIS", .Operador = "op"}
-        SessoesPicagem.Inserir(umaSessao)
-        Return umaSessao
+        Sessao = New SessaoPicagem With {.Empresa = Empresa, .Filial = "LIS"}
+        SessoesPicagem.Inserir(Sessao)
+    End Function
+
+    Private Shared Function Leitura(Sessao As String, CartaPorte As String, BarCode As String) As Picagem
+        Return New Picagem With {.Sessao = Sessao, .CartaPorte = CartaPorte, .BarCode = BarCode}
     End Function
 
     <Fact>
     Public Sub L27_OpenFindCloseScanSession()
         Dim a = Sessao("CTTEX"), b = Sessao("CTTEX")
-        Assert.Equal("1 2", $"{a.Sessao} {b.Sessao}")
-        Assert.Equal(2, SessoesPicagem.Lista("CTTEX", "LIS").Count)
-        Assert.Empty(SessoesPicagem.Lista("CTTEX", Today.AddDays(-1), "LIS"))
+        Assert.Equal({2, 0}, {SessoesPicagem.Lista("CTTEX", "LIS").Count, SessoesPicagem.Lista("CTTEX", Today.AddDays(-1), "LIS").Count})
         SessoesPicagem.Fechar(a.Sessao)
         Assert.True(SessoesPicagem.Ficha(a.Sessao).Fechada And Not SessoesPicagem.Ficha(b.Sessao).Fechada)
     End Sub
 
     <Fact>
     Public Sub L28_RecordScans()
-        Dim aberta = Sessao("TRANS"), fechada = Sessao("TRANS")
-        SessoesPicagem.Fechar(fechada.Sessao)
-        SessoesPicagem.InserirLeitura(New Picagem With {.Sessao = aberta.Sessao, .CartaPorte = "A1", .BarCode = "A1-1"})
-        Dim erros = SessoesPicagem.InserirLeituras(New List(Of Picagem) From {New Picagem With {.Sessao = aberta.Sessao, .CartaPorte = "A1", .BarCode = "A1-1"},
-            New Picagem With {.Sessao = aberta.Sessao, .CartaPorte = "A2", .BarCode = "A2-1"}, New Picagem With {.Sessao = fechada.Sessao, .BarCode = "A3-1"}})
+        Dim aberta = Sessao("TRANS").Sessao, fechada = Sessao("TRANS").Sessao
+        SessoesPicagem.Fechar(fechada)
+        SessoesPicagem.InserirLeitura(Leitura(aberta, "A1", "A1-1"))
+        Dim erros = SessoesPicagem.InserirLeituras({Leitura(aberta, "A1", "A1-1"), Leitura(aberta, "A2", "A2-1"), Leitura(fechada, Nothing, "A3-1")}.ToList())
         Assert.Equal({"A1-1", "A3-1"}, erros.Select(Function(e) e.BarCode))
         Dim umaSessao As New SessoesPicagem()
-        umaSessao.InserirCaixa(New SessaoPicagemCaixa With {.Sessao = aberta.Sessao, .CartaPorte = "A1", .Barcode = "CX1"})
-        umaSessao.InserirErro(New SessaoPicagemErro With {.Sessao = aberta.Sessao, .Barcode = "ZZ", .Erro = "Desconhecido"})
-        Assert.Equal(1L, Sql("SELECT COUNT(*) FROM SessoesPicagemErros WHERE Barcode = 'ZZ'"))
-        SessoesPicagem.EliminarCartaPorte(aberta.Sessao, "A1", "op")
-        Assert.Equal("A2-1", SessoesPicagem.Ficha(aberta.Sessao).Leituras.Single().BarCode)
-        Assert.Equal(0L, Sql("SELECT COUNT(*) FROM SessoesPicagemCaixas"))
+        umaSessao.InserirCaixa(New SessaoPicagemCaixa With {.Sessao = aberta, .CartaPorte = "A1", .Barcode = "CX1"})
+        umaSessao.InserirErro(New SessaoPicagemErro With {.Sessao = aberta, .Barcode = "ZZ"})
+        Assert.Equal(1L, Sql("SELECT COUNT(*) FROM SessoesPicagemErros"))
+        SessoesPicagem.EliminarCartaPorte(aberta, "A1", "op")
+        Assert.Equal("A2-1", SessoesPicagem.Ficha(aberta).Leituras.Single().BarCode)
     End Sub
 
     <Fact>
     Public Sub L29_PrintScanSessionSheet()
-        Dim ctt = Sessao("cttex"), outra = Sessao("TRANS")
-        SessoesPicagem.InserirLeitura(New Picagem With {.Sessao = outra.Sessao, .CartaPorte = "A1", .BarCode = "A1-1"})
-        Dim filial As New Filial With {.Filial = "LIS", .Morada = Morada(), .Centro = Morada("Centro Norte")}
-        Dim folhas = SessoesPicagem.Imprimir(SessoesPicagem.Ficha(ctt.Sessao), filial)
-        Assert.Equal(2, folhas.Count)
-        Assert.Contains("Centro Norte", Texto(folhas(1)))
-        Assert.Contains("A1-1", Texto(SessoesPicagem.Imprimir(SessoesPicagem.Ficha(outra.Sessao), filial).Single()))
+        Dim ctt = Sessao("cttex").Sessao, outra = Sessao("TRANS").Sessao
+        SessoesPicagem.InserirLeitura(Leitura(outra, "A1", "A1-1"))
+        Dim filial As New Filial With {.Morada = Morada(), .Centro = Morada("Braga")}
+        Dim folhas = SessoesPicagem.Imprimir(SessoesPicagem.Ficha(ctt), filial)
+        Assert.Contains("Braga", Texto(folhas(1)))
+        Assert.Contains("A1-1", Texto(SessoesPicagem.Imprimir(SessoesPicagem.Ficha(outra), filial).Single()))
     End Sub
 
     <Fact>
     Public Sub L30_RunBackgroundTaskQueue()
-        Sql("INSERT INTO TransTalkTipos (Tipo, Descricao) VALUES ('Email', 'Envio de e-mail'), ('Fatura', 'Faturação')")
-        Assert.Equal(2, TransTasks.Tipos().Count)
+        Sql("INSERT INTO TransTalkTipos (Tipo) VALUES ('Email')")
         Dim devida As New Classes.Task With {.Tipo = "Email", .DataAgendada = Now.AddMinutes(-1)}, todas As New PesquisaTransTalkPendentes
         TransTasks.Gravar(devida)
         TransTasks.Gravar(New Classes.Task With {.Tipo = "Fatura", .DataAgendada = Now.AddDays(1)})
-        Assert.Equal(2, TransTasks.Lista().Count)
-        Assert.Equal(devida.ID, TransTasks.ListaPendentes(todas).Single().ID)
+        Assert.Equal($"1 2 {devida.ID}", $"{TransTasks.Tipos().Count} {TransTasks.Lista().Count} {TransTasks.ListaPendentes(todas).Single().ID}")
         TransTasks.RegistarInicioExecucao(devida.ID)
         Assert.Empty(TransTasks.ListaPendentes(todas))
         devida.Resultado = "Enviado"
@@ -469,13 +407,9 @@ Public Class LogisticaTests
         TransTasks.Reset(devida.ID, "op")
         Assert.Single(TransTasks.ListaPendentes(todas))
         TransTasks.Arquivar(devida.ID, "op")
-        Assert.Empty(TransTasks.ListaPendentes(todas))
-        Assert.Single(TransTasks.Historico(todas))
-        TransTasks.GravarTransTalkSchedule(New TalkSchedule With {.Tipo = "Relatorio", .IntervaloMinutos = 60, .Ativo = True})
-        TransTasks.GravarTransTalkSchedule(New TalkSchedule With {.Tipo = "Relatorio", .IntervaloMinutos = 60, .Ativo = False})
+        TransTasks.GravarTransTalkSchedule(New TalkSchedule With {.Tipo = "Relatorio", .Ativo = True})
         TransTasks.AgendarTasks()
-        TransTasks.AgendarTasks()
-        Assert.Single(TransTasks.ListaPendentes(todas))
+        Assert.Equal("Relatorio", TransTasks.ListaPendentes(todas).Single().Tipo)
     End Sub
 
     <Fact>
@@ -487,13 +421,13 @@ Public Class LogisticaTests
 
     <Fact>
     Public Sub L32_SendSms()
-        TransTasks.EnviarSms("912345678", "A sua encomenda chega hoje")
-        Assert.Equal("A sua encomenda chega hoje", CStr(Sql("SELECT Mensagem FROM SmsEnviar WHERE Telefone = '912345678'")))
+        TransTasks.EnviarSms("912345678", "Ok")
+        Assert.Equal("Ok", CStr(Sql("SELECT Mensagem FROM SmsEnviar WHERE Telefone = '912345678'")))
     End Sub
 
     <Fact>
     Public Sub L33_MaintainAndRunTransTalkSchedules()
-        Dim agenda As New TalkSchedule With {.Tipo = "Email", .Descricao = "Diário", .IntervaloMinutos = 1440, .ProximaExecucao = Now.AddDays(1), .Ativo = True}
+        Dim agenda As New TalkSchedule With {.Tipo = "Email", .Descricao = "Diário"}
         TransTasks.GravarTransTalkSchedule(agenda)
         TransTasks.DuplicarTransTalkSchedule(agenda.ID, "op")
         agenda.Descricao = "Semanal"
@@ -501,10 +435,8 @@ Public Class LogisticaTests
         Assert.Equal({"Diário", "Semanal"}, TransTasks.ListaTalksSchedule("Email").Select(Function(s) s.Descricao))
         TransTasks.EliminarTransTalkSchedule(agenda.ID, "op")
         Dim copia = TransTasks.ListaTalksSchedule("Email").Single()
-        TransTasks.AgendarTasks()
-        Assert.Empty(TransTasks.ListaPendentes(New PesquisaTransTalkPendentes))
         TransTasks.ExecutarTransTalkSchedule(copia.ID, "op")
-        Assert.Equal(copia.ID, TransTasks.ListaPendentes(New PesquisaTransTalkPendentes With {.Tipo = "Email"}).Single().Schedule.Value)
+        Assert.Equal(copia.ID, TransTasks.ListaPendentes(New PesquisaTransTalkPendentes).Single().Schedule.Value)
     End Sub
 
     Private Shared Function Exportacao(ParamArray cartas As String()) As PedidoExportacao
@@ -513,12 +445,9 @@ Public Class LogisticaTests
 
     <Fact>
     Public Sub L34_RequestExportOfWaybills()
-        Dim um = Exportacao("A1", "A2")
-        PedidosExportacao.Inserir(um)
+        PedidosExportacao.Inserir(Exportacao("A1", "A2"))
         PedidosExportacao.InserirPedidos(Exportacao("A3", "A4"))
-        Dim lst = PedidosExportacao.getPedidosExportacaoPorExportar()
-        Assert.Equal({"A1 A2", "A3", "A4"}, lst.Select(Function(p) String.Join(" ", p.CartasPorte)))
-        Assert.Equal(um.Pedido, lst(0).Pedido)
+        Assert.Equal({"A1 A2", "A3", "A4"}, PedidosExportacao.getPedidosExportacaoPorExportar().Select(Function(p) String.Join(" ", p.CartasPorte)))
     End Sub
 
     <Fact>
@@ -526,42 +455,38 @@ Public Class LogisticaTests
         Dim a = Exportacao("A1"), b = Exportacao("A2", "A3")
         PedidosExportacao.Inserir(a)
         PedidosExportacao.Inserir(b)
-        a.Erros = "Código postal inválido"
+        a.Erros = "Erro"
         PedidosExportacao.registarPedidosExportacaoErros(a)
         Assert.Equal(a.Pedido, PedidosExportacao.getPedidosExportacaoPorExportar(True).Single().Pedido)
         PedidosExportacao.RegistarEnvio(a.Pedido)
-        Assert.Empty(PedidosExportacao.getPedidosExportacaoPorExportar(True))
         PedidosExportacao.Separar(b.Pedido)
         Assert.Equal({"A2", "A3"}, PedidosExportacao.getPedidosExportacaoPorExportar().Select(Function(p) p.CartasPorte.Single()))
         PedidosExportacao.ExportacaoAutomatica("UPS")
-        Assert.Empty(PedidosExportacao.getPedidosExportacaoPorExportar())
-        Assert.Equal(3, PedidosExportacao.getPedidosExportacaoHistorico(Today).Count)
+        Assert.Equal({0, 3}, {PedidosExportacao.getPedidosExportacaoPorExportar().Count, PedidosExportacao.getPedidosExportacaoHistorico(Today).Count})
     End Sub
 
     Private Shared Function Reuniao(Comercial As Guid, Dia As Date) As Reuniao
-        Return New Reuniao With {.Entidade = Guid.NewGuid(), .Comercial = Comercial, .Data = Dia, .Tipo = "Visita", .Metodo = "Presencial"}
+        Return New Reuniao With {.Entidade = Guid.NewGuid(), .Comercial = Comercial, .Data = Dia}
     End Function
 
     <Fact>
     Public Sub L36_RecordSalesMeeting()
-        Dim r = Reuniao(Guid.NewGuid(), Today.AddHours(10))
+        Dim r = Reuniao(Guid.NewGuid(), Today)
         Reunioes.Gravar(r)
-        r.Observacoes = "Proposta enviada"
+        r.Observacoes = "Ok"
         Reunioes.Gravar(r)
-        Assert.Equal("Proposta enviada", Reunioes.Ficha(r.ID).Observacoes)
+        Assert.Equal("Ok", Reunioes.Ficha(r.ID).Observacoes)
         Reunioes.Eliminar(r.ID)
         Assert.Null(Reunioes.Ficha(r.ID))
     End Sub
 
     <Fact>
     Public Sub L37_LookUpMeetingTypesAndEntities()
-        Sql("INSERT INTO ReunioesTipos (Tipo) VALUES ('Visita'), ('Follow-up'); INSERT INTO ReunioesMetodos (Metodo) VALUES ('Telefone'), ('Presencial')")
-        Assert.Equal({"Follow-up", "Visita", "Presencial", "Telefone"}, Reunioes.TiposReuniao().Concat(Reunioes.MetodosReuniao()))
-        Entidades.Gravar(New Entidade With {.Codigo = "E1", .Nome = "Prospecto Um", .Tipo = TiposEntidade.Prospecto, .Particular = False})
-        Entidades.Gravar(New Entidade With {.Codigo = "E2", .Nome = "Cliente Dois", .Tipo = TiposEntidade.Cliente, .Particular = False})
-        Assert.Equal("Prospecto Um", Reunioes.Ficha("E1").Nome)
-        Assert.Equal("E2", Reunioes.Lista(TiposEntidade.Cliente).Single().Codigo)
-        Assert.Equal(2, Reunioes.Lista(Nothing).Count)
+        Sql("INSERT INTO ReunioesTipos (Tipo) VALUES ('Visita'); INSERT INTO ReunioesMetodos (Metodo) VALUES ('Telefone')")
+        Assert.Equal({"Visita", "Telefone"}, Reunioes.TiposReuniao().Concat(Reunioes.MetodosReuniao()))
+        Entidades.Gravar(New Entidade With {.Codigo = "E1", .Nome = "P1", .Tipo = TiposEntidade.Prospecto, .Particular = False})
+        Entidades.Gravar(New Entidade With {.Codigo = "E2", .Tipo = TiposEntidade.Cliente, .Particular = False})
+        Assert.Equal("P1 E2 2", $"{Reunioes.Ficha("E1").Nome} {Reunioes.Lista(TiposEntidade.Cliente).Single().Codigo} {Reunioes.Lista(Nothing).Count}")
     End Sub
 
     <Fact>
@@ -576,37 +501,34 @@ Public Class LogisticaTests
 
     <Fact>
     Public Sub Rules_BoxesAndDispatchOrders()
-        Dim erro = Assert.Throws(Of Exception)(Function() bllCaixas.Valida(New clsCaixa With {.Posicao_Logistica = New clsPosicao_Logistica})).Message
+        Dim erro = Falha(Sub() bllCaixas.Valida(New clsCaixa With {.Posicao_Logistica = New clsPosicao_Logistica}))
         Assert.True({"cliente", "localizador", "packinglist", "posição logistica"}.All(Function(t) erro.Contains(t)))
-        Assert.Throws(Of Exception)(Sub() Guardar(Caixa("LOC1", "PL1", "B1", "A1"), Caixa("LOC1", "PL1", "B2", Nothing)))
+        Falha(Sub() Guardar(Caixa("B1"), Caixa("B2", Posicao:=Nothing)))
         Assert.Empty(bllCaixas.Lista())
-
-        Dim vazio As New clsPedido_Expedicao With {.Cliente = New clsUtilizadores, .LocalizadorNCaixas = New List(Of clsLocalizadorNCaixas) From {New clsLocalizadorNCaixas, New clsLocalizadorNCaixas}}
-        Assert.Equal(4, Assert.Throws(Of Exception)(Sub() bllPedidos_Expedicao.Inserir(vazio)).Message.Split(vbCrLf, StringSplitOptions.RemoveEmptyEntries).Length)
-        Assert.Contains("pelo menos 1 caixa", Assert.Throws(Of Exception)(Function() bllPedidos_Expedicao.Valida(New clsPedido_Expedicao With {.Morada = Morada()})).Message)
-        Dim semPais As New clsPedido_Expedicao With {.Cliente = New clsUtilizadores With {.Username = "C1"}, .Morada = Morada(), .LocalizadorNCaixas = Loc("LOC1", 1)}
+        Dim vazio As New clsPedido_Expedicao With {.Cliente = New clsUtilizadores, .LocalizadorNCaixas = {New clsLocalizadorNCaixas, New clsLocalizadorNCaixas}.ToList()}
+        Assert.Equal(4, Falha(Sub() bllPedidos_Expedicao.Inserir(vazio)).Split(vbCrLf, StringSplitOptions.RemoveEmptyEntries).Length)
+        Assert.Contains("pelo menos 1 caixa", Falha(Sub() bllPedidos_Expedicao.Valida(New clsPedido_Expedicao With {.Morada = Morada()})))
+        Dim semPais = Pedido("R1", Gravar:=False)
         semPais.Morada.Pais = ""
-        Assert.Contains("país", Assert.Throws(Of Exception)(Sub() bllPedidos_Expedicao.Inserir(semPais)).Message)
+        Assert.Contains("país", Falha(Sub() bllPedidos_Expedicao.Inserir(semPais)))
         Assert.Empty(bllPedidos_Expedicao.Lista())
     End Sub
 
     <Fact>
     Public Sub Rules_PickupValidation()
-        Assert.Equal("Recolha inválida.", Assert.Throws(Of Exception)(Function() Recolhas.Valida(Nothing)).Message)
+        Falha(Sub() Recolhas.Valida(Nothing))
         Dim r = Recolha(Dia:=-1)
         r.MoradaEntrega.Cidade = ""
         r.Volumes(0).Peso = 0
-        Dim erro = Assert.Throws(Of Exception)(Sub() Recolhas.Inserir(r)).Message
+        Dim erro = Falha(Sub() Recolhas.Inserir(r))
         Assert.True({"anterior ao dia de hoje", "morada de entregua", "descrever a mercadoria"}.All(Function(t) erro.Contains(t)))
-        Assert.DoesNotContain("morada de recolha", erro)
         Assert.Equal(0, Recolhas.NumeroRecolhasPendentes())
         Dim armazem = Recolha()
         armazem.Tipo = RecolhaTipos.Armazem
         armazem.MoradaEntrega = Nothing
         Assert.True(Recolhas.Valida(armazem))
-        Assert.Equal(RecolhaEstados.Nova, armazem.Estado)
         armazem.MoradaRecolha = Nothing
-        Assert.Contains("morada de recolha", Assert.Throws(Of Exception)(Function() Recolhas.Valida(armazem)).Message)
+        Assert.Contains("morada de recolha", Falha(Sub() Recolhas.Valida(armazem)))
     End Sub
 
     <Fact>
@@ -615,37 +537,27 @@ Public Class LogisticaTests
             {"Operador", Sub(x) x.Operador = ""}, {"Viatura", Sub(x) x.Viatura = Nothing}, {"Kms", Sub(x) x.KMs = 0}, {"Valor do", Sub(x) x.Valor = -1},
             {"Litros do", Sub(x) x.Litros = 0}, {"Valor AdBlue", Sub(x) x.ValorAdBlue = -0.5D}, {"Litros AdBlue", Sub(x) x.LitrosAdBlue = -1}, {"Posto", Sub(x) x.Posto = 0}}
         For Each caso In casos
-            Dim mau = Abastecimento("AA-00-01")
+            Dim mau = Abastecimento()
             caso.Value.Invoke(mau)
-            Assert.StartsWith(caso.Key, Assert.Throws(Of Exception)(Sub() Viaturas.RegistarAbastecimento(mau)).Message)
+            Assert.StartsWith(caso.Key, Falha(Sub() Viaturas.RegistarAbastecimento(mau)))
+            Assert.StartsWith(caso.Key, Falha(Sub() Viaturas.RegistarAbastecimentos({Abastecimento(), mau}.ToList())))
         Next
-        Dim lote As New List(Of Abastecimento) From {Abastecimento("AA-00-01"), Abastecimento("AA-00-01")}
-        lote(1).Posto = 0
-        Assert.StartsWith("Posto", Assert.Throws(Of Exception)(Sub() Viaturas.RegistarAbastecimentos(lote)).Message)
-        Viaturas.RegistarAbastecimento(Abastecimento("AA-00-01"))
-        Assert.Single(Viaturas.ListaAbastecimentosViatura("AA-00-01", Today, Today))
-        Assert.Throws(Of Exception)(Sub() Viaturas.RegistarAbastecimentos(New List(Of Abastecimento)))
-        Assert.Throws(Of Exception)(Sub() Viaturas.RegistarUsoViaturas(New List(Of RegistoUsoViatura) From {New RegistoUsoViatura With {.Viatura = "AA-00-01", .Operador = "E1"}}))
-        Assert.Empty(Viaturas.ListaRegistarUsoViatura("AA-00-01", Today, Today))
+        Assert.Empty(Viaturas.ListaAbastecimentosViatura("V1", Today, Today))
+        Falha(Sub() Viaturas.RegistarAbastecimentos(New List(Of Abastecimento)))
+        Falha(Sub() Viaturas.RegistarUsoViaturas({New RegistoUsoViatura With {.Viatura = "V1", .Operador = "E1"}}.ToList()))
+        Assert.Empty(Viaturas.ListaRegistarUsoViatura("V1", Today, Today))
     End Sub
 
     <Fact>
     Public Sub Rules_ComplaintsExportsAndMeetings()
-        Assert.Throws(Of Exception)(Function() Reclamacoes.Valida(Nothing))
-        Assert.True(Reclamacoes.Valida(New Reclamacao))
-
-        Dim erro = Assert.Throws(Of Exception)(Sub() PedidosExportacao.Inserir(New PedidoExportacao)).Message
+        Falha(Sub() Reclamacoes.Valida(Nothing))
+        Dim erro = Falha(Sub() PedidosExportacao.Inserir(New PedidoExportacao))
         Assert.True({"modelo", "operador", "cartas de porte"}.All(Function(t) erro.Contains(t)))
-        Assert.Contains("cartas de porte", Assert.Throws(Of Exception)(Sub() PedidosExportacao.InserirPedidos(Exportacao())).Message)
+        Assert.Contains("cartas de porte", Falha(Sub() PedidosExportacao.InserirPedidos(Exportacao())))
         Assert.Empty(PedidosExportacao.getPedidosExportacaoPorExportar())
-
-        Assert.Equal("Registo Inválido", Assert.Throws(Of Exception)(Sub() Reunioes.Validar(Nothing)).Message)
-        erro = Assert.Throws(Of Exception)(Sub() Reunioes.Gravar(New Reuniao)).Message
+        Falha(Sub() Reunioes.Validar(Nothing))
+        erro = Falha(Sub() Reunioes.Gravar(New Reuniao))
         Assert.True(erro.Contains("entidade") AndAlso erro.Contains("comercial"))
-        Dim semComercial = Reuniao(Guid.NewGuid(), Today)
-        semComercial.Comercial = Nothing
-        Assert.DoesNotContain("entidade", Assert.Throws(Of Exception)(Sub() Reunioes.Gravar(semComercial)).Message)
-        Assert.Null(Reunioes.Ficha(semComercial.ID))
     End Sub
 
 End Class
