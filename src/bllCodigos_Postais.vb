@@ -52,7 +52,7 @@ Public Class bllCodigos_Postais
     End Function
 
     ''' <summary>
-    ''' Clearing the field makes the next ListaInternosCach call reload the saved codes. The RotaES
+    ''' Clearing the fields makes the next ListaInternosCach and ListaInternosSemRotaESCach calls reload the saved codes. The RotaES
     ''' and GeralSede lists are not cleared and wait for the hour to pass.
     ''' </summary>
     Public Shared Sub GravarInternos(CodigosPostais As List(Of CodigoPostalInterno))
