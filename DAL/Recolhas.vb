@@ -131,9 +131,10 @@ Public Class Recolhas
         Return CInt(Escalar("SELECT COUNT(*) FROM Recolhas WHERE " & Pendentes))
     End Function
 
-    ''' <summary>The pickup waybills (CartaPorteRecolha) not yet exported (Recolha_Exportada).</summary>
+    ''' <summary>The pickup waybills (CartaPorteRecolha) not yet exported (Recolha_Exportada, or marked by bllCartas_Porte.RegistarRecolhaExportacao).</summary>
     Public Function getRecolhasTransportaPorExportar() As List(Of clsCartas_Porte)
-        Return ListaDe(Of clsCartas_Porte)("SELECT * FROM Cartas_Porte WHERE CartaPorteRecolha = 1 AND IFNULL(Recolha_Exportada, 0) = 0 ORDER BY Data")
+        Return ListaDe(Of clsCartas_Porte)("SELECT * FROM Cartas_Porte c WHERE CartaPorteRecolha = 1 AND IFNULL(Recolha_Exportada, 0) = 0 " &
+                                           "AND NOT EXISTS (SELECT 1 FROM CP_Exportacoes x WHERE x.ID = c.ID) ORDER BY Data")
     End Function
 
     ''' <summary>Stores the pickup that a waybill from an outside system asks for: at the sender's address, for the waybill's packages.</summary>

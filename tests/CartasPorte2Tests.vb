@@ -156,9 +156,10 @@ Public Class CartasPorte2Tests
         bllCartas_Porte.AnularExportacao("A", cp(0).Carta_Porte, "op")
         Assert.Equal({$"C1:{cp(0).CartaPorte},{cp(1).CartaPorte}"}, Exportar())
 
-        Dim recolha = Guid.NewGuid()
-        bllCartas_Porte.RegistarRecolhaExportacao(New List(Of String) From {recolha.ToString()})
-        Assert.Equal(1L, CLng(Sql($"SELECT COUNT(*) FROM CP_Exportacoes WHERE ID = '{recolha}'")))
+        Sql($"UPDATE Cartas_Porte SET CartaPorteRecolha = 1 WHERE ID IN ('{cp(1).ID}', '{cp(2).ID}')")
+        Assert.Equal(cp(1).CartaPorte, Recolhas.getRecolhasTransportaPorExportar().Single().CartaPorte)
+        bllCartas_Porte.RegistarRecolhaExportacao(New List(Of String) From {cp(1).ID})
+        Assert.Empty(Recolhas.getRecolhasTransportaPorExportar())
     End Sub
 
     <Fact>
