@@ -460,6 +460,7 @@ Public Class ReferenciaTests
         bllCargos.Inserir(New clsCargos With {.Cargo = "ADM", .Descricao = "Adm"})
         bllCargos.Alterar(New clsCargos With {.Cargo = "EST", .Descricao = "Motorista"})
         bllCargos.Eliminar("ADM")
+        Assert.Null(bllCargos.Ficha("ADM"))
         Assert.Single(bllCargos.Lista())
         Assert.Equal("Motorista", bllCargos.Ficha("EST").Descricao)
     End Sub
