@@ -26,7 +26,7 @@ Public Class clsUtilizadores
     Public Property UPS_User As String
     Public Property UPS_Pass As String
     Public Property ContaTerceiros As String
-    Public Property ContasTerceiros As New List(Of clsContaTerceiros)
+    Public Property ContasTerceiros As List(Of clsContaTerceiros)
     Public Property PagamentoPortes As Short
     Public Property PagamentoDespesasAlfandegarias As Short
     Public Property PagamentoDespesasAlfandegariasConta As String

@@ -117,6 +117,7 @@ Public Class Recolhas
     End Function
 
     Public Sub RegistarRecolha(umaRecolha As Recolha)
+        If umaRecolha.Estado = 0 Then umaRecolha.Estado = RecolhaEstados.Nova
         Gravar(umaRecolha, "R")
     End Sub
 

@@ -713,7 +713,7 @@ Partial Public Class dalCartas_Porte
     ''' <summary>The waybills on their way (not open, cancelled or delivered) that match the filters; empty texts and False flags filter nothing.</summary>
     Public Function Ver_CP_Seguimentos(Servico As String, Datas As Boolean, Data_Inicio As DateTime, Data_Fim As DateTime, Empresa As String, EnviosUrgentes As Boolean, Zona As String, Incidencias As Boolean) As List(Of clsCliente_Cartas_Porte)
         Return ListaDe(Of clsCliente_Cartas_Porte)(Seguimento & EmSeguimento & " AND " & DaEmpresa & " AND (@EnviosUrgentes = 0 OR g.EnvioUrgente = 1) " &
-            "AND (IFNULL(@Zona, '') = '' OR EXISTS (SELECT 1 FROM Zonas_Paises z WHERE z.Servico = c.Servico AND z.Pais = c.PaisDestinatario AND z.Zona = @Zona)) " &
+            "AND (IFNULL(@Zona, '') = '' OR EXISTS (SELECT 1 FROM Zonas_Paises z WHERE z.Servico = c.Servico AND z.Pais = c.PaisDestinatario AND z.Zona = @Zona AND IFNULL(z.Cliente, '') IN ('', c.Cliente))) " &
             "AND (@Incidencias = 0 OR EXISTS (SELECT 1 FROM CP_Estados e JOIN Estados t ON t.Estado = e.Estado WHERE t.TipoIncidencia IS NOT NULL " &
             "AND e.ID = (SELECT MAX(ID) FROM CP_Estados WHERE Serie = c.Serie AND Carta_Porte = c.Carta_Porte))) ORDER BY c.Data, c.CartaPorte",
             "Servico", Servico, "Datas", Datas, "Data_Inicio", Data_Inicio, "Data_Fim", Data_Fim, "Empresa", Empresa, "EnviosUrgentes", EnviosUrgentes,
@@ -767,10 +767,10 @@ Partial Public Class dalCartas_Porte
                     End Sub)
     End Sub
 
-    ''' <summary>Clears the waybill's flag and deletes its record.</summary>
+    ''' <summary>Clears the waybill's flag (and the COD amount with it) and deletes its record.</summary>
     Private Shared Sub Retirar(TabelaRegisto As String, Flag As String, Serie As String, Carta_Porte As Integer, Operador As String)
         EmTransacao(Sub()
-                        Executar($"UPDATE Cartas_Porte SET {Flag} = 0 WHERE " & DaCarta, "Serie", Serie, "Carta_Porte", Carta_Porte)
+                        Executar($"UPDATE Cartas_Porte SET {Flag} = 0{If(Flag = "Contra_Reembolso", ", Valor = 0", "")} WHERE " & DaCarta, "Serie", Serie, "Carta_Porte", Carta_Porte)
                         Executar($"DELETE FROM {TabelaRegisto} WHERE " & DaCarta, "Serie", Serie, "Carta_Porte", Carta_Porte)
                         RegistarLog(DaCarta, Operador, $"{TabelaRegisto.Substring(3)} anulado", "Serie", Serie, "Carta_Porte", Carta_Porte)
                     End Sub)

@@ -124,7 +124,7 @@ Partial Public Class dalServicos
 
     ''' <summary>The rows of the client's price table (its own prices, else the general ones, less its discount) for the services, of package type Tipo (all when empty).</summary>
     Public Function getEmpresaClienteTabelaPrecos(Cliente As String, Servicos As List(Of String), Tipo As String) As DataTable
-        Return Tabela("SELECT p.Servico, s.Descricao, p.Zona, p.Pacote, p.Peso, ROUND(p.Preco * (100 - COALESCE(c.Desconto, 0)) / 100, 2) AS Preco " &
+        Return Tabela("SELECT p.Servico, s.Descricao, p.Zona, p.Pacote, p.Peso, ROUND(p.Preco * (100 - COALESCE(c.Desconto, 0)) / 100.0, 2) AS Preco " &
                       "FROM Zonas_Precos p JOIN Servicos s ON s.Servico = p.Servico LEFT JOIN Clientes_Servicos c ON c.Cliente = @Cliente AND c.Servico = p.Servico " &
                       "WHERE p.Servico IN (@Servicos) AND (COALESCE(@Tipo, '') = '' OR p.Pacote = @Tipo) AND p.Cliente = CASE WHEN EXISTS (SELECT 1 FROM Zonas_Precos x " &
                       "WHERE x.Servico = p.Servico AND x.Cliente = @Cliente) THEN @Cliente ELSE '' END ORDER BY p.Servico, p.Zona, p.Pacote, p.Peso",

@@ -261,7 +261,7 @@ Public Class dalServicos
     ''' <summary>The client's rate per service: its own where its table sets one, else the general rate less its fuel discount (%).</summary>
     Public Function getTaxaCombustivelServicoCliente(codigo As String, servico As String) As List(Of clsTaxaCombustivelServico)
         Return ListaDe(Of clsTaxaCombustivelServico)("SELECT s.Servico, COALESCE(c.TaxaCombustivel, COALESCE(" & SqlTaxaGeral & ", 0) * " &
-            "(100 - COALESCE((SELECT u.Desconto_Taxa_Combustivel FROM Utilizadores u WHERE u.Username = @Cliente), 0)) / 100) AS Valor " &
+            "(100 - COALESCE((SELECT u.Desconto_Taxa_Combustivel FROM Utilizadores u WHERE u.Username = @Cliente), 0)) / 100.0) AS Valor " &
             "FROM Servicos s LEFT JOIN Clientes_Servicos c ON c.Servico = s.Servico AND c.Cliente = @Cliente " &
             "WHERE @Servico IS NULL OR @Servico = '' OR s.Servico = @Servico ORDER BY s.Servico", "Cliente", codigo, "Servico", servico, "Agora", Now)
     End Function

@@ -90,6 +90,7 @@ Partial Public Class bllCartas_Porte
             ' The running total is rounded to two decimals after each package. For example, 1.005
             ' + 2.004 is stored as 3.01 before the next package is added.
             DPeso = Math.Round(DPeso, 2)
+            DVolumetria = (umpacote.Altura * umpacote.Largura * umpacote.Comprimento) + DVolumetria
             DVolumetria = Math.Round(DVolumetria, 2)
         Next
 
@@ -158,6 +159,7 @@ Partial Public Class bllCartas_Porte
             'SOMAR PESOS
             DPeso += umpacote.Peso
             DPeso = Math.Round(DPeso, 2)
+            DVolumetria = (umpacote.Altura * umpacote.Largura * umpacote.Comprimento) + DVolumetria
             DVolumetria = Math.Round(DVolumetria, 2)
         Next
 

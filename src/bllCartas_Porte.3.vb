@@ -351,10 +351,13 @@ Partial Public Class bllCartas_Porte
             Throw New Exception("A carta de porte não pode ser alterada porque já foi exportada para o operador!")
         End If
 
+        ' Validar_Carta_Porte sets Estado to "Aberta", so the state the waybill came in with is kept.
+        Dim EstadoAnterior As String = umaCarta_Porte.Estado
         If Validar_Carta_Porte(umaCarta_Porte) Then
-            ' Only open waybills go through conversion and validation. Any other state is saved
-            ' directly.
-            If umaCarta_Porte.Estado.ToLower <> "aberta" Then
+            ' Only open waybills (or with no state) go through conversion and validation. Any other
+            ' state is saved directly, with that state.
+            If Not String.IsNullOrEmpty(EstadoAnterior) AndAlso EstadoAnterior.ToLower <> "aberta" Then
+                umaCarta_Porte.Estado = EstadoAnterior
                 AlterarCP(umaCarta_Porte, Operador)
             Else
                 Dim umUtilizador As Classes.clsUtilizadores = bllUtilizadores.FichaCompleta(umaCarta_Porte.Cliente)

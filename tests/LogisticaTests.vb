@@ -225,6 +225,13 @@ Public Class LogisticaTests
     End Sub
 
     <Fact>
+    Public Sub RegistarRecolha_StoresAnUnsetStateAsNew()
+        Dim externa As New Recolha With {.RecolhaExt = "EXT1", .ServicoMarcado = "EXP", .NCaixasMarcadas = 2}
+        Recolhas.RegistarRecolha(externa)
+        Assert.Equal((RecolhaEstados.Nova, 1), (Recolhas.Ficha(externa.Numero).Estado, Recolhas.NumeroRecolhasPendentes()))
+    End Sub
+
+    <Fact>
     Public Sub L17_ChangePickupState()
         Dim r = Recolha()
         Recolhas.Inserir(r)

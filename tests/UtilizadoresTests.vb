@@ -95,6 +95,16 @@ Public Class UtilizadoresTests
     End Sub
 
     <Fact>
+    Public Sub Alterar_KeepsThirdPartyAccountsThatFichaDoesNotRead()
+        Cliente("C1", Sub(u) u.ContasTerceiros = {New clsContaTerceiros With {.Conta = "T1"}}.ToList())
+        bllUtilizadores.Alterar(bllUtilizadores.Ficha("C1"), "op")
+        Dim f = bllUtilizadores.FichaCompleta("C1")
+        Assert.Equal("T1", f.ContasTerceiros.Single().Conta)
+        f.ContasTerceiros.Clear() : bllUtilizadores.Alterar(f, "op")
+        Assert.Empty(bllUtilizadores.FichaCompleta("C1").ContasTerceiros)
+    End Sub
+
+    <Fact>
     Public Sub Validar_RejectsInvalidClientRecords()
         Dim falha = Function(mais As Action(Of clsUtilizadores)) Erro(Sub() Cliente("C1", mais))
         Assert.Equal(SemParticular, falha(Sub(u) u.Particular = Nothing))
@@ -509,6 +519,22 @@ Public Class UtilizadoresTests
         Assert.Equal({"Y6W565", "CONTA3", "1A559W"}, {conta("ES", 5), conta("FR", 25), conta("FR", 5)})
         Assert.NotNull(bllServicos.CodigoPostalIC("38100", "ES"))
         Assert.Null(bllServicos.CodigoPostalIC("28001", "ES"))
+    End Sub
+
+    <Fact>
+    Public Sub Percentages_KeepTheirDecimals()
+        ' A 10% discount on 6, 9 and 12, and a 15% fuel discount on a rate of 10 (U14, U15, U26).
+        Servico("S1")
+        Cliente("C1", Sub(u) u.Desconto_Taxa_Combustivel = 15)
+        bllZonas_Paises.Inserir(New clsZonas_Paises With {.Servico = "S1", .Pais = "ES", .Cliente = "", .Zona = "Z1"})
+        bllServicos.gravarServicoClientePesosECustosAdicionaisPrecos(New ClienteServicoPrecos With {.Cliente = "C1", .Servico = "S1", .Desconto = 10,
+            .Pesos = {1D, 2D, 3D}.Select(Function(p) New ServicoPrecoPeso With {.Zona = "Z1", .Pacote = "CX", .Peso = p, .Preco = 3 * p + 3}).ToList()}, "op")
+        TaxasCombustivel.Inserir(Date.Today.AddDays(-1), {New TaxaCombustivel With {.Servico = "S1", .Taxa = 10}}.ToList(), "op", 1.5D)
+        Dim tabela = Texto(bllServicos.ImprimirTabela("C1", {"S1"}.ToList(), "CX", False))
+        Assert.True({"5.4", "8.1", "10.8"}.All(Function(p) tabela.Contains("| " & p)), tabela)
+        Assert.Equal(8.5D, bllServicos.TaxaCombustivelServicosCliente("C1", "S1").Single().Valor)
+        Dim c = bllUtilizadores.PedirCotacao(New PedidoCotacao With {.Cliente = "C1", .PaisDestino = "ES", .TipoPacote = "CX", .Volumes = 1, .Peso = 1, .Comprimento = 1, .Largura = 1, .Altura = 1}).Single()
+        Assert.Equal((5.4D, 0.46D), (c.Valor, c.TaxaCombustivel))
     End Sub
 
     <Fact>

@@ -116,7 +116,8 @@ Namespace Logistica
 
         ''' <summary>Takes a box in stock with this barcode out into the order, under the waybill, and returns it; the order goes to EmPreparacao.</summary>
         Public Function RegistarCaixa(PedidoExpedicao As Guid, Barcode As String, Carta_Porte As String) As Classes.Logistica.clsCaixa
-            Dim umaCaixa = dalCaixas.Caixas("SELECT * FROM Caixas WHERE Barcode = @Barcode AND DataSaida IS NULL LIMIT 1", "Barcode", Barcode).FirstOrDefault()
+            Dim umaCaixa = dalCaixas.Caixas("SELECT * FROM Caixas WHERE Barcode = @Barcode AND DataSaida IS NULL AND Cliente = " &
+                "(SELECT Cliente FROM Pedidos_Expedicao WHERE Pedido_Expedicao = @PedidoExpedicao) LIMIT 1", "Barcode", Barcode, "PedidoExpedicao", PedidoExpedicao).FirstOrDefault()
             If umaCaixa Is Nothing Then Throw New Exception("A caixa " & Barcode & " não está em stock.")
             EmTransacao(Sub()
                             Executar("UPDATE Caixas SET Pedido_Expedicao = @PedidoExpedicao, Carta_Porte = @Carta_Porte, DataSaida = @Agora WHERE Caixa = @Caixa",
