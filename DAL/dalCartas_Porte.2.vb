@@ -767,10 +767,10 @@ Partial Public Class dalCartas_Porte
                     End Sub)
     End Sub
 
-    ''' <summary>Clears the waybill's flag (and the COD amount with it) and deletes its record.</summary>
-    Private Shared Sub Retirar(TabelaRegisto As String, Flag As String, Serie As String, Carta_Porte As Integer, Operador As String)
+    ''' <summary>Clears the waybill's flag (and sets Valor, when given) and deletes its record.</summary>
+    Private Shared Sub Retirar(TabelaRegisto As String, Flag As String, Serie As String, Carta_Porte As Integer, Operador As String, Optional Valor As Decimal? = Nothing)
         EmTransacao(Sub()
-                        Executar($"UPDATE Cartas_Porte SET {Flag} = 0{If(Flag = "Contra_Reembolso", ", Valor = 0", "")} WHERE " & DaCarta, "Serie", Serie, "Carta_Porte", Carta_Porte)
+                        Executar($"UPDATE Cartas_Porte SET {Flag} = 0, Valor = IFNULL(@Valor, Valor) WHERE " & DaCarta, "Serie", Serie, "Carta_Porte", Carta_Porte, "Valor", Valor)
                         Executar($"DELETE FROM {TabelaRegisto} WHERE " & DaCarta, "Serie", Serie, "Carta_Porte", Carta_Porte)
                         RegistarLog(DaCarta, Operador, $"{TabelaRegisto.Substring(3)} anulado", "Serie", Serie, "Carta_Porte", Carta_Porte)
                     End Sub)
@@ -793,7 +793,7 @@ Partial Public Class dalCartas_Porte
     End Sub
 
     Public Sub AnularCartaPorteCOD(Serie As String, Carta_Porte As Integer, Operador As String)
-        Retirar("CP_CODs", "Contra_Reembolso", Serie, Carta_Porte, Operador)
+        Retirar("CP_CODs", "Contra_Reembolso", Serie, Carta_Porte, Operador, 0D)
     End Sub
 
     Public Sub AdicionarCartaPorteDAC(Serie As String, Carta_Porte As Integer, Operador As String)
