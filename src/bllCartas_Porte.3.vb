@@ -274,7 +274,7 @@ Partial Public Class bllCartas_Porte
                     End If
 
                     ' Verificar se o Utilizador tem restrições Regras Conversao Automática Interna REDUR
-                    If umaCarta_Porte.Servico.ToUpper = "FEMASTANDARD" AndAlso ValidarCartaPorteRegrasConversaoAutomatica(umaCarta_Porte, umUtilizador) = 1 Then
+                    If umaCarta_Porte.Servico.ToUpper = "BRAROTRASTANDARD" AndAlso ValidarCartaPorteRegrasConversaoAutomatica(umaCarta_Porte, umUtilizador) = 1 Then
                         ' Billing is cleared here as well, so T88 bills as itself.
                         umaCarta_Porte.ServicoFaturacao = ""
                         umaCarta_Porte.Empresa_Externa = "Redur"

@@ -265,9 +265,9 @@ Partial Public Class bllCartas_Porte
         If String.IsNullOrEmpty(contaFaturacao.CodigoPostal) Then Throw New Exception("Tem de especificar o código postal da conta de faturação.")
         If String.IsNullOrEmpty(contaFaturacao.Pais) Then Throw New Exception("Tem de especificar o país da conta de faturação.")
 
-        ' Customs duties paid by a third party skip this block, so contaDespesasAlfandegarias
+        ' Customs duties paid by the sender skip this block, so contaDespesasAlfandegarias
         ' reaches InsertAsync as Nothing.
-        If Not umaCarta_Porte.PagamentoDespesasAlfandegarias = PagamentoPortesTipo.Terceiros Then
+        If Not umaCarta_Porte.PagamentoDespesasAlfandegarias = PagamentoPortesTipo.Remetente Then
             ' Duties the recipient would pay on a Y6W565 shipment are charged to Y6W565 and
             ' switched to sender-paid. Y6W565 must be in the UPS account list for this to work.
             If umaCarta_Porte.PagamentoDespesasAlfandegarias = PagamentoPortesTipo.Destinatário AndAlso umaCarta_Porte.ContaTerceiros = "Y6W565" Then
@@ -282,7 +282,7 @@ Partial Public Class bllCartas_Porte
                 umaCarta_Porte.PagamentoDespesasAlfandegariasCodigoPostal = conta.CodigoPostal
                 umaCarta_Porte.PagamentoDespesasAlfandegariasPais = conta.Pais
             Else
-                ' Sender-paid duties use the same two-step lookup as the billing account.
+                ' Third-party duties use the same two-step lookup as the billing account.
                 conta = getContasUPS().Where(Function(x) x.Conta = umaCarta_Porte.PagamentoDespesasAlfandegariasConta AndAlso x.CodigoPostal = umaCarta_Porte.PagamentoDespesasAlfandegariasCodigoPostal AndAlso x.Pais = umaCarta_Porte.PagamentoDespesasAlfandegariasPais).FirstOrDefault()
 
                 If conta Is Nothing Then

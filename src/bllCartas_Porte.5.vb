@@ -348,7 +348,7 @@ Partial Public Class bllCartas_Porte : Inherits bllBase
             ' treated separately.
             If umaCarta_Porte.Servico.ToLower = "euroexpress" _
                 AndAlso umUtilizador.UPS_Conta = "1A559W" _
-                AndAlso Not {"GB", "SF", "WL", "IC"}.Contains(umaCarta_Porte.PaisDestinatario.ToUpper) Then
+                AndAlso {"GB", "SF", "WL", "IC"}.Contains(umaCarta_Porte.PaisDestinatario.ToUpper) Then
 
                 umUtilizador.UPS_Conta = "4778V7"
                 umaCarta_Porte.ContaTerceiros = "4778V7"
@@ -542,8 +542,8 @@ Partial Public Class bllCartas_Porte : Inherits bllBase
 
             If umaCarta_Porte.PagamentoDespesasAlfandegarias = PagamentoPortesTipo.Pago Then
                 umaCarta_Porte.PagamentoDespesasAlfandegariasConta = umUtilizador.UPS_Conta
-                umaCarta_Porte.PagamentoDespesasAlfandegariasCodigoPostal = ContaAlfandega_.CodigoPostal
-                umaCarta_Porte.PagamentoDespesasAlfandegariasPais = ContaAlfandega_.Pais
+                umaCarta_Porte.PagamentoDespesasAlfandegariasCodigoPostal = ContaAlfandega_?.CodigoPostal
+                umaCarta_Porte.PagamentoDespesasAlfandegariasPais = ContaAlfandega_?.Pais
             Else
                 ' Same two-list search as for billing: the shared UPS list first, then the
                 ' user's accounts, matched on code and country.

@@ -34,15 +34,14 @@ Partial Public Class bllCartas_Porte
                 Erros.Add(String.Format("Estado inválido: {0}", CartaPorte.Estado))
             End If
 
-            ' The whole Date values are compared, while the message prints only day, month and
-            ' year.
-            If CartaPorte.DataInicial <> CartaPorte.Data Then
+            ' Only the days are compared, as the message prints only day, month and year.
+            If CartaPorte.DataInicial.Date <> CartaPorte.Data.Date Then
                 Erros.Add(String.Format("Dia da Carta de Porte {0} diferente da Picagem {1}", CartaPorte.Data.ToString("dd-MM-yyyy"), CartaPorte.DataInicial.ToString("dd-MM-yyyy")))
             End If
 
-            ' Start and end of scanning must fall on the same value as each other, independent of
+            ' Start and end of scanning must fall on the same day as each other, independent of
             ' the waybill date check above.
-            If CartaPorte.DataInicial <> CartaPorte.DataFinal Then
+            If CartaPorte.DataInicial.Date <> CartaPorte.DataFinal.Date Then
                 Erros.Add(String.Format("Dia do inicio da picagem {0} diferente do dia de fim {1}", CartaPorte.DataInicial.ToString("dd-MM-yyyy"), CartaPorte.DataFinal.ToString("dd-MM-yyyy")))
             End If
 

@@ -37,20 +37,22 @@ Partial Public Class bllCartas_Porte
         Dim message As String = ""
         '  Definir o tipo de carta de porte.
         umaCarta_Porte.Total_Pacotes = If(umaCarta_Porte.Pacotes Is Nothing, 0, umaCarta_Porte.Pacotes.Count)
+        If umaCarta_Porte.Pacotes Is Nothing Then umaCarta_Porte.Pacotes = New List(Of clsCP_Pacotes)
         ' PT to PT is "N". Any other shipment from PT, or within one foreign country, is "E". From
         ' abroad into PT is "I".
-        If umaCarta_Porte.PaisRemetente.ToUpper = "PT" AndAlso umaCarta_Porte.PaisDestinatario = "PT" Then
+        If umaCarta_Porte.PaisRemetente.ToUpper = "PT" AndAlso umaCarta_Porte.PaisDestinatario.ToUpper = "PT" Then
             umaCarta_Porte.Tipo = "N"
         ElseIf umaCarta_Porte.PaisRemetente.ToUpper = "PT" OrElse umaCarta_Porte.PaisRemetente.ToUpper = umaCarta_Porte.PaisDestinatario.ToUpper Then
             umaCarta_Porte.Tipo = "E"
         ElseIf umaCarta_Porte.PaisDestinatario.ToUpper = "PT" Then
             umaCarta_Porte.Tipo = "I"
+        Else
+            umaCarta_Porte.Tipo = Nothing
         End If
         umaCarta_Porte.Estado = "Aberta"
 
-        ' Tipo is set only when a branch above matches. Otherwise it keeps the value it came in
-        ' with. In VB, "= Nothing" on a string is true for both Nothing and "", so this catches
-        ' only an unset Tipo.
+        ' Tipo is cleared when no branch above matches. In VB, "= Nothing" on a string is true
+        ' for both Nothing and "", so this catches only an unset Tipo.
         If umaCarta_Porte.Tipo = Nothing Then
             message += "Pelo menos um dos endereços tem de ser em Portugal." + Environment.NewLine
         End If
@@ -313,10 +315,10 @@ Partial Public Class bllCartas_Porte
 
         If Not String.IsNullOrEmpty(umaCarta_Porte.AccessPointID) Then
             If String.IsNullOrEmpty(umaCarta_Porte.EmailDestinatario) Then
-                message += "Nas entregas em Access Point é necessário indicar o email do destinatário"
+                message += "Nas entregas em Access Point é necessário indicar o email do destinatário" + Environment.NewLine
             End If
             If umaCarta_Porte.AccessPointMorada Is Nothing Then
-                message += "Nas entregas em Access Point é necessário indicar a morada do Access Point"
+                message += "Nas entregas em Access Point é necessário indicar a morada do Access Point" + Environment.NewLine
             Else
                 ' An access-point address without an id gets a new Guid. The same id is copied to
                 ' AccessPointMoradaID so the two stay linked.

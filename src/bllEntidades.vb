@@ -43,12 +43,12 @@ Public Class Entidades
                         Throw New Exception(String.Format("{0}: Horário alternativo inválido", System.Enum.GetName(GetType(Classes.eDiasRecolha), x.Dia)))
                     End If
 
-                    ' The second window's start must not fall strictly inside the first window
-                    ' or before its start. Both comparisons are strict, so a start equal to
-                    ' either bound is accepted. Example: with a first window of 09:00–12:00, a
-                    ' second start of 10:00 or 08:00 is rejected, while 09:00 or 12:00 passes.
+                    ' The second window's start must not fall inside the first window or before
+                    ' its start. Only a start equal to the first window's end is accepted.
+                    ' Example: with a first window of 09:00–12:00, a second start of 09:00,
+                    ' 10:00 or 08:00 is rejected, while 12:00 passes.
                     ' Only the start of the second window is tested here.
-                    If x.DataInicial2 IsNot Nothing AndAlso ((x.DataInicial2 > x.DataInicial AndAlso x.DataInicial2 < x.DataFinal) _
+                    If x.DataInicial2 IsNot Nothing AndAlso ((x.DataInicial2 >= x.DataInicial AndAlso x.DataInicial2 < x.DataFinal) _
                         OrElse x.DataInicial2 < x.DataInicial) Then
                         Throw New Exception(String.Format("{0}: Horário alternativo inválido", System.Enum.GetName(GetType(Classes.eDiasRecolha), x.Dia)))
                     End If

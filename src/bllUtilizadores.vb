@@ -54,7 +54,7 @@ Public Class bllUtilizadores
                                                  End If
 
                                                  If x.DataInicial2 IsNot Nothing Then 'Dia 2
-                                                     If (x.DataInicial2 > x.DataInicial AndAlso x.DataInicial2 < x.DataFinal) OrElse (x.DataInicial2 < x.DataInicial) Then
+                                                     If (x.DataInicial2 >= x.DataInicial AndAlso x.DataInicial2 < x.DataFinal) OrElse (x.DataInicial2 < x.DataInicial) Then
                                                          Throw New Exception(String.Format("{0}: Horário alternativo inválido", [Enum].GetName(GetType(eDiasRecolha), x.Dia)))
                                                      End If
                                                  End If

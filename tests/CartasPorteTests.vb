@@ -114,6 +114,35 @@ Public Class CartasPorteTests
     End Sub
 
     <Fact>
+    Public Sub W1_UPSDutiesTakeTheAccountOfAThirdPartyNotOfTheSender()
+        Preparar()
+        Dim remetente = NovaCarta("UPSX"), terceiros = NovaCarta("UPSX")
+        remetente.PagamentoDespesasAlfandegarias = PagamentoPortesTipo.Remetente
+        terceiros.PagamentoDespesasAlfandegarias = PagamentoPortesTipo.Terceiros
+        Inseridas(remetente)
+        Assert.Equal("UPS", bllCartas_Porte.Ficha(remetente.Carta_Porte, "A").Empresa_Externa)
+        Assert.Equal("Tem de especificar a conta de pagamento de taxas alfandegárias.", Assert.Throws(Of Exception)(Sub() Inseridas(terceiros)).Message)
+    End Sub
+
+    <Fact>
+    Public Sub W1_SpainT88FallsBackToRedurWhenUPSMayNotTakeIt()
+        Preparar()
+        Dim t88 = bllServicos.Ficha("EXP")
+        t88.Servico = "T88"
+        bllServicos.Inserir(t88)
+        bllServicos.gravarServicoClientePesosECustosAdicionaisPrecos(New ClienteServicoPrecos With {.Cliente = "C1", .Servico = "T88"}, "op")
+        bllServicos.GravarServicoZona(New ServicoZona With {.Servico = "T88", .Zona = "PTES", .Tipo = "Internacional",
+            .Paises = New List(Of ServicoZonaPais) From {New ServicoZonaPais With {.Pais = "PT"}, New ServicoZonaPais With {.Pais = "ES"}}})
+        bllCodigos_Postais.Inserir(New clsCodigos_Postais With {.Pais = "ES", .Codigo_Postal = "28001", .Localidade = "Madrid"})
+        Sql("UPDATE Utilizadores SET ConverterEspanha = 1, Codigo_Postal = '4000-001' WHERE Username = 'C1'")
+        Dim umaCarta = NovaCarta("T88", 1)
+        umaCarta.PaisDestinatario = "ES" : umaCarta.CodigoPostalDestinatario = "28001" : umaCarta.CidadeDestinatario = "Madrid" : umaCarta.Tipo_Destinatario = "E"
+        Inseridas(umaCarta)
+        Dim guardada = bllCartas_Porte.Ficha(umaCarta.Carta_Porte, "A")
+        Assert.Equal(("T88", ""), (guardada.Servico, guardada.ServicoFaturacao))
+    End Sub
+
+    <Fact>
     Public Sub W2_ModifyAWaybill()
         Preparar()
         Dim umaCarta = Inseridas(NovaCarta("EXP"))(0)
@@ -258,6 +287,7 @@ Public Class CartasPorteTests
         Assert.Equal({1, 1, 0}, Regras(Sub(c) c.CodigoPostalDestinatario = "1999-999"))
         Assert.Equal({1, 1, 1}, Regras(Sub(c) c.Pacotes(0).Peso = 31))
         Assert.Equal({0, 0, 1}, Regras(Sub(c) c.EntregaSabado = True))
+        Assert.Equal({1, 1, 1}, Regras(Sub(c) c.Pacotes = Enumerable.Repeat(New clsCP_Pacotes With {.Peso = 2, .Altura = 2, .Largura = 2, .Comprimento = 0.3D}, 2).ToList()))
         Sql("INSERT INTO ZonasExtendidasUPS (Pais, CodigoPostalInicial, CodigoPostalFinal) VALUES ('PT', '1000-000', '1099-999')")
         Assert.Equal({1, 0, 0}, Regras(Sub(c) Return))
     End Sub

@@ -115,7 +115,7 @@ Public Class UtilizadoresTests
             Assert.StartsWith("Terca: Horário", falha(Sub(u) u.DiasRecolha = d))
         Next
         Assert.Equal(SemParticular, Erro(Sub() bllUtilizadores.Alterar(New clsUtilizadores, "op")))
-        Cliente("C1", Sub(u) u.DiasRecolha = Dia(9, 9, 12, 12).Concat(Dia(9, 12, 9, 12)).ToList())
+        Cliente("C1", Sub(u) u.DiasRecolha = Dia(9, 9, 12, 12).Concat(Dia(9, 12, 12, 18)).ToList())
         Assert.Equal(2, bllUtilizadores.FichaCompleta("C1").DiasRecolha.Count)
     End Sub
 
