@@ -1,4 +1,4 @@
--- Waybills (part 1): waybills, their packages, status events, labels, change log, UPS accounts and zones.
+-- Waybills: the waybills themselves, their packages, status events, labels, change log, UPS accounts and zones.
 CREATE TABLE IF NOT EXISTS Cartas_Porte (
     ID GUID PRIMARY KEY, Serie TEXT NOT NULL, Carta_Porte INTEGER NOT NULL, CartaPorte TEXT, Data DATETIME,
     Cliente TEXT, Utilizador TEXT, Estado TEXT, Tipo TEXT, Servico TEXT, ServicoFaturacao TEXT,

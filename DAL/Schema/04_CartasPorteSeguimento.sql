@@ -1,4 +1,4 @@
--- Waybills (part 2): what billing, follow-up, scans, deliveries, COD/DAC, insurance and PODs add to a waybill.
+-- What billing, follow-up, scans, deliveries, COD/DAC, insurance and PODs add to a waybill.
 -- Follow-up notes and flags of a waybill (CartaPorte = Cartas_Porte.ID).
 CREATE TABLE IF NOT EXISTS CP_Seguimento (CartaPorte GUID PRIMARY KEY, Observacoes TEXT, ErroFaturacao BOOLEAN NOT NULL DEFAULT 0,
   ErroFaturacaoVerificado BOOLEAN NOT NULL DEFAULT 0, AcompanhamentoManual BOOLEAN NOT NULL DEFAULT 0, EnvioUrgente BOOLEAN NOT NULL DEFAULT 0,

@@ -1,4 +1,4 @@
-Public Class CartasPorte2Tests
+Public Class CartasPorteSeguimentoTests
     Inherits BaseDados
 
     ''' <summary>
