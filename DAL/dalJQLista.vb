@@ -32,12 +32,12 @@ Public Class dalJQLista
             If Not Condicoes.ContainsKey(If(Pesquisa_Condicao, "")) Then Throw New ArgumentException("Condição desconhecida: " & Pesquisa_Condicao)
             filtro = " WHERE " & Coluna(Pesquisa_Campo) & " " & Condicoes(Pesquisa_Condicao)
         End If
-        Dim ordem_ = " ORDER BY " & Coluna(If(String.IsNullOrEmpty(Campo_Ordenacao), Chave, Campo_Ordenacao)) & If(Ordem, " ASC", " DESC") & ", " & Coluna(Chave)
+        Dim ordenacao = " ORDER BY " & Coluna(If(String.IsNullOrEmpty(Campo_Ordenacao), Chave, Campo_Ordenacao)) & If(Ordem, " ASC", " DESC") & ", " & Coluna(Chave)
         Dim de = " FROM """ & nome & """" & filtro
 
         Dim resultado As New clsJQLista With {.Pagina = Pagina, .TotalRegistos = CInt(Escalar("SELECT COUNT(*)" & de, "Texto", Pesquisa_Texto))}
         resultado.TotalPaginas = If(Tamanho > 0, CInt(Math.Ceiling(resultado.TotalRegistos / Tamanho)), 0)
-        resultado.Linhas = dalBase.Tabela("SELECT *" & de & ordem_ & " LIMIT @Tamanho OFFSET @Inicio",
+        resultado.Linhas = dalBase.Tabela("SELECT *" & de & ordenacao & " LIMIT @Tamanho OFFSET @Inicio",
                                           "Texto", Pesquisa_Texto, "Tamanho", Tamanho, "Inicio", Math.Max(Pagina - 1, 0) * Tamanho)
         Return resultado
     End Function

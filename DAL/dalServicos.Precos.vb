@@ -4,7 +4,7 @@
 ''' </summary>
 Partial Public Class dalServicos
 
-    Private Shared Function T(entidade As Boolean, parte As String) As String
+    Private Shared Function NomeTabela(entidade As Boolean, parte As String) As String
         Select Case parte
             Case "Precos" : Return If(entidade, "Entidades_Precos", "Zonas_Precos")
             Case "KG" : Return If(entidade, "Entidades_Precos_KG", "Zona_Preco_KG")
@@ -13,22 +13,22 @@ Partial Public Class dalServicos
     End Function
 
     Friend Shared Function Tabelas(Of R As {ClienteServicoPrecos, New})(entidade As Boolean, Codigo As String, Ativo As Boolean) As List(Of R)
-        Return ListaDe(Of R)("SELECT c.*, s.Descricao FROM " & T(entidade, "Servicos") & " c LEFT JOIN Servicos s ON s.Servico = c.Servico " &
+        Return ListaDe(Of R)("SELECT c.*, s.Descricao FROM " & NomeTabela(entidade, "Servicos") & " c LEFT JOIN Servicos s ON s.Servico = c.Servico " &
                              "WHERE c.Cliente = @Codigo AND c.Ativo = @Ativo ORDER BY c.Servico", "Codigo", Codigo, "Ativo", Ativo)
     End Function
 
     Friend Shared Function TabelaServico(Of R As {ClienteServicoPrecos, New})(entidade As Boolean, Servico As String, Codigo As String) As R
-        Dim umaTabela = FichaDe(Of R)("SELECT c.*, s.Descricao FROM " & T(entidade, "Servicos") & " c LEFT JOIN Servicos s ON s.Servico = c.Servico " &
+        Dim umaTabela = FichaDe(Of R)("SELECT c.*, s.Descricao FROM " & NomeTabela(entidade, "Servicos") & " c LEFT JOIN Servicos s ON s.Servico = c.Servico " &
                                       "WHERE c.Cliente = @Codigo AND c.Servico = @Servico", "Codigo", Codigo, "Servico", Servico)
         If umaTabela Is Nothing Then Return Nothing
         Dim chave = {"Codigo", Codigo, "Servico", Servico}
-        umaTabela.Pesos = ListaDe(Of ServicoPrecoPeso)("SELECT Zona, Pacote, Peso, Preco FROM " & T(entidade, "Precos") &
+        umaTabela.Pesos = ListaDe(Of ServicoPrecoPeso)("SELECT Zona, Pacote, Peso, Preco FROM " & NomeTabela(entidade, "Precos") &
                                                        " WHERE Cliente = @Codigo AND Servico = @Servico ORDER BY Zona, Pacote, Peso", chave)
-        umaTabela.PesosAdicionais = ListaDe(Of ServicoPrecoPeso)("SELECT Zona, Pacote, Preco FROM " & T(entidade, "KG") &
+        umaTabela.PesosAdicionais = ListaDe(Of ServicoPrecoPeso)("SELECT Zona, Pacote, Preco FROM " & NomeTabela(entidade, "KG") &
                                                                  " WHERE Cliente = @Codigo AND Servico = @Servico ORDER BY Zona, Pacote", chave)
-        umaTabela.CustosAdicionais = ListaDe(Of clsCustosAdicionais)("SELECT c.CustoAdicional, a.Descricao, c.Valor, c.ValorKg FROM " & T(entidade, "CustosAdicionais") &
+        umaTabela.CustosAdicionais = ListaDe(Of clsCustosAdicionais)("SELECT c.CustoAdicional, a.Descricao, c.Valor, c.ValorKg FROM " & NomeTabela(entidade, "CustosAdicionais") &
             " c LEFT JOIN CustosAdicionais a ON a.CustoAdicional = c.CustoAdicional WHERE c.Cliente = @Codigo AND c.Servico = @Servico ORDER BY c.CustoAdicional", chave)
-        umaTabela.TiposVolumesExtras = ListaDe(Of ServicoTipoVolumeExtra)("SELECT * FROM " & T(entidade, "TiposVolumesExtras") &
+        umaTabela.TiposVolumesExtras = ListaDe(Of ServicoTipoVolumeExtra)("SELECT * FROM " & NomeTabela(entidade, "TiposVolumesExtras") &
                                                                           " WHERE Cliente = @Codigo AND Servico = @Servico ORDER BY Pacote", chave)
         Return umaTabela
     End Function
@@ -42,7 +42,7 @@ Partial Public Class dalServicos
     Friend Shared Sub EliminarTabela(entidade As Boolean, Codigo As String, Servico As String, Operador As String)
         EmTransacao(Sub()
                         For Each parte In {"Precos", "KG", "CustosAdicionais", "TiposVolumesExtras", "Servicos"}
-                            Executar("DELETE FROM " & T(entidade, parte) & " WHERE Cliente = @Codigo AND (@Servico IS NULL OR Servico = @Servico)",
+                            Executar("DELETE FROM " & NomeTabela(entidade, parte) & " WHERE Cliente = @Codigo AND (@Servico IS NULL OR Servico = @Servico)",
                                      "Codigo", Codigo, "Servico", Servico)
                         Next
                         Historico(Codigo, Servico, "Eliminar", Operador)
@@ -52,21 +52,21 @@ Partial Public Class dalServicos
     Private Shared Sub GravarTabela(entidade As Boolean, umRegisto As ClienteServicoPrecos, Operador As String)
         EmTransacao(Sub()
                         For Each parte In {"Precos", "KG", "CustosAdicionais", "TiposVolumesExtras", "Servicos"}
-                            Executar("DELETE FROM " & T(entidade, parte) & " WHERE Cliente = @Cliente AND Servico = @Servico", umRegisto)
+                            Executar("DELETE FROM " & NomeTabela(entidade, parte) & " WHERE Cliente = @Cliente AND Servico = @Servico", umRegisto)
                         Next
-                        Executar("INSERT INTO " & T(entidade, "Servicos") & " (Cliente, Servico, Ativo, Desconto, TaxaCombustivel, Data, Operador) " &
+                        Executar("INSERT INTO " & NomeTabela(entidade, "Servicos") & " (Cliente, Servico, Ativo, Desconto, TaxaCombustivel, Data, Operador) " &
                                  "VALUES (@Cliente, @Servico, @Ativo, @Desconto, @TaxaCombustivel, @Data, @Operador)", "Data", Now, "Operador", Operador, umRegisto)
                         For Each p In If(umRegisto.Pesos, New List(Of ServicoPrecoPeso))
-                            Executar("INSERT INTO " & T(entidade, "Precos") & " (Cliente, Servico, Zona, Pacote, Peso, Preco) VALUES (@Cliente, @Servico, @Zona, @Pacote, @Peso, @Preco)", p, umRegisto)
+                            Executar("INSERT INTO " & NomeTabela(entidade, "Precos") & " (Cliente, Servico, Zona, Pacote, Peso, Preco) VALUES (@Cliente, @Servico, @Zona, @Pacote, @Peso, @Preco)", p, umRegisto)
                         Next
                         For Each p In If(umRegisto.PesosAdicionais, New List(Of ServicoPrecoPeso))
-                            Executar("INSERT INTO " & T(entidade, "KG") & " (Cliente, Servico, Zona, Pacote, Preco) VALUES (@Cliente, @Servico, @Zona, @Pacote, @Preco)", p, umRegisto)
+                            Executar("INSERT INTO " & NomeTabela(entidade, "KG") & " (Cliente, Servico, Zona, Pacote, Preco) VALUES (@Cliente, @Servico, @Zona, @Pacote, @Preco)", p, umRegisto)
                         Next
                         For Each c In If(umRegisto.CustosAdicionais, New List(Of clsCustosAdicionais))
-                            Executar("INSERT INTO " & T(entidade, "CustosAdicionais") & " (Cliente, Servico, CustoAdicional, Valor, ValorKg) VALUES (@Cliente, @Servico, @CustoAdicional, @Valor, @ValorKg)", c, umRegisto)
+                            Executar("INSERT INTO " & NomeTabela(entidade, "CustosAdicionais") & " (Cliente, Servico, CustoAdicional, Valor, ValorKg) VALUES (@Cliente, @Servico, @CustoAdicional, @Valor, @ValorKg)", c, umRegisto)
                         Next
                         For Each v In If(umRegisto.TiposVolumesExtras, New List(Of ServicoTipoVolumeExtra))
-                            Executar("INSERT INTO " & T(entidade, "TiposVolumesExtras") & " (Cliente, Servico, Pacote, Valor) VALUES (@Cliente, @Servico, @Pacote, @Valor)",
+                            Executar("INSERT INTO " & NomeTabela(entidade, "TiposVolumesExtras") & " (Cliente, Servico, Pacote, Valor) VALUES (@Cliente, @Servico, @Pacote, @Valor)",
                                      "Cliente", umRegisto.Cliente, "Servico", umRegisto.Servico, v)
                         Next
                         Historico(umRegisto.Cliente, umRegisto.Servico, "Gravar", Operador)

@@ -304,7 +304,7 @@ Partial Public Class bllCartas_Porte
 
     Public Shared Function ValidarVolumetriaPersonalizada(umaCarta_Porte As clsCartas_Porte) As Object
 
-        Dim pesoV As Decimal = 0
+        Dim fatorVolumetrico As Decimal = 0
         Dim totalVolumetrico As Decimal = 0
         'Obter Peso com Volumetria
         Dim servico As String
@@ -316,15 +316,15 @@ Partial Public Class bllCartas_Porte
             servico = umaCarta_Porte.ServicoFaturacao
         End If
 
-        Dim POS_clienteSemConversao = bllServicos.VolumetriaServicos(umaCarta_Porte.Cliente, servico)
+        Dim volumetriasCliente = bllServicos.VolumetriaServicos(umaCarta_Porte.Cliente, servico)
 
-        If POS_clienteSemConversao.Count > 0 AndAlso POS_clienteSemConversao IsNot Nothing Then
+        If volumetriasCliente.Count > 0 AndAlso volumetriasCliente IsNot Nothing Then
 
             ' Only the first factor returned for this customer and service is used.
-            pesoV = POS_clienteSemConversao.FirstOrDefault().Valor
+            fatorVolumetrico = volumetriasCliente.FirstOrDefault().Valor
 
             'Atualiza o peso volumetrico
-            dalCartas_Porte.GetInstance().UpdateValorPesoVPacotes(umaCarta_Porte.Serie, CStr(umaCarta_Porte.Carta_Porte), pesoV)
+            dalCartas_Porte.GetInstance().UpdateValorPesoVPacotes(umaCarta_Porte.Serie, CStr(umaCarta_Porte.Carta_Porte), fatorVolumetrico)
 
             Dim pacotesPV = bllCP_Pacotes.Lista(umaCarta_Porte.Carta_Porte, umaCarta_Porte.Serie)
 
@@ -334,7 +334,7 @@ Partial Public Class bllCartas_Porte
                 totalVolumetrico += Math.Max(cp.Peso, cp.PesoV)
             Next
 
-            dalCartas_Porte.GetInstance().UpdateValorPesoAWB(umaCarta_Porte.Serie, CStr(umaCarta_Porte.Carta_Porte), totalVolumetrico, pesoV)
+            dalCartas_Porte.GetInstance().UpdateValorPesoAWB(umaCarta_Porte.Serie, CStr(umaCarta_Porte.Carta_Porte), totalVolumetrico, fatorVolumetrico)
 
         End If
 
@@ -349,8 +349,8 @@ Partial Public Class bllCartas_Porte
         'INICIALIZAR OS DADOS CP ORIGINAL **********************************************************
         Dim umservico As Classes.clsServicos = bllServicos.Ficha(umaCarta_Porte.Servico)
         ' Ficha is called again here. A Nothing result makes the ServicoInterno access throw.
-        Dim Transportadora As String = bllServicos.Ficha(umaCarta_Porte.Servico).ServicoInterno
-        Dim umservicoInterno As Classes.clsServicos = bllServicos.Ficha(Transportadora)
+        Dim codigoServicoInterno As String = bllServicos.Ficha(umaCarta_Porte.Servico).ServicoInterno
+        Dim umservicoInterno As Classes.clsServicos = bllServicos.Ficha(codigoServicoInterno)
 
 
         ' REGRA DE NEGÓCIO 5: O seu peso tem de ser menor que o peso máximo do Serviço *************

@@ -251,11 +251,11 @@ Partial Public Class bllCartas_Porte
 
             'Verificar se tem restrições
             Dim CountRestricao = 1
-            Dim Variavel_Restricao = DAL.dalCartas_Porte.GetInstance().getSeServicoZona(umaCarta_Porte.Servico, umaCarta_Porte.PaisDestinatario, umaCarta_Porte.PaisRemetente, umaCarta_Porte.CodigoPostalRemetente, umaCarta_Porte.CodigoPostalDestinatario)
+            Dim seServicoZona = DAL.dalCartas_Porte.GetInstance().getSeServicoZona(umaCarta_Porte.Servico, umaCarta_Porte.PaisDestinatario, umaCarta_Porte.PaisRemetente, umaCarta_Porte.CodigoPostalRemetente, umaCarta_Porte.CodigoPostalDestinatario)
 
             ' CountRestricao is 1 only when getSeServicoZona returns True for this service and
             ' route.
-            If Variavel_Restricao = False Then
+            If seServicoZona = False Then
                 CountRestricao = 0
             End If
 
@@ -481,14 +481,14 @@ Partial Public Class bllCartas_Porte
                 Alterar_Carta_Porte_Empresa_Ext(umaCarta_Porte.Serie, umaCarta_Porte.Carta_Porte, umaCarta_Porte.Empresa_Externa, umaCarta_Porte.Num_Carta_Porte_Ext, umaCarta_Porte.Servico_Ext)
                 Dim ListaEtiquetasEnvialia As New List(Of Classes.clsEtiqueta)
 
-                For Each reader As DataRow In Tabela.Rows
+                For Each row As DataRow In Tabela.Rows
                     ' Each returned row becomes one label keyed by the package ID. The label text
                     ' is empty and the type is Nenhuma. umaCarta_Porte.ID must hold a GUID value.
                     ListaEtiquetasEnvialia.Add(New Classes.clsEtiqueta With {
                             .Carta_Porte = New Guid(umaCarta_Porte.ID),
-                            .Pacote = CType(reader("ID"), Int16),
+                            .Pacote = CType(row("ID"), Int16),
                             .Etiqueta = "",
-                            .Carta_Porte_Ext = CType(reader("CartaPorte"), String),
+                            .Carta_Porte_Ext = CType(row("CartaPorte"), String),
                             .Tipo = Classes.TipoEtiqueta.Nenhuma})
                 Next
                 adp_aux = DAL.dalCartas_Porte.GetInstance

@@ -365,13 +365,13 @@ Partial Public Class bllCartas_Porte
         ' being reported.
         Try
             Dim corpo As String = $"Não foi possível anular a carta de porte {CartaPorte} na {Empresa}.<br />" & Erro
-            Dim adp = New Classes.Email
-            adp.Assunto = "Erro ao anular carta de porte"
-            adp.Texto = corpo
-            adp.Operador = operador
-            adp.ToList = New List(Of String)
-            adp.ToList.Add(email)
-            Emails.Enviar(adp)
+            Dim umEmail = New Classes.Email
+            umEmail.Assunto = "Erro ao anular carta de porte"
+            umEmail.Texto = corpo
+            umEmail.Operador = operador
+            umEmail.ToList = New List(Of String)
+            umEmail.ToList.Add(email)
+            Emails.Enviar(umEmail)
         Catch ex As Exception
         End Try
     End Sub

@@ -227,10 +227,10 @@ Public Class bllUtilizadores
     Public Shared Sub RegistarPedidoCliente(ByVal IDRegisto As String, ByVal codigo As String, ByVal email As String, ByVal Filial As String, ByVal Nome As String, ByVal Operador As String)
 
         adp_aux = dalUtilizadores.GetInstance
-        Dim Email_sqlBin As String = adp_aux.RegistarPedidoCliente(IDRegisto, codigo, Filial)
+        Dim password As String = adp_aux.RegistarPedidoCliente(IDRegisto, codigo, Filial)
 
 
-        Enviar_Email(codigo, Email_sqlBin, email, Nome, Operador)
+        Enviar_Email(codigo, password, email, Nome, Operador)
 
     End Sub
 
@@ -348,16 +348,16 @@ Public Class bllUtilizadores
     End Sub
 
     Public Shared Function DuplicarConta(ByVal Origem As String, ByVal Destino As String, ByVal copiaAgenda As Boolean) As clsUtilizadores
-        Dim uma As clsUtilizadores = FichaCompleta(Origem)
-        uma.Username = Destino
+        Dim umUtilizador As clsUtilizadores = FichaCompleta(Origem)
+        umUtilizador.Username = Destino
 
-        Inserir(uma)
+        Inserir(umUtilizador)
 
         If copiaAgenda Then
             CopiarAgenda(Origem, Destino)
         End If
 
-        Return uma
+        Return umUtilizador
     End Function
 
     Public Shared Sub CopiarAgenda(ByVal Origem As String, ByVal Destino As String)

@@ -257,7 +257,7 @@ Public Class bllCaixas
         ' The row counter is not reset per packing list, so the alternating shading continues
         ' across all tables in the e-mail.
         Dim contador As Integer = 1
-        Dim mercadoriaPedida As Boolean = False
+        Dim temDivergencias As Boolean = False
 
         UmCliente = BLL.bllUtilizadores.Ficha(Cliente)
 
@@ -266,7 +266,7 @@ Public Class bllCaixas
         sCorpo = ""
 
         For Each umPackingList In PackingList
-            mercadoriaPedida = False
+            temDivergencias = False
             sCorpo = sCorpo & "<br />"
 
             sCorpo = sCorpo & "<style>table, td, th{border:1px solid black; border-spacing:0;border-collapse:collapse;}th{background-color:blue;color:white;}</style>"
@@ -291,14 +291,14 @@ Public Class bllCaixas
                     ' and a negative value means more boxes were counted than documented.
                     sCorpo = sCorpo & "<td>" & locMerc.NCaixas - locMerc.Picadas & "</td>"
                     sCorpo = sCorpo & "</tr>"
-                    mercadoriaPedida = True
+                    temDivergencias = True
                     contador = contador + 1
                 End If
             Next
 
             ' Each packing list without differences still gets one row saying so, spanning the
             ' four remaining columns.
-            If Not mercadoriaPedida Then
+            If Not temDivergencias Then
                 sCorpo = sCorpo & "<tr " & IIf(contador Mod 2 = 0, "", " style=" & Chr(34) & "background-color: #EAEAEA" & Chr(34) & " ") & ">"
                 sCorpo = sCorpo & "<td>" & umPackingList.PackingList & "</td>"
                 sCorpo = sCorpo & "<td colspan=" & Chr(34) & "4" & Chr(34) & ">" & "Não foram encontradas divergências." & "</td>"
