@@ -7,21 +7,15 @@ Imports DAL
 Public Class Viaturas
 
     Public Shared Sub Gravar(umaEntidade As Classes.Viatura)
-        Dim adaptador As DAL.Viaturas
-        adaptador = DAL.Viaturas.GetInstance()
-        adaptador.Gravar(umaEntidade)
+        DAL.Viaturas.GetInstance().Gravar(umaEntidade)
     End Sub
 
     Public Shared Sub Eliminar(Matricula As String)
-        Dim adaptador As DAL.Viaturas
-        adaptador = DAL.Viaturas.GetInstance()
-        adaptador.Eliminar(Matricula)
+        DAL.Viaturas.GetInstance().Eliminar(Matricula)
     End Sub
 
     Public Shared Function Ficha(Matricula As String) As Classes.Viatura
-        Dim adaptador As DAL.Viaturas
-        adaptador = DAL.Viaturas.GetInstance()
-        Return adaptador.Ficha(Matricula)
+        Return DAL.Viaturas.GetInstance().Ficha(Matricula)
     End Function
 
     ''' <summary>
@@ -29,15 +23,11 @@ Public Class Viaturas
     ''' overload instead.
     ''' </summary>
     Public Shared Function Lista(Optional SoOperacionais As Boolean = True) As List(Of Classes.Viatura)
-        Dim adaptador As DAL.Viaturas
-        adaptador = DAL.Viaturas.GetInstance()
-        Return adaptador.Lista(SoOperacionais)
+        Return DAL.Viaturas.GetInstance().Lista(SoOperacionais)
     End Function
 
     Public Shared Function Lista(Filial As String) As List(Of Classes.Viatura)
-        Dim adaptador As DAL.Viaturas
-        adaptador = DAL.Viaturas.GetInstance()
-        Return adaptador.Lista(Filial)
+        Return DAL.Viaturas.GetInstance().Lista(Filial)
     End Function
 
     ''' <summary>

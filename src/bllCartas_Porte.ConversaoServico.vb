@@ -20,7 +20,6 @@ Partial Public Class bllCartas_Porte
     ''' <returns>Número inteiro; 0 = Sucesso, 1 = Não cumpre as regras de conversão</returns>
     ''' <remarks></remarks>
     Public Shared Function ValidarCartaPorteRegrasConversaoAutomatica(ByRef umaCarta_Porte As Classes.clsCartas_Porte, umcliente As Classes.clsUtilizadores) As Integer
-        Dim res As Integer = 0
         Dim umservico As Classes.clsServicos
         umservico = bllServicos.Ficha(umaCarta_Porte.Servico)
         Dim seServicoZona As Boolean
@@ -109,7 +108,6 @@ Partial Public Class bllCartas_Porte
     ''' <returns>Número inteiro; 0 = Sucesso, 1 = Não cumpre as regras de conversão</returns>
     ''' <remarks></remarks>
     Public Shared Function ValidarCartaPorteRegrasConversaoAutomaticaNacional(ByRef umaCarta_Porte As Classes.clsCartas_Porte) As Integer
-        Dim res As Integer = 0
         Dim umservico As Classes.clsServicos
         ' Unlike the previous check, there is no zone or UPS extended zone test here. A charge or
         ' a document request is allowed when the service supports Cobranca or DAC.
@@ -179,14 +177,11 @@ Partial Public Class bllCartas_Porte
     ''' </summary>
     Private Shared Sub ConverterServico(umaCarta_Porte As clsCartas_Porte)
         Dim listaInternos As List(Of CodigoPostalInterno) = bllCodigos_Postais.ListaInternosSemRotaESCach()
-        Dim servico As String = umaCarta_Porte.Servico
         Dim cliente As clsUtilizadores = bllUtilizadores.FichaCompleta(umaCarta_Porte.Utilizador)
         ' Entidade must have a value, or .Value throws InvalidOperationException.
         Dim id As Guid = cliente.Entidade.Value
         Dim entidade As Entidade = Entidades.Ficha(id)
         Dim entidadeId As String = entidade.Codigo
-        Dim umServiço As Classes.clsServicos = bllServicos.Ficha(servico)
-        Dim CP_Interno As Integer = 0
         Dim exceptionIDCoimbra As Boolean = False
 
         ' Conversion is considered only when both countries are PT, compared case-insensitively.
@@ -194,10 +189,6 @@ Partial Public Class bllCartas_Porte
             'Obter se Code Postal é Interno 
             Dim CodigoPostalInterno As Classes.CodigoPostalInterno = listaInternos.Where(Function(cp) $"{cp.Prefixo}-{cp.Sufixo}" = umaCarta_Porte.CodigoPostalDestinatario).FirstOrDefault
             Dim CodigoPostalInternoRemetente As Classes.CodigoPostalInterno = listaInternos.Where(Function(cp) $"{cp.Prefixo}-{cp.Sufixo}" = umaCarta_Porte.CodigoPostalRemetente).FirstOrDefault
-            Dim cli As Classes.clsUtilizadores = bllUtilizadores.FichaCompleta(umaCarta_Porte.Utilizador)
-            Dim idiCOIMBRA As Guid = cliente.Entidade.Value
-            Dim entidadeCOIMBRA As Entidade = Entidades.Ficha(idiCOIMBRA)
-            Dim entidadeCOIMBRAId As String = entidadeCOIMBRA.Codigo
             If CodigoPostalInterno IsNot Nothing Then
 
                 ' A "vdc" destination, case-insensitive, is not converted unless the sender
@@ -355,8 +346,6 @@ Partial Public Class bllCartas_Porte
 
         ' REGRA DE NEGÓCIO 5: O seu peso tem de ser menor que o peso máximo do Serviço *************
         For i As Integer = 0 To umaCarta_Porte.Pacotes.Count - 1
-            Dim umpacoteAtual As Classes.clsCP_Pacotes = umaCarta_Porte.Pacotes(i)
-
             If umaCarta_Porte.Pacotes(i).Peso > umservico.Peso_Max Then
                 Return 1
             End If

@@ -17,7 +17,6 @@ Partial Public Class bllCartas_Porte
             End If
 
             'Verificar Cliente
-            Dim Tabela As DataTable = Nothing
             ' An unknown customer stops the insert here, before any conversion.
             Dim umUtilizador As Classes.clsUtilizadores = bllUtilizadores.FichaCompleta(umaCarta_Porte.Cliente)
             If umUtilizador Is Nothing Then
@@ -262,7 +261,7 @@ Partial Public Class bllCartas_Porte
             ' Spain conversion needs several things to hold: the size checks above passed, the
             ' zone lookup returned True, the recipient type is "E", and the service is not
             ' FEMASTANDARD. It still runs when BloquearAlteracaoServico is set.
-            If umUtilizador.ConverterEspanha AndAlso umaCarta_Porte.PaisDestinatario = "ES" AndAlso umaCarta_Porte.PaisRemetente.ToUpper = "PT" AndAlso umaCarta_Porte.Servico.ToUpper <> "FEMASTANDARD" AndAlso ValidacaoVolumePeso = 0 AndAlso CountRestricao = 1 AndAlso umaCarta_Porte.Tipo_Destinatario.ToString.ToUpper() = "E" Then
+            If umUtilizador.ConverterEspanha AndAlso umaCarta_Porte.PaisDestinatario = "ES" AndAlso umaCarta_Porte.PaisRemetente.ToUpper = "PT" AndAlso umaCarta_Porte.Servico.ToUpper <> "FEMASTANDARD" AndAlso ValidacaoVolumePeso = 0 AndAlso CountRestricao = 1 AndAlso umaCarta_Porte.Tipo_Destinatario.ToUpper() = "E" Then
                 ' This only applies when the pickup postal code equals the customer's own postal
                 ' code.
                 If umaCarta_Porte.CodigoPostalRemetente = umUtilizador.Codigo_Postal Then

@@ -79,10 +79,6 @@ Partial Public Class bllCartas_Porte
 #Region "CTT Expresso"
 
     Private Shared Sub InserirCTTExpresso(umaCarta_Porte As clsCartas_Porte, Operacao As Action)
-        Dim Volume As Decimal = umaCarta_Porte.Pacotes.Sum(Function(x) CDec(Convert.ToSingle(x.PesoV)))
-        Dim Weight As Decimal = umaCarta_Porte.Pacotes.Sum(Function(x) CDec(Convert.ToSingle(x.Comprimento)))
-        Dim width As Decimal = umaCarta_Porte.Pacotes.Sum(Function(x) CDec(Convert.ToSingle(x.Largura)))
-        Dim height As Decimal = umaCarta_Porte.Pacotes.Sum(Function(x) CDec(Convert.ToSingle(x.Altura)))
         ' The credentials are checked before the FEMA overrides below, so the originals must be
         ' present even when they are replaced.
         If Not umaCarta_Porte.CTTExpressoAuthenticationID.HasValue Then Throw New Exception("Código de autenticação não definido!")

@@ -81,23 +81,19 @@ Partial Public Class bllCartas_Porte
     End Function
 
     Public Shared Function ListaEntregasCOD(Estafeta As String, Data As Date) As List(Of Classes.clsEstafetasEntregasCOD)
-        Dim adp = DAL.dalCartas_Porte.GetInstance()
-        Return adp.ListaEntregasCOD(Estafeta, Data)
+        Return DAL.dalCartas_Porte.GetInstance().ListaEntregasCOD(Estafeta, Data)
     End Function
 
     Public Shared Function ListaEntregasCODTodos(Data As Date) As List(Of Classes.clsEstafetasEntregasCOD)
-        Dim adp = DAL.dalCartas_Porte.GetInstance()
-        Return adp.ListaEntregasCODTodos(Data)
+        Return DAL.dalCartas_Porte.GetInstance().ListaEntregasCODTodos(Data)
     End Function
 
     Public Shared Function ListaEntregasEstafeta(Estafeta As String, Data As Date) As List(Of Classes.clsEntregasEstafeta)
-        Dim adp = DAL.dalCartas_Porte.GetInstance()
-        Return adp.ListaEntregasEstafeta(Estafeta, Data)
+        Return DAL.dalCartas_Porte.GetInstance().ListaEntregasEstafeta(Estafeta, Data)
     End Function
 
     Public Shared Function ListaHistoricoSeguros(TipologiaCarga As String, DataInicio As Date, DataFim As Date) As List(Of Classes.clsHistoricoSeguro)
-        Dim adp = DAL.dalCartas_Porte.GetInstance()
-        Return adp.ListaHistoricoSeguros(TipologiaCarga, DataInicio, DataFim)
+        Return DAL.dalCartas_Porte.GetInstance().ListaHistoricoSeguros(TipologiaCarga, DataInicio, DataFim)
     End Function
 
     ''' <summary>
@@ -124,8 +120,7 @@ Partial Public Class bllCartas_Porte
     End Function
 
     Public Shared Function FichaNumero(CartaPorte As String) As Classes.clsCartas_Porte
-        Dim adp = DAL.dalCartas_Porte.GetInstance
-        Return adp.FichaNumero(CartaPorte)
+        Return DAL.dalCartas_Porte.GetInstance.FichaNumero(CartaPorte)
     End Function
 
     Public Shared Function Ficha(Carta_Porte As Integer, Serie As String) As Classes.clsCartas_Porte

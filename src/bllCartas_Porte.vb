@@ -366,13 +366,11 @@ Partial Public Class bllCartas_Porte
         ' Set to 1 when the client's active services include Servico, ignoring case. It is used
         ' only when no billing service was given.
         Dim servicoValido As Integer = 0
-        Dim index As Integer = 0
 
         For Each servico In servicos
-            If servicos(index).Servico.ToLower = umaCarta_Porte.Servico.ToLower AndAlso servicoValido = 0 Then
+            If servico.Servico.ToLower = umaCarta_Porte.Servico.ToLower AndAlso servicoValido = 0 Then
                 servicoValido = 1
             End If
-            index += 1
         Next
 
         ' Serviço de fatuação
@@ -383,20 +381,16 @@ Partial Public Class bllCartas_Porte
         Dim taxasCombustivel = bllServicos.TaxaCombustivelServicosCliente(umaCarta_Porte.Cliente, servicoFaturacao)
 
         Dim taxacombustivel As Decimal
-        Dim taxasvalid = 0
         ' When the client has no fuel rates, -1 keeps the waybill's current Taxa_Combustivel. When
         ' there are rates but none matches the billing service, taxacombustivel stays at its
         ' Decimal default of 0, so Taxa_Combustivel becomes 0. If several entries match, the last
         ' one wins.
         If (taxasCombustivel.Count > 0) Then
             ' Verificar input utente com servicos de faturação
-            Dim indexCliente As Integer = 0
             For Each taxaCliente In taxasCombustivel
-                If taxasCombustivel(indexCliente).Servico.ToLower = servicoFaturacao.ToString.ToLower Then
-                    taxacombustivel = taxasCombustivel(indexCliente).Valor
-                    taxasvalid = 1
+                If taxaCliente.Servico.ToLower = servicoFaturacao.ToString.ToLower Then
+                    taxacombustivel = taxaCliente.Valor
                 End If
-                indexCliente += 1
             Next
         Else
             taxacombustivel = -1

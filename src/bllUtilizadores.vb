@@ -133,11 +133,7 @@ Public Class bllUtilizadores
             Throw New Exception("Tem de especificar o código de utilizador!")
         End If
 
-        Dim linhasTrabalho As Integer
-
-        linhasTrabalho = dalUtilizadores.GetInstance.Alterar_Password(Utilizador, Password_Antiga, Password_Nova)
-
-        If linhasTrabalho > 0 Then
+        If dalUtilizadores.GetInstance.Alterar_Password(Utilizador, Password_Antiga, Password_Nova) > 0 Then
             Return True
         Else
             Return False
@@ -146,12 +142,9 @@ Public Class bllUtilizadores
     End Function
 
     Public Shared Function Reset_Password(ByVal Utilizador As String, ByVal Password_Nova As String) As Boolean
-        Dim linhasTrabalho As Integer
-
         adp_aux = dalUtilizadores.GetInstance
-        linhasTrabalho = adp_aux.Reset_Password(Utilizador, Password_Nova)
 
-        If linhasTrabalho > 0 Then
+        If adp_aux.Reset_Password(Utilizador, Password_Nova) > 0 Then
             Return True
         Else
             Return False
@@ -205,8 +198,7 @@ Public Class bllUtilizadores
         Dim sha1 As Object = System.Security.Cryptography.CryptoConfig.CreateFromName("SHA1")
         Dim hash As Object = sha1.ComputeHash(bytes)
 
-        Dim output As String = System.BitConverter.ToString(hash)
-        Return output
+        Return System.BitConverter.ToString(hash)
     End Function
 
     Public Shared Function Pesquisa_Nome(ByVal Username As String) As clsSimples

@@ -193,11 +193,7 @@ Public Class bllCaixas
 
     Public Shared Function EtiquetasLogisticaPackingListPDF(ByVal PackingList As String) As EtiquetaPDFReturn
 
-        Dim dt As System.Data.DataTable
-
-        dt = DAL.Logistica.dalCaixas.GetInstance.getPackingListaEntradaCaixas(PackingList)
-
-        Return Gerar.GerarEtiquetaLogisticaPackingListPDF(dt)
+        Return Gerar.GerarEtiquetaLogisticaPackingListPDF(DAL.Logistica.dalCaixas.GetInstance.getPackingListaEntradaCaixas(PackingList))
 
     End Function
 

@@ -114,13 +114,9 @@ Public Class bllPedidos_Expedicao
 
     Public Shared Function ReportPDF(Pedido_Expedicao As System.Guid) As EtiquetaPDFReturn
 
-        Dim ds As DataSet
-
         adp_aux = DAL.Logistica.dalPedidos_Expedicao.GetInstance()
 
-        ds = adp_aux.Report(Pedido_Expedicao)
-
-        Return Gerar.GerarPedidoExpedicaoReportPDF(ds)
+        Return Gerar.GerarPedidoExpedicaoReportPDF(adp_aux.Report(Pedido_Expedicao))
 
     End Function
 
