@@ -22,8 +22,8 @@ Public Class Picagens
 
     ''' <summary>The barcodes of the list that were scanned between the two dates.</summary>
     Public Function VerificarBarCodePicagem(Lista As List(Of String), DataInicio As Date, DataFim As Date) As List(Of String)
-        Return ListaDe(Of Picagem)("SELECT DISTINCT BarCode FROM Picagens WHERE BarCode IN (@Lista) AND Data >= @DataInicio AND Data <= @DataFim ORDER BY BarCode",
-                      "Lista", Lista, "DataInicio", DataInicio, "DataFim", DataFim).Select(Function(p) p.BarCode).ToList()
+        Return Textos("SELECT DISTINCT BarCode FROM Picagens WHERE BarCode IN (@Lista) AND Data >= @DataInicio AND Data <= @DataFim ORDER BY BarCode",
+                      "Lista", Lista, "DataInicio", DataInicio, "DataFim", DataFim)
     End Function
 
 End Class

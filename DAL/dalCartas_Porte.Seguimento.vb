@@ -279,8 +279,7 @@ Partial Public Class dalCartas_Porte
     End Sub
 
     Public Function ExistTrackingNumbers(TrackingNumbers As List(Of String)) As List(Of String)
-        Return Tabela("SELECT Num_Carta_Porte_Ext FROM Cartas_Porte WHERE Num_Carta_Porte_Ext IN (@TrackingNumbers)", "TrackingNumbers", TrackingNumbers).
-            AsEnumerable().Select(Function(r) CStr(r(0))).ToList()
+        Return Textos("SELECT Num_Carta_Porte_Ext FROM Cartas_Porte WHERE Num_Carta_Porte_Ext IN (@TrackingNumbers)", "TrackingNumbers", TrackingNumbers)
     End Function
 
     Public Sub InserirCartasPorteUPS(CartasPorte As List(Of clsCartas_Porte))

@@ -110,7 +110,7 @@ Partial Public Class dalServicos
         EmTransacao(Sub()
                         Executar("INSERT INTO Clientes_Servicos (Cliente, Servico, Ativo, Desconto, TaxaCombustivel, Data, Operador) SELECT @Destino, o.Servico, o.Ativo, " &
                                  "CASE WHEN @Desconto = 1 THEN o.Desconto END, o.TaxaCombustivel, @Data, @Operador FROM Clientes_Servicos o WHERE o.Cliente = @Origem " &
-                                 "AND o.Servico IN (@Servicos) AND true ON CONFLICT (Cliente, Servico) DO UPDATE SET Desconto = CASE WHEN @Desconto = 1 THEN excluded.Desconto " &
+                                 "AND o.Servico IN (@Servicos) ON CONFLICT (Cliente, Servico) DO UPDATE SET Desconto = CASE WHEN @Desconto = 1 THEN excluded.Desconto " &
                                  "ELSE Desconto END, Data = excluded.Data, Operador = excluded.Operador", args.Concat({"Desconto", Desconto, "Data", Now, "Operador", Operador}).ToArray())
                         For Each p In partes
                             Dim colunas = p.Value.Split(","c).Select(Function(c) c.Trim().Split(" "c)(0)).ToList()

@@ -398,7 +398,7 @@ Public Class CartasPorteTests
         Assert.Equal(0, bllCartas_Porte.Numero_CP_Abertas("C1"))
         Dim fecho = bllCartas_Porte.Fecho_Dia("C1", Today)
         Assert.Equal({"Fechada", "Fechada"}, fecho.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Estado"))))
-        Dim pdf = Text.Encoding.Latin1.GetString(bllCartas_Porte.FechoDiaReport(Today, bllUtilizadores.FichaCompleta("C1")).PDF)
+        Dim pdf = Texto(bllCartas_Porte.FechoDiaReport(Today, bllUtilizadores.FichaCompleta("C1")))
         Assert.Contains("A2", pdf)
         Assert.Contains("Rua do Centro 1", pdf)
     End Sub

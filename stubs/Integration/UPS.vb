@@ -6,8 +6,7 @@ Namespace Fornecedores.UPS
     Public Class ServiceUPS
         ''' <summary>Synchronous despite the name, as the callers use it.</summary>
         Public Shared Function InsertAsync(umaCarta_Porte As clsCartas_Porte, Conta As String, ServicoExt As String, Operacao As Action, ContaFaturacao As clsContaTerceiros, Etiqueta As TipoEtiqueta, ContaDespesasAlfandegarias As clsContaTerceiros) As DataTable
-            Dim Numero = Transportadora.Registar("UPS", "1Z" & Conta & ServicoExt, umaCarta_Porte, Operacao)
-            Return Transportadora.Etiquetas(umaCarta_Porte, Numero, Etiqueta)
+            Return Transportadora.Etiquetas(umaCarta_Porte, Transportadora.Registar("UPS", "1Z" & Conta & ServicoExt, umaCarta_Porte, Operacao), Etiqueta)
         End Function
 
         Public Shared Sub Eliminar(NumCartaPorteExt As String)
