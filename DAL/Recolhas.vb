@@ -11,7 +11,7 @@ Public Class Recolhas
         Return Instancia
     End Function
 
-    Private Const Pendentes As String = "Estado IN (1, 2)"
+    Private Shared ReadOnly Pendentes As String = $"Estado IN ({CInt(RecolhaEstados.Nova)}, {CInt(RecolhaEstados.Atribuida)})"
 
     Private Shared Function ListaRecolhas(Condicao As String, ParamArray args As Object()) As List(Of Recolha)
         Dim lst = ListaDe(Of Recolha)("SELECT * FROM Recolhas WHERE " & Condicao & " ORDER BY DataRecolhaPedida, Numero", args)

@@ -221,15 +221,15 @@ Partial Public Class bllCartas_Porte
                     umaCarta_Porte.ContaTerceiros = CStr(conta_envio)
                     ' Payment type becomes 1 when the chosen account is 1A559W and 3 for any other
                     ' account.
-                    umaCarta_Porte.PagamentoPortes = CShort(IIf(umaCarta_Porte.ContaTerceiros = "1A559W", "1", "3"))
+                    umaCarta_Porte.PagamentoPortes = If(umaCarta_Porte.ContaTerceiros = "1A559W", PagamentoPortesTipo.Pago, PagamentoPortesTipo.Terceiros)
                 ElseIf umaCarta_Porte.PagamentoPortes = PagamentoPortesTipo.Terceiros Then
                     umUtilizador.UPS_Conta = "1A559W"
                     umaCarta_Porte.ContaTerceiros = umaCarta_Porte.ContaTerceiros
-                    umaCarta_Porte.PagamentoPortes = CShort("2")
+                    umaCarta_Porte.PagamentoPortes = PagamentoPortesTipo.Destinatário
                 Else
                     umUtilizador.UPS_Conta = "1A559W"
                     umaCarta_Porte.ContaTerceiros = umaCarta_Porte.ContaTerceiros
-                    umaCarta_Porte.PagamentoPortes = CShort("3")
+                    umaCarta_Porte.PagamentoPortes = PagamentoPortesTipo.Terceiros
                 End If
             End If
         End If

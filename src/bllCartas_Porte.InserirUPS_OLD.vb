@@ -404,7 +404,7 @@ Partial Public Class bllCartas_Porte : Inherits bllBase
                 umUtilizador.UPS_Conta = "1A559W"
                 ' Clearing ContaTerceiros here makes the check further down fill it with
                 ' UPS_Conta, so the shipment is billed as prepaid to "1A559W".
-                umaCarta_Porte.PagamentoPortes = CShort("1")
+                umaCarta_Porte.PagamentoPortes = PagamentoPortesTipo.Pago
                 umaCarta_Porte.ContaTerceiros = ""
 
             ElseIf Not String.IsNullOrEmpty(umaCarta_Porte.Servico_Ficha.ContaUPS) Then
@@ -437,7 +437,7 @@ Partial Public Class bllCartas_Porte : Inherits bllBase
                 AndAlso umaCarta_Porte.PaisDestinatario.ToUpper = "US" Then
 
                 umUtilizador.UPS_Conta = "1A559W"
-                umaCarta_Porte.PagamentoPortes = CShort("1")
+                umaCarta_Porte.PagamentoPortes = PagamentoPortesTipo.Pago
                 umaCarta_Porte.ContaTerceiros = ""
             Else
                 umUtilizador.UPS_Conta = umUtilizador.UPS_Conta
@@ -472,7 +472,7 @@ Partial Public Class bllCartas_Porte : Inherits bllBase
             AndAlso umaCarta_Porte.PaisDestinatario.ToUpper = "US" Then
 
                 umUtilizador.UPS_Conta = "1A559W"
-                umaCarta_Porte.PagamentoPortes = CShort("1")
+                umaCarta_Porte.PagamentoPortes = PagamentoPortesTipo.Pago
                 umaCarta_Porte.ContaTerceiros = ""
             ElseIf Not {"1A559W", "4778V7", "4792V5", "Y6W565"}.Contains(umaCarta_Porte.ContaTerceiros) _
                 AndAlso Convert.ToDouble(umaCarta_Porte.Total_Kgs) >= 0.5 _
@@ -482,7 +482,7 @@ Partial Public Class bllCartas_Porte : Inherits bllBase
 
                 ' Payment type 3 keeps the third-party account and the customs settings
                 ' already on the shipment.
-                umaCarta_Porte.PagamentoPortes = CShort("3")
+                umaCarta_Porte.PagamentoPortes = PagamentoPortesTipo.Terceiros
                 umaCarta_Porte.ContaTerceiros = umaCarta_Porte.ContaTerceiros
                 umaCarta_Porte.PagamentoDespesasAlfandegarias = umaCarta_Porte.PagamentoDespesasAlfandegarias
                 umaCarta_Porte.PagamentoDespesasAlfandegariasConta = umaCarta_Porte.PagamentoDespesasAlfandegariasConta
@@ -495,7 +495,7 @@ Partial Public Class bllCartas_Porte : Inherits bllBase
         ' ends on "Y6W565" as third-party payment, whatever was chosen before.
         If umaCarta_Porte.Cliente = "8111" And umaCarta_Porte.Contra_Reembolso = True And umaCarta_Porte.ContaTerceiros <> "Y6W565" Then
             umUtilizador.UPS_Conta = "1A559W"
-            umaCarta_Porte.PagamentoPortes = CShort("3")
+            umaCarta_Porte.PagamentoPortes = PagamentoPortesTipo.Terceiros
             umaCarta_Porte.ContaTerceiros = "Y6W565"
         End If
 

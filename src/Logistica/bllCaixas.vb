@@ -25,21 +25,21 @@ Public Class bllCaixas
         Dim Erro As String = ""
 
         If String.IsNullOrEmpty(umCaixa.Cliente) Then
-            Erro = Erro & "Tem de preencher o código do cliente." + Chr(13) + Chr(10)
+            Erro = Erro & "Tem de preencher o código do cliente." + vbCrLf
         End If
 
         If String.IsNullOrEmpty(umCaixa.Localizador) Then
-            Erro = Erro & "Tem de preencher o localizador." + Chr(13) + Chr(10)
+            Erro = Erro & "Tem de preencher o localizador." + vbCrLf
         End If
 
         If String.IsNullOrEmpty(umCaixa.PackingList) Then
-            Erro = Erro & "Tem de preencher o packinglist." + Chr(13) + Chr(10)
+            Erro = Erro & "Tem de preencher o packinglist." + vbCrLf
         End If
 
         ' Posicao_Logistica is checked for Nothing first, because reading its inner
         ' Posicao_Logistica would otherwise fail.
         If umCaixa.Posicao_Logistica Is Nothing OrElse String.IsNullOrEmpty(umCaixa.Posicao_Logistica.Posicao_Logistica) Then
-            Erro = Erro & "Tem de preencher a posição logistica." + Chr(13) + Chr(10)
+            Erro = Erro & "Tem de preencher a posição logistica." + vbCrLf
         End If
 
         If Erro <> "" Then Throw New System.Exception(Erro)

@@ -22,13 +22,13 @@ Public Class bllPedidos_Expedicao
 
         ' A missing client and a client with no Username give the same message.
         If umPedido_Expedicao.Cliente Is Nothing Then
-            Erro = Erro & "Tem de especificar o cliente." + Chr(13) + Chr(10)
+            Erro = Erro & "Tem de especificar o cliente." + vbCrLf
         Else
-            If String.IsNullOrEmpty(umPedido_Expedicao.Cliente.Username) Then Erro = Erro & "Tem de especificar o cliente." + Chr(13) + Chr(10)
+            If String.IsNullOrEmpty(umPedido_Expedicao.Cliente.Username) Then Erro = Erro & "Tem de especificar o cliente." + vbCrLf
         End If
 
         If umPedido_Expedicao.Morada Is Nothing Then
-            Erro = Erro & "Tem de especificar a morada." + Chr(13) + Chr(10)
+            Erro = Erro & "Tem de especificar a morada." + vbCrLf
         Else
             ' The address validator's return value is ignored. Only an exception from it stops the
             ' save, and its errors are not merged into this message.
@@ -37,13 +37,13 @@ Public Class bllPedidos_Expedicao
 
         ' At least one locator entry is required. Nothing and an empty list are treated the same.
         If umPedido_Expedicao.LocalizadorNCaixas Is Nothing OrElse umPedido_Expedicao.LocalizadorNCaixas.Count = 0 Then
-            Erro = Erro & "Tem de especificar pelo menos 1 caixa" + Chr(13) + Chr(10)
+            Erro = Erro & "Tem de especificar pelo menos 1 caixa" + vbCrLf
         Else
             ' The message is added once per blank locator, so three blank entries produce three
             ' identical lines.
             For Each loc As clsLocalizadorNCaixas In umPedido_Expedicao.LocalizadorNCaixas
                 If String.IsNullOrEmpty(loc.Localizador) Then
-                    Erro = Erro & "Tem de especificar o localizador." + Chr(13) + Chr(10)
+                    Erro = Erro & "Tem de especificar o localizador." + vbCrLf
                 End If
             Next
         End If
