@@ -64,7 +64,7 @@ Public Class Recolhas
                                            End Sub)
             End If
             ' Both the total weight and the total number of volumes must be non-zero.
-            If PesoTotal = 0 OrElse VolumesTotal = 0 Then sErros &= String.Format("Tem de descrever a mercadoria a carregar.")
+            If PesoTotal = 0 OrElse VolumesTotal = 0 Then sErros &= "Tem de descrever a mercadoria a carregar."
         End If
 
         If sErros <> "" Then

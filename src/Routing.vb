@@ -9,7 +9,7 @@ Public Class Routing
     Inherits bllBase
 
     ''' <summary>
-    ''' Shared field that each call overwrites, so it only holds the last instance fetched.
+    ''' Shared field that Inserir, getPODs and deletePods overwrite, so it only holds the last instance fetched.
     ''' </summary>
     Shared adp_aux As DAL.Routing
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' Base of the BLL classes. None of its members is used: it only groups them.
+''' Base of the BLL classes. It has no members: it only groups them.
 ''' </summary>
 Public MustInherit Class bllBase
 End Class

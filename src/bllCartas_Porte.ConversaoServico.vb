@@ -7,7 +7,6 @@ Imports System.Web
 Imports Classes
 Imports Transportes.Global.Common
 Imports System.ServiceModel
-Imports clsProdutos
 
 Partial Public Class bllCartas_Porte
     Inherits bllBase

@@ -19,7 +19,6 @@ Partial Public Class bllCartas_Porte
             ' Saves Empresa_Externa, Num_Carta_Porte_Ext and Servico_Ext as they stand on the
             ' note once the carrier call has returned.
             Bll.bllCartas_Porte.Alterar_Carta_Porte_Empresa_Ext(umaCarta_Porte.Serie, umaCarta_Porte.carta_porte, umaCarta_Porte.Empresa_Externa, umaCarta_Porte.Num_Carta_Porte_Ext, umaCarta_Porte.Servico_Ext)
-            If ds Is Nothing Then Return
             Dim Etiquetas As New List(Of Classes.clsEtiqueta)
             For Each dr As DataRow In ds.Rows
                 ' Each returned row needs "ID" and "CartaPorte" columns. The note's ID must be
@@ -299,7 +298,7 @@ Partial Public Class bllCartas_Porte
 
     ''' <summary>
     ''' Validacao comes before Estado, and all of these are strings, so a swapped positional
-    ''' call still compiles. The overload at 250 takes a Data instead and is called with named
+    ''' call still compiles. The overload above takes a Data instead and is called with named
     ''' arguments.
     ''' </summary>
     Public Shared Sub Alterar_Estado(Carta_Porte As Integer, Serie As String, Validacao As String, Estado As String, Observacoes As String)

@@ -23,11 +23,6 @@ Partial Public Class bllCartas_Porte
         ' date checks are skipped.
         If CartaPorte.Volumes IsNot Nothing Then
 
-            CartaPorte.Volumes.ForEach(
-                Sub(volume As Classes.CartaPorteRecolhidaPacote)
-                End Sub
-            )
-
             ' Estado must be set whenever Volumes is present, because ToLower is called on it; the
             ' comparison ignores case.
             If CartaPorte.Estado.ToLower() = "anulada" Then

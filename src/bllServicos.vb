@@ -132,7 +132,7 @@ Public Class bllServicos
         ' Keeps only weights above zero, so zero and negative entries are dropped before saving.
         ' For example, {0, 2.5, -1, 5} becomes {2.5, 5}. The filtered list replaces Pesos on the
         ' caller's own object.
-        umRegisto.Pesos = umRegisto.Pesos.Where(Function(x) x > 0).Select(Function(x) x).ToList
+        umRegisto.Pesos = umRegisto.Pesos.Where(Function(x) x > 0).ToList
         ' If every weight was zero or negative, this fails with the same message as a missing
         ' list, and nothing reaches the data layer.
         If umRegisto.Pesos.Count = 0 Then Throw New Exception("Tem de especificar os pesos!")
@@ -148,7 +148,7 @@ Public Class bllServicos
         ' Country entries whose Pais is Nothing or empty are discarded, and the filtered list
         ' replaces the caller's Paises. An element that is itself Nothing raises
         ' NullReferenceException here.
-        umRegisto.Paises = umRegisto.Paises.Where(Function(x) Not String.IsNullOrEmpty(x.Pais)).Select(Function(x) x).ToList
+        umRegisto.Paises = umRegisto.Paises.Where(Function(x) Not String.IsNullOrEmpty(x.Pais)).ToList
         ' Fails when every country entry was blank, in the same way as the check for a missing
         ' list.
         If umRegisto.Paises.Count = 0 Then Throw New Exception("Tem de especificar os paises!")

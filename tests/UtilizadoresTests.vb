@@ -523,7 +523,7 @@ Public Class UtilizadoresTests
 
     <Fact>
     Public Sub Percentages_KeepTheirDecimals()
-        ' A 10% discount on 6, 9 and 12, and a 15% fuel discount on a rate of 10 (U14, U15, U26).
+        ' A 10% discount on 6, 9 and 12, and a 15% fuel discount on a rate of 10.
         Servico("S1")
         Cliente("C1", Sub(u) u.Desconto_Taxa_Combustivel = 15)
         bllZonas_Paises.Inserir(New clsZonas_Paises With {.Servico = "S1", .Pais = "ES", .Cliente = "", .Zona = "Z1"})

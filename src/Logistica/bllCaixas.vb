@@ -4,8 +4,8 @@ Imports Classes.Logistica
 Imports TransReports
 Namespace Logistica
 ''' <summary>
-''' Business rules for boxes and packing lists. Each method gets the data-layer instance, stores it
-''' in adp_aux and delegates to it, adding validation or e-mail formatting where needed.
+''' Business rules for boxes and packing lists. Most methods get the data-layer instance, store it
+''' in adp_aux and delegate to it, adding validation or e-mail formatting where needed.
 ''' </summary>
 Public Class bllCaixas
     Inherits BLL.bllBase
