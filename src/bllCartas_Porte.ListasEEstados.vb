@@ -12,13 +12,13 @@ Partial Public Class bllCartas_Porte
     ''' </summary>
     Private Shared Sub InserirTransnautica(umaCarta_Porte As Classes.clsCartas_Porte, Operacao As Action, Etiqueta As Classes.TipoEtiqueta)
         ' Numbering must come first, because the carrier call and the later update both use
-        ' Serie and carta_porte from the note.
+        ' Serie and Carta_Porte from the note.
         If String.IsNullOrEmpty(umaCarta_Porte.Serie) Then getNextNumber(umaCarta_Porte)
         Using ds = Integration.Fornecedores.Alnetro.Shipment.Inserir(umaCarta_Porte, Sub() Operacao(), Etiqueta)
             If ds Is Nothing Then Return
             ' Saves Empresa_Externa, Num_Carta_Porte_Ext and Servico_Ext as they stand on the
             ' note once the carrier call has returned.
-            Bll.bllCartas_Porte.Alterar_Carta_Porte_Empresa_Ext(umaCarta_Porte.Serie, umaCarta_Porte.carta_porte, umaCarta_Porte.Empresa_Externa, umaCarta_Porte.Num_Carta_Porte_Ext, umaCarta_Porte.Servico_Ext)
+            BLL.bllCartas_Porte.Alterar_Carta_Porte_Empresa_Ext(umaCarta_Porte.Serie, umaCarta_Porte.Carta_Porte, umaCarta_Porte.Empresa_Externa, umaCarta_Porte.Num_Carta_Porte_Ext, umaCarta_Porte.Servico_Ext)
             Dim Etiquetas As New List(Of Classes.clsEtiqueta)
             For Each dr As DataRow In ds.Rows
                 ' Each returned row needs "ID" and "CartaPorte" columns. The note's ID must be
@@ -32,7 +32,7 @@ Partial Public Class bllCartas_Porte
                               .Tipo = Classes.TipoEtiqueta.Vazia
                               })
             Next
-            Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+            BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
             ' All labels go to the data layer in one call, only after the whole table has been
             ' read. An exception in the loop therefore leaves no labels from this batch.
             adp_aux.Inserir_Etiquetas(Etiquetas)
@@ -68,14 +68,14 @@ Partial Public Class bllCartas_Porte
     End Sub
 
     Public Shared Sub Eliminar(Carta_Porte As Integer, Serie As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.Eliminar(Carta_Porte, Serie)
     End Sub
 
 #End Region
 
     Public Shared Function Lista() As List(Of Classes.clsCartas_Porte)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Lista()
     End Function
 
@@ -100,7 +100,7 @@ Partial Public Class bllCartas_Porte
     ''' notes listed.
     ''' </summary>
     Public Shared Function Lista_UPS() As List(Of Classes.clsCarta_Porte_UPS)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Dim Cartas_Porte As List(Of Classes.clsCarta_Porte_UPS) = adp_aux.Lista_UPS()
         For Each CP In Cartas_Porte
             CP.Pacotes = bllCP_Pacotes.Lista(CP.carta_porte, CP.Serie)
@@ -109,12 +109,12 @@ Partial Public Class bllCartas_Porte
     End Function
 
     Public Shared Function PesquisaNumeroCartaPorteExt(Numero_Carta_Porte_Ext As String, Empresa As String) As Classes.clsCartas_Porte
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.PesquisaNumeroCartaPorteExt(Numero_Carta_Porte_Ext, Empresa)
     End Function
 
     Public Shared Function PesquisaCartaPorteID(CartaPorte As String) As Classes.clsCartas_Porte
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.PesquisaCartaPorteID(CartaPorte)
     End Function
 
@@ -123,12 +123,12 @@ Partial Public Class bllCartas_Porte
     End Function
 
     Public Shared Function Ficha(Carta_Porte As Integer, Serie As String) As Classes.clsCartas_Porte
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Ficha(Carta_Porte, Serie)
     End Function
 
     Public Shared Function Ficha(ID As String) As Classes.clsCartas_Porte
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Ficha(ID)
     End Function
 
@@ -142,7 +142,7 @@ Partial Public Class bllCartas_Porte
         umaCartaPorte.Estado = "Aberta"
         ' Number, series and every external-carrier field are blanked so the copy saves as a
         ' new note. An empty Serie is also what makes InserirTransnautica fetch a fresh number.
-        umaCartaPorte.carta_porte = Nothing
+        umaCartaPorte.Carta_Porte = Nothing
         umaCartaPorte.Serie = ""
         umaCartaPorte.Empresa_Externa = ""
         umaCartaPorte.Num_Carta_Porte_Ext = ""
@@ -186,17 +186,17 @@ Partial Public Class bllCartas_Porte
     ''' Nothing rather than an empty note.
     ''' </summary>
     Public Shared Function Ficha2(Carta_Porte As String) As Classes.clsCartas_Porte
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Dim CP = adp_aux.Ficha2(Carta_Porte)
         If CP IsNot Nothing Then
-            CP.Pacotes = bllCP_Pacotes.Lista(CP.carta_porte, CP.Serie)
-            CP.Estados = bllCP_Estados.Lista(CP.carta_porte, CP.Serie)
+            CP.Pacotes = bllCP_Pacotes.Lista(CP.Carta_Porte, CP.Serie)
+            CP.Estados = bllCP_Estados.Lista(CP.Carta_Porte, CP.Serie)
         End If
         Return CP
     End Function
 
     Public Shared Function Historico(DataInicio As DateTime, DataFim As DateTime) As DataTable
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Historico(DataInicio, DataFim)
     End Function
 
@@ -217,7 +217,7 @@ Partial Public Class bllCartas_Porte
     End Function
 
     Public Shared Function Historico(Cliente As String, DataInicio As DateTime, DataFim As DateTime) As DataTable
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Historico(Cliente, DataInicio, DataFim)
     End Function
 
@@ -225,57 +225,57 @@ Partial Public Class bllCartas_Porte
     ''' Pagina and Numero_Registos are Int16, so neither can go above 32767.
     ''' </summary>
     Public Shared Function Historico(Cliente As String, DataInicio As DateTime, DataFim As DateTime, Pagina As Int16, Numero_Registos As Int16) As DataTable
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Historico(Cliente, DataInicio, DataFim, Pagina, Numero_Registos)
     End Function
 
     Public Shared Function HistoricoCartaPorte(Cliente As String, CartaPorte As String) As DataTable
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.HistoricoCartaPorte(Cliente, CartaPorte)
     End Function
 
     Public Shared Function HistoricoDestinatario(Cliente As String, DataInicio As DateTime, DataFim As DateTime, Destinatario As String) As DataTable
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.HistoricoDestinatario(Cliente, DataInicio, DataFim, Destinatario)
     End Function
 
     Public Shared Function Abertas(Cliente As String) As DataTable
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Abertas(Cliente)
     End Function
 
     Public Shared Sub Fechar_Dia(Cliente As String, Operador As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.Fechar_Dia(Cliente, Operador)
     End Sub
 
     Public Shared Function Lista_Cartas_Porte_N_Ext(Empresa As String, Cartas_Porte As List(Of String)) As List(Of Classes.clsCarta_Porte_Cliente)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Lista_Cartas_Porte_N_Ext(Empresa, Cartas_Porte)
     End Function
 
     Public Shared Function Lista_Cartas_Porte_N_Ext_UPS(Cartas_Porte As List(Of String)) As List(Of Classes.clsCarta_Porte_Cliente)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Lista_Cartas_Porte_N_Ext_UPS(Cartas_Porte)
     End Function
 
     Public Shared Function Lista_Cartas_Porte_N_Ext_Tipsa(Empresa As String, Cartas_Porte As List(Of String)) As List(Of Classes.clsCarta_Porte_Cliente)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Lista_Cartas_Porte_N_Ext_Tipsa(Empresa, Cartas_Porte)
     End Function
 
     Public Shared Function Ver_Carta_Porte_N_Ext(Empresa As String, Cartas_Porte As String) As Classes.clsCarta_Porte_Cliente
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Ver_Carta_Porte_N_Ext(Empresa, Cartas_Porte)
     End Function
 
     Public Shared Function Fecho_Dia(Cliente As String, Dia As DateTime) As DataTable
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Fecho_Dia(Cliente, Dia)
     End Function
 
     Public Shared Sub Alterar_Carta_Porte_Empresa_Ext(Serie As String, Carta_Porte As Integer, Empresa_Externa As String, Num_Carta_Porte_Ext As String, Servico_Ext As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.Alterar_Carta_Porte_Empresa_Ext(Serie, Carta_Porte, Empresa_Externa, Num_Carta_Porte_Ext, Servico_Ext)
     End Sub
 
@@ -287,12 +287,12 @@ Partial Public Class bllCartas_Porte
     End Sub
 
     Public Shared Sub AlterarEstado(Carta_Porte As Integer, Serie As String, Estado As String, Observacoes As String, Operador As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.AlterarEstado(Carta_Porte, Serie, Estado, Observacoes, Operador)
     End Sub
 
     Public Shared Sub AlterarEstado(Carta_Porte As Integer, Serie As String, Estado As String, Observacoes As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.AlterarEstado(Carta_Porte, Serie, Estado, Observacoes)
     End Sub
 
@@ -302,12 +302,12 @@ Partial Public Class bllCartas_Porte
     ''' arguments.
     ''' </summary>
     Public Shared Sub Alterar_Estado(Carta_Porte As Integer, Serie As String, Validacao As String, Estado As String, Observacoes As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.Alterar_Estado(Carta_Porte, Serie, Validacao, Estado, Observacoes)
     End Sub
 
     Public Shared Sub Anular(Carta_Porte As Integer, Serie As String, Cliente As String, Operador As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.Anular(Carta_Porte, Serie, Cliente, Operador)
     End Sub
 
@@ -323,7 +323,7 @@ Partial Public Class bllCartas_Porte
                 Case "ups"
                     ' If the client record is missing, this throws before UPS is contacted,
                     ' and the failure goes through the email path below.
-                    Dim UmCliente = Bll.bllUtilizadores.Ficha(CartaPorte.Cliente) ' --> vai buscar a ficha atualizada do cliente
+                    Dim UmCliente = BLL.bllUtilizadores.Ficha(CartaPorte.Cliente) ' --> vai buscar a ficha atualizada do cliente
                     If UmCliente Is Nothing Then Throw New Exception("O cliente não foi encontrado!")
                     Integration.Fornecedores.UPS.ServiceUPS.Eliminar(CartaPorte.Num_Carta_Porte_Ext)
                 Case "envia"
@@ -343,7 +343,7 @@ Partial Public Class bllCartas_Porte
                 Case "nauti"
                     ' Same guard as for UPS: no void is sent for a note whose client cannot be
                     ' found.
-                    Dim UmCliente = Bll.bllUtilizadores.Ficha(CartaPorte.Cliente) ' --> vai buscar a ficha atualizada do cliente
+                    Dim UmCliente = BLL.bllUtilizadores.Ficha(CartaPorte.Cliente) ' --> vai buscar a ficha atualizada do cliente
                     If UmCliente Is Nothing Then Throw New Exception("O cliente não foi encontrado!")
                     Integration.Fornecedores.Alnetro.Shipment.Void(CartaPorte.Num_Carta_Porte_Ext)
             End Select
@@ -371,7 +371,7 @@ Partial Public Class bllCartas_Porte
     End Sub
 
     Public Shared Function Numero_CP_Abertas(Cliente As String) As Integer
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Numero_CP_Abertas(Cliente)
     End Function
 
@@ -380,11 +380,11 @@ Partial Public Class bllCartas_Porte
     ''' means many round trips.
     ''' </summary>
     Public Shared Function Lista_Em_Falta_Verificar(Data_Inicio As DateTime, Data_Fim As DateTime, Empresa As String) As List(Of Classes.clsCartas_Porte)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Dim Lista = adp_aux.Lista_Em_Falta_Verificar(Data_Inicio, Data_Fim, Empresa)
         For Each CP In Lista
-            CP.Pacotes = bllCP_Pacotes.Lista(CP.carta_porte, CP.Serie)
-            CP.Estados = bllCP_Estados.Lista(CP.carta_porte, CP.Serie)
+            CP.Pacotes = bllCP_Pacotes.Lista(CP.Carta_Porte, CP.Serie)
+            CP.Estados = bllCP_Estados.Lista(CP.Carta_Porte, CP.Serie)
         Next
         Return Lista
     End Function
@@ -394,7 +394,7 @@ Partial Public Class bllCartas_Porte
     End Function
 
     Public Shared Function ver_Cartas_Porte_Erro_Faturacao() As List(Of Classes.clsCarta_Porte_Erro_Faturacao)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.ver_Cartas_Porte_Erro_Faturacao
     End Function
 
@@ -404,12 +404,12 @@ Partial Public Class bllCartas_Porte
     End Sub
 
     Public Shared Function Cartas_Porte_Faturar(Dia As DateTime) As List(Of String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Cartas_Porte_Faturar(Dia)
     End Function
 
     Public Shared Function Ver_Cartas_Porte_Exportar(Empresa As String, Servicos As List(Of String)) As BindingList(Of Classes.ClienteCartasPorte)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.Ver_Cartas_Porte_Exportar(Empresa, Servicos)
     End Function
 
@@ -449,31 +449,31 @@ Partial Public Class bllCartas_Porte
     ''' address empty, through the ?. operator.
     ''' </summary>
     Public Shared Function FechoDiaReport(Dia As DateTime, Cliente As Classes.clsUtilizadores) As Classes.EtiquetaPDFReturn
-        Dim Centro = Bll.CTTExpresso.FichaCentroCach(Cliente.CTTExpressoCentro)
+        Dim Centro = BLL.CTTExpresso.FichaCentroCach(Cliente.CTTExpressoCentro)
         Dim ds = DAL.dalCartas_Porte.GetInstance.Fecho_Dia(Cliente.Username, Dia)
         Return TransReports.Gerar.GerarFechoDia(ds, Dia, Cliente, Centro?.Morada)
     End Function
 
     Public Shared Sub AlterarObservacoes(CartaPorte As String, Observacoes As String, ErroFaturacao As Boolean, AcompanhamentoManual As Boolean, ServicoFaturacao As String, EnvioUrgente As Boolean, Operador As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.AlterarObservacoes(CartaPorte, Observacoes, ErroFaturacao, AcompanhamentoManual, ServicoFaturacao, EnvioUrgente, Operador)
     End Sub
 
     Public Shared Function Carta_Porte_Etiqueta_Resumo(ID As String) As Classes.EtiquetaPDFReturn
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Dim ds As DataTable = adp_aux.Carta_Porte_Etiqueta_Resumo(ID)
         ' No format or position is given, so the summary is generated with the report's own
         ' handling of Nothing for both.
         Return TransReports.Gerar.GerarEtiquetaPDFResumo(ds, Nothing, Nothing)
     End Function
     Public Shared Function Carta_Porte_Etiqueta_Resumo_2(Carta_Porte As Integer, Serie As String) As Classes.EtiquetaPDFReturn
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Dim ds As DataTable = adp_aux.Carta_Porte_Etiqueta_Resumo(Carta_Porte, Serie)
         Return TransReports.Gerar.GerarEtiquetaPDFResumo(ds, Nothing, Nothing)
     End Function
 
     Public Shared Function Carregar_Guia(CPs As List(Of String)) As Classes.EtiquetaPDFReturn
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Dim dt = adp_aux.Ver_Cartas_Porte_Guia(CPs)
         Return TransReports.Gerar.GerarGuiaEsperaLevantamento(dt)
     End Function
@@ -501,7 +501,7 @@ Partial Public Class bllCartas_Porte
         Return TransReports.Gerar.GerarGuiaEsperaLevantamento(dt)
     End Function
     Public Shared Function verCartasPorteAnulasFaturacao(CartasPorte As List(Of String)) As List(Of String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.verCartasPorteAnulasFaturacao(CartasPorte)
     End Function
 
@@ -524,34 +524,34 @@ Partial Public Class bllCartas_Porte
         adp_aux.RegistarExportacao(IDs)
     End Sub
     Public Shared Sub RegistarPicagem(BarCode As String, Operador As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.RegistarPicagem(BarCode, Operador)
     End Sub
     Public Shared Sub AnularExportacao(Serie As String, Carta_Porte As Integer, Operador As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.AnularExportacao(Serie, Carta_Porte, Operador)
     End Sub
     Public Shared Sub AnularCartaPorteCOD(Serie As String, Carta_Porte As Integer, Operador As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.AnularCartaPorteCOD(Serie, Carta_Porte, Operador)
     End Sub
 
     Public Shared Sub AdicionarCartaPorteCOD(Serie As String, Carta_Porte As Integer, Valor As Decimal, Operador As String)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         adp_aux.AdicionarCartaPorteCOD(Serie, Carta_Porte, Valor, Operador)
     End Sub
     Public Shared Function TrackingClienteReferencia(Cliente As String, Referencia As String) As List(Of Classes.clsCP_Estados)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.TrackingClienteReferencia(Cliente, Referencia)
     End Function
 
     Public Shared Function TrackingClienteAWB(Cliente As String, AWB As String) As List(Of Classes.clsCP_Estados)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.TrackingClienteAWB(Cliente, AWB)
     End Function
 
     Public Shared Function TrackingAWBCodigoPostal(AWB As String, CodigoPostal As String) As List(Of Classes.clsCP_Estados)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.TrackingAWBCodigoPostal(AWB, CodigoPostal)
     End Function
 
@@ -560,11 +560,11 @@ Partial Public Class bllCartas_Porte
     End Function
 
     Public Shared Function TrackingAWB(AWB As String) As List(Of Classes.clsCP_Estados)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.TrackingAWB(AWB)
     End Function
     Public Shared Function TrackingAWBReferencia(AWB As String, Referencia As String) As List(Of Classes.clsCP_Estados)
-        Bll.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
+        BLL.bllCartas_Porte.adp_aux = DAL.dalCartas_Porte.GetInstance
         Return adp_aux.TrackingAWBReferencia(AWB, Referencia)
     End Function
 

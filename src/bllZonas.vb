@@ -10,8 +10,7 @@ Public Class bllZonas
     Shared adp_aux As DAL.dalZonas
 
     Public Shared Sub Inserir(ByVal umZona As Classes.clsZonas)
-        ' VB names are case-insensitive, so getInstance and GetInstance reach the same member.
-        adp_aux = DAL.dalZonas.getInstance
+        adp_aux = DAL.dalZonas.GetInstance
         adp_aux.Inserir(umZona)
     End Sub
 
@@ -19,23 +18,23 @@ Public Class bllZonas
     ''' A zone is identified by its code string alone.
     ''' </summary>
     Public Shared Sub Eliminar(ByVal Zona As String)
-        adp_aux = DAL.dalZonas.getInstance
+        adp_aux = DAL.dalZonas.GetInstance
         adp_aux.Eliminar(Zona)
     End Sub
 
     Public Shared Sub Alterar(ByVal umZona As Classes.clsZonas)
-        adp_aux = DAL.dalZonas.getInstance
+        adp_aux = DAL.dalZonas.GetInstance
         adp_aux.Alterar(umZona)
     End Sub
 
     Public Shared Function Lista() As List(Of Classes.clsZonas)
-        adp_aux = DAL.dalZonas.getInstance
+        adp_aux = DAL.dalZonas.GetInstance
         Return adp_aux.Lista()
 
     End Function
 
     Public Shared Function Ficha(ByVal Zona As String) As Classes.clsZonas
-        adp_aux = DAL.dalZonas.getInstance
+        adp_aux = DAL.dalZonas.GetInstance
         Return adp_aux.Ficha(Zona)
 
     End Function
@@ -61,28 +60,28 @@ Public Class bllZonas_Paises
     Shared adp_aux As DAL.dalZonas_Paises
 
     Public Shared Sub Inserir(ByVal umZona_Pais As Classes.clsZonas_Paises)
-        adp_aux = DAL.dalZonas_Paises.getInstance
+        adp_aux = DAL.dalZonas_Paises.GetInstance
         adp_aux.Inserir(umZona_Pais)
     End Sub
 
     Public Shared Sub Eliminar(ByVal Servico As String, ByVal Pais As String, ByVal Cliente As String)
-        adp_aux = DAL.dalZonas_Paises.getInstance
+        adp_aux = DAL.dalZonas_Paises.GetInstance
         adp_aux.Eliminar(Servico, Pais, Cliente)
     End Sub
 
     Public Shared Sub Alterar(ByVal umZona_Pais As Classes.clsZonas_Paises)
-        adp_aux = DAL.dalZonas_Paises.getInstance
+        adp_aux = DAL.dalZonas_Paises.GetInstance
         adp_aux.Alterar(umZona_Pais)
     End Sub
 
     Public Shared Function Lista() As List(Of Classes.clsZonas_Paises)
-        adp_aux = DAL.dalZonas_Paises.getInstance
+        adp_aux = DAL.dalZonas_Paises.GetInstance
         Return adp_aux.Lista()
 
     End Function
 
     Public Shared Function Ficha(ByVal Servico As String, ByVal Pais As String, ByVal Cliente As String) As Classes.clsZonas_Paises
-        adp_aux = DAL.dalZonas_Paises.getInstance
+        adp_aux = DAL.dalZonas_Paises.GetInstance
         Return adp_aux.Ficha(Servico, Pais, Cliente)
 
     End Function
@@ -99,28 +98,28 @@ Public Class bllZonas_Precos
     Shared adp_aux As DAL.dalZonas_Precos
 
     Public Shared Sub Inserir(ByVal umZona_Preco As Classes.clsZonas_Precos)
-        adp_aux = DAL.dalZonas_Precos.getInstance
+        adp_aux = DAL.dalZonas_Precos.GetInstance
         adp_aux.Inserir(umZona_Preco)
     End Sub
 
     Public Shared Sub Eliminar(ByVal Servico As String, ByVal Zona As String, ByVal Cliente As String, ByVal Pacote As String, ByVal Peso As Decimal)
-        adp_aux = DAL.dalZonas_Precos.getInstance
+        adp_aux = DAL.dalZonas_Precos.GetInstance
         adp_aux.Eliminar(Servico, Zona, Cliente, Pacote, Peso)
     End Sub
 
     Public Shared Sub Alterar(ByVal umZona_Preco As Classes.clsZonas_Precos)
-        adp_aux = DAL.dalZonas_Precos.getInstance
+        adp_aux = DAL.dalZonas_Precos.GetInstance
         adp_aux.Alterar(umZona_Preco)
     End Sub
 
     Public Shared Function Lista() As List(Of Classes.clsZonas_Precos)
-        adp_aux = DAL.dalZonas_Precos.getInstance
+        adp_aux = DAL.dalZonas_Precos.GetInstance
         Return adp_aux.Lista()
 
     End Function
 
     Public Shared Function Ficha(ByVal Servico As String, ByVal Zona As String, ByVal Cliente As String, ByVal Pacote As String, ByVal Peso As Decimal) As Classes.clsZonas_Precos
-        adp_aux = DAL.dalZonas_Precos.getInstance
+        adp_aux = DAL.dalZonas_Precos.GetInstance
         Return adp_aux.Ficha(Servico, Zona, Cliente, Pacote, Peso)
 
     End Function
@@ -136,28 +135,28 @@ Public Class bllZona_Clientes
     Shared adp_aux As DAL.dalZona_Clientes
 
     Public Shared Sub Inserir(ByVal umZona_Cliente As Classes.clsZona_Clientes)
-        adp_aux = DAL.dalZona_Clientes.getInstance
+        adp_aux = DAL.dalZona_Clientes.GetInstance
         adp_aux.Inserir(umZona_Cliente)
     End Sub
 
     Public Shared Sub Eliminar()
-        adp_aux = DAL.dalZona_Clientes.getInstance
+        adp_aux = DAL.dalZona_Clientes.GetInstance
         adp_aux.Eliminar()
     End Sub
 
     Public Shared Sub Alterar(ByVal umZona_Cliente As Classes.clsZona_Clientes)
-        adp_aux = DAL.dalZona_Clientes.getInstance
+        adp_aux = DAL.dalZona_Clientes.GetInstance
         adp_aux.Alterar(umZona_Cliente)
     End Sub
 
     Public Shared Function Lista() As List(Of Classes.clsZona_Clientes)
-        adp_aux = DAL.dalZona_Clientes.getInstance
+        adp_aux = DAL.dalZona_Clientes.GetInstance
         Return adp_aux.Lista()
 
     End Function
 
     Public Shared Function Ficha() As Classes.clsZona_Clientes
-        adp_aux = DAL.dalZona_Clientes.getInstance
+        adp_aux = DAL.dalZona_Clientes.GetInstance
         Return adp_aux.Ficha()
 
     End Function
@@ -211,7 +210,7 @@ Public Class bllJQLista
 
     Public Shared Function Lista(ByVal Tabela As String, ByVal Chave As String, ByVal Pagina As Short, ByVal Tamanho As Short, ByVal Campo_Ordenacao As String, ByVal Ordem As Boolean, ByVal Pesquisa_Campo As String, ByVal Pesquisa_Texto As String, ByVal Pesquisa_Condicao As String) As Classes.clsJQLista
         ' All arguments, including table and field names, reach the data layer unchanged.
-        adp_aux = DAL.dalJQLista.getInstance
+        adp_aux = DAL.dalJQLista.GetInstance
         Return adp_aux.Lista(Tabela, Chave, Pagina, Tamanho, Campo_Ordenacao, Ordem, Pesquisa_Campo, Pesquisa_Texto, Pesquisa_Condicao)
 
     End Function
